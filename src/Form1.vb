@@ -1,0 +1,33 @@
+Partial Public Class Form1
+    Inherits System.Windows.Forms.Form
+
+#Region " Windows Form Designer generated code "
+
+    ''' <summary>
+    ''' Every field here is WithEvents, so Handles clauses attach to whatever control the field
+    ''' holds; assigning another control moves those handlers, and setting Nothing detaches them.
+    ''' </summary>
+    Friend WithEvents Button3 As System.Windows.Forms.Button
+    Friend WithEvents scnrpanel As System.Windows.Forms.Panel
+    Friend WithEvents Button6 As System.Windows.Forms.Button
+    Friend WithEvents rawdata As System.Windows.Forms.Button
+    Friend WithEvents pluginbutton As System.Windows.Forms.Button
+    Friend WithEvents pluginpanel As System.Windows.Forms.TabControl
+    ''' <summary>
+    ''' MenuItem belongs to the MainMenu and ContextMenu classes, not to MenuStrip.
+    ''' </summary>
+    Friend WithEvents MenuItem1 As System.Windows.Forms.MenuItem
+    Friend WithEvents FolderBrowserDialog1 As System.Windows.Forms.FolderBrowserDialog
+    Friend WithEvents MenuItem2 As System.Windows.Forms.MenuItem
+    Friend WithEvents rebuildinfo As System.Windows.Forms.Label
+    Friend WithEvents MenuItem3 As System.Windows.Forms.MenuItem
+    Friend WithEvents recursive As System.Windows.Forms.CheckBox
+    Friend WithEvents MenuItem4 As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem5 As System.Windows.Forms.MenuItem
+    Friend WithEvents parseit As System.Windows.Forms.CheckBox
+    Friend WithEvents upyours As System.Windows.Forms.TextBox
+    Friend WithEvents Button7 As System.Windows.Forms.Button
+
+#End Region
+
+End Class
