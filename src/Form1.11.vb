@@ -16,7 +16,7 @@ Partial Public Class Form1
     Friend WithEvents modelPanel As System.Windows.Forms.Panel
 
 
-    Private Sub pluginpanel_Paint(ByVal sender As System.Object, ByVal e As System.Windows.Forms.PaintEventArgs)
+    Private Sub pluginpanel_Paint(ByVal sender As System.Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles scnrpanel.Paint
 
     End Sub
 
@@ -321,5 +321,36 @@ Partial Public Class Form1
 
             Exit Sub
         End If
+    End Sub
+
+    ''' <summary>
+    ''' Writes the LOD chosen in ListView3 as a Wavefront OBJ file: its section's positions,
+    ''' texture coordinates and normals, and the triangles built from its strips.
+    ''' </summary>
+    Private Sub Button3_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button3.Click
+        If ListView3.SelectedIndices.Count = 0 Then Exit Sub
+        If SaveFileDialog2.ShowDialog() = Windows.Forms.DialogResult.Cancel Then Exit Sub
+        Dim s As Integer = h2x.ModelData.ModelOrder(ListView3.SelectedIndices(0))
+        Dim inv As IFormatProvider = Globalization.CultureInfo.InvariantCulture
+        Dim sw As New IO.StreamWriter(SaveFileDialog2.FileName)
+        Dim v, b, t
+        For v = 0 To h2x.ModelData.VerticeCount(s) - 1
+            sw.WriteLine(String.Format(inv, "v {0} {1} {2}", h2x.ModelData.xyz.X(s)(v), h2x.ModelData.xyz.Y(s)(v), h2x.ModelData.xyz.Z(s)(v)))
+            sw.WriteLine(String.Format(inv, "vt {0} {1}", h2x.ModelData.xyz.U(s)(v), h2x.ModelData.xyz.V(s)(v)))
+            sw.WriteLine(String.Format(inv, "vn {0} {1} {2}", h2x.ModelData.xyz.nX(s)(v), h2x.ModelData.xyz.nY(s)(v), h2x.ModelData.xyz.nZ(s)(v)))
+        Next
+        ' OBJ counts vertices from 1. A triangle list holds one spare entry at its end.
+        For b = 0 To h2x.ModelData.InfoBlockCount(s) - 1
+            Dim tri() As Short = h2x.ModelData.FixedIndices(s)(b)
+            For t = 0 To UBound(tri) - 2 Step 3
+                sw.WriteLine(String.Format("f {0}/{0}/{0} {1}/{1}/{1} {2}/{2}/{2}", tri(t) + 1, tri(t + 1) + 1, tri(t + 2) + 1))
+            Next
+        Next
+        sw.Close()
+        MsgBox("Done")
+    End Sub
+
+    Private Sub Button5_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button5.Click
+        ModelViewer.Main()
     End Sub
 End Class

@@ -72,10 +72,10 @@ Partial Public Class Form1
             End If
         End If
 
-        ' b is the 0-based index of the last backslash. Mid(e, 1, b) is therefore the
+        ' b is the 0-based index of the last backslash or directory separator. Mid(e, 1, b) is the
         ' directory without that backslash. CreateDirectory also builds any subfolders that
         ' come from the tag name.
-        b = e.LastIndexOf("\")
+        b = e.LastIndexOfAny(New Char() {"\"c, Path.DirectorySeparatorChar})
 
         Temp = Mid(e, 1, b)
         Directory.CreateDirectory(Temp)

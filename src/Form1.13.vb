@@ -109,7 +109,7 @@ Partial Public Class Form1
                 Else
                     ' Go up: drop the last path part and move the parent on to its next subfolder.
                     Dim mystr As String = directoryselect
-                    Dim myloc As Object = mystr.LastIndexOf("\")
+                    Dim myloc As Object = mystr.LastIndexOf(Path.DirectorySeparatorChar)
                     directoryselect = Mid(mystr, 1, myloc)
                     tempiter1 = tempiter1 - 1
                     TempDirectoryCount(tempiter1) += 1
@@ -484,7 +484,7 @@ Partial Public Class Form1
 
                 End If
 
-                ' Record "ScriptReference|name|hexoffset", where the name is everything before the
+                ' Record "ScriptReference|name|offset", where the name is everything before the
                 ' last "|". A match writes its item index, a zero byte and the name length. No
                 ' match writes index 1 and length 7, and with ItemCount 0 nothing is written.
                 If (Mid(firstpos, 1, 15) = "ScriptReference") Then
@@ -497,7 +497,7 @@ Partial Public Class Form1
                     NukeZone1 = Mid(firstpos, 17, (Len(firstpos) - 16))
                     temp5 = Mid(NukeZone1, 1, NukeZone1.LastIndexOf("|"))
                     temp4 = Mid(NukeZone1, NukeZone1.LastIndexOf("|") + 2, Len(NukeZone1) - NukeZone1.LastIndexOf("|") + 1)
-                    temp3 = Convert.ToInt64(temp4, 16)
+                    temp3 = Convert.ToInt64(temp4)
                     Dim temp1x As Object
                     For temp1x = 0 To map.ItemCount - 1
                         If (temp5 = item.itemname(temp1x)) Then

@@ -79,7 +79,7 @@ Partial Public Class Form1
                 Dim rem1 As String
                 Dim sp As Object
                 rem1 = dirpath
-                sp = rem1.LastIndexOf("\")
+                sp = rem1.LastIndexOf(Path.DirectorySeparatorChar)
                 ' LastIndexOf is zero-based, so taking sp characters drops the last path segment
                 ' and its separator. For example, C:\a\b becomes C:\a.
                 dirpath = Mid(rem1, 1, sp)
@@ -233,7 +233,7 @@ Partial Public Class Form1
                     sref = Mid(i, 17, Len(i) - 16)
                     sname = Mid(sref, 1, sref.LastIndexOf("|"))
                     soffs = Mid(sref, sref.LastIndexOf("|") + 2, Len(sref) - sref.LastIndexOf("|") + 1)
-                    soff = Convert.ToInt64(soffs, 16)
+                    soff = Convert.ToInt64(soffs)
                     sfound = Array.IndexOf(item.itemname, sname)
                     If sfound = -1 Then
                         ReDim Preserve item.itemname(itemcount)
@@ -1157,8 +1157,8 @@ Partial Public Class Form1
         Next
 
         ' Removes the exported [ugh!] meta and its .data file from the import folder.
-        File.Delete(metas(metac - 1))
-        File.Delete(metas(metac - 1) & ".data")
+        IO.File.Delete(metas(metac - 1))
+        IO.File.Delete(metas(metac - 1) & ".data")
 
         fs3 = New IO.FileStream(OpenFileDialog1.FileName, IO.FileMode.Open)
         bout3 = New IO.BinaryWriter(fs3)

@@ -150,12 +150,30 @@ skip:
     Private Sub Button7_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button7.Click
         Dim tmp1Real As Integer
         tmp1Real = FindByOff(Val(upyours.Text))
-        If tmp1Real = 1 Then
+        If tmp1Real = -1 Then
             MsgBox("not in tag")
         Else
             MsgBox(my.TagType(tmp1Real) & " - " & my.Name(tmp1Real))
         End If
     End Sub
+
+    ''' <summary>One hex digit as its four binary digits, e.g. "A" gives "1010"; "" gives "".</summary>
+    Public Function HEX_2_BIN(ByVal hexdigit As String) As String
+        If hexdigit = "" Then Return ""
+        Return Convert.ToString(Convert.ToInt32(hexdigit, 16), 2).PadLeft(4, "0"c)
+    End Function
+
+    ''' <summary>Binary digits back to their hex digit, e.g. "1010" gives "A".</summary>
+    Public Function BIN_2_HEX(ByVal bindigits As String) As String
+        Return Hex(Convert.ToInt32(bindigits, 2))
+    End Function
+
+    ''' <summary>
+    ''' Scales a signed 16-bit value into min..max: -32768 gives min and 32767 gives max.
+    ''' </summary>
+    Public Function Signed16ToFloat(ByVal value As Integer, ByVal min As Single, ByVal max As Single) As Single
+        Return min + (value + 32768) / 65535 * (max - min)
+    End Function
 End Class
 
 Structure MapInfo
@@ -336,3 +354,9 @@ Structure ParticleModel ' Information for the particles models
     Dim RawSize As Integer
     Dim RawData() As Byte
 End Structure
+
+Class collData
+End Class
+
+Class AIData
+End Class

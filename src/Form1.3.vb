@@ -3,7 +3,7 @@ Imports System.IO
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    Private Sub MenuItem2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub MenuItem2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Open.Click
 
         ' When a map is already open, the previous file name is reused and no dialog is shown.
         If map.Open = False Then
@@ -453,11 +453,11 @@ Partial Public Class Form1
                 If (bsp.BSPModel1Map(i)(h) = 0) Then
                     bspmodel1_strfilename = OpenFileDialog1.FileName
                 ElseIf (bsp.BSPModel1Map(i)(h) = 1) Then
-                    bspmodel1_strfilename = Mid$(OpenFileDialog1.FileName, 1, OpenFileDialog1.FileName.LastIndexOf("\") + 1) + "mainmenu.map"
+                    bspmodel1_strfilename = Mid$(OpenFileDialog1.FileName, 1, OpenFileDialog1.FileName.LastIndexOf(Path.DirectorySeparatorChar) + 1) + "mainmenu.map"
                 ElseIf (bsp.BSPModel1Map(i)(h) = 2) Then
-                    bspmodel1_strfilename = Mid$(OpenFileDialog1.FileName, 1, OpenFileDialog1.FileName.LastIndexOf("\") + 1) + "shared.map"
+                    bspmodel1_strfilename = Mid$(OpenFileDialog1.FileName, 1, OpenFileDialog1.FileName.LastIndexOf(Path.DirectorySeparatorChar) + 1) + "shared.map"
                 ElseIf (bsp.BSPModel1Map(i)(h) = 3) Then
-                    bspmodel1_strfilename = Mid$(OpenFileDialog1.FileName, 1, OpenFileDialog1.FileName.LastIndexOf("\") + 1) + "single_player_shared.map"
+                    bspmodel1_strfilename = Mid$(OpenFileDialog1.FileName, 1, OpenFileDialog1.FileName.LastIndexOf(Path.DirectorySeparatorChar) + 1) + "single_player_shared.map"
                 End If
 
                 fs = New FileStream(bspmodel1_strfilename, FileMode.Open)
@@ -478,11 +478,11 @@ Partial Public Class Form1
                 If (bsp.BSPModel2Map(i)(h) = 0) Then
                     bspmodel2_strfilename = OpenFileDialog1.FileName
                 ElseIf (bsp.BSPModel2Map(i)(h) = 1) Then
-                    bspmodel2_strfilename = Mid$(OpenFileDialog1.FileName, 1, OpenFileDialog1.FileName.LastIndexOf("\") + 1) + "mainmenu.map"
+                    bspmodel2_strfilename = Mid$(OpenFileDialog1.FileName, 1, OpenFileDialog1.FileName.LastIndexOf(Path.DirectorySeparatorChar) + 1) + "mainmenu.map"
                 ElseIf (bsp.BSPModel2Map(i)(h) = 2) Then
-                    bspmodel2_strfilename = Mid$(OpenFileDialog1.FileName, 1, OpenFileDialog1.FileName.LastIndexOf("\") + 1) + "shared.map"
+                    bspmodel2_strfilename = Mid$(OpenFileDialog1.FileName, 1, OpenFileDialog1.FileName.LastIndexOf(Path.DirectorySeparatorChar) + 1) + "shared.map"
                 ElseIf (bsp.BSPModel2Map(i)(h) = 3) Then
-                    bspmodel2_strfilename = Mid$(OpenFileDialog1.FileName, 1, OpenFileDialog1.FileName.LastIndexOf("\") + 1) + "single_player_shared.map"
+                    bspmodel2_strfilename = Mid$(OpenFileDialog1.FileName, 1, OpenFileDialog1.FileName.LastIndexOf(Path.DirectorySeparatorChar) + 1) + "single_player_shared.map"
                 End If
 
                 fs = New FileStream(bspmodel2_strfilename, FileMode.Open)
@@ -503,11 +503,11 @@ Partial Public Class Form1
                 If (bsp.BSPModel4Map(i)(h) = 0) Then
                     bspmodel4_strfilename = OpenFileDialog1.FileName
                 ElseIf (bsp.BSPModel4Map(i)(h) = 1) Then
-                    bspmodel4_strfilename = Mid$(OpenFileDialog1.FileName, 1, OpenFileDialog1.FileName.LastIndexOf("\") + 1) + "mainmenu.map"
+                    bspmodel4_strfilename = Mid$(OpenFileDialog1.FileName, 1, OpenFileDialog1.FileName.LastIndexOf(Path.DirectorySeparatorChar) + 1) + "mainmenu.map"
                 ElseIf (bsp.BSPModel4Map(i)(h) = 2) Then
-                    bspmodel4_strfilename = Mid$(OpenFileDialog1.FileName, 1, OpenFileDialog1.FileName.LastIndexOf("\") + 1) + "shared.map"
+                    bspmodel4_strfilename = Mid$(OpenFileDialog1.FileName, 1, OpenFileDialog1.FileName.LastIndexOf(Path.DirectorySeparatorChar) + 1) + "shared.map"
                 ElseIf (bsp.BSPModel4Map(i)(h) = 3) Then
-                    bspmodel4_strfilename = Mid$(OpenFileDialog1.FileName, 1, OpenFileDialog1.FileName.LastIndexOf("\") + 1) + "single_player_shared.map"
+                    bspmodel4_strfilename = Mid$(OpenFileDialog1.FileName, 1, OpenFileDialog1.FileName.LastIndexOf(Path.DirectorySeparatorChar) + 1) + "single_player_shared.map"
                 End If
 
                 fs = New FileStream(bspmodel4_strfilename, FileMode.Open)
@@ -527,11 +527,11 @@ Partial Public Class Form1
                 If bsp.LightMapModelMap(i)(h) = 0 Then
                     lightmap_strfilename = OpenFileDialog1.FileName
                 ElseIf bsp.LightMapModelMap(i)(h) = 1 Then
-                    lightmap_strfilename = Mid$(OpenFileDialog1.FileName, 1, OpenFileDialog1.FileName.LastIndexOf("\") + 1) + "mainmenu.map"
+                    lightmap_strfilename = Mid$(OpenFileDialog1.FileName, 1, OpenFileDialog1.FileName.LastIndexOf(Path.DirectorySeparatorChar) + 1) + "mainmenu.map"
                 ElseIf bsp.LightMapModelMap(i)(h) = 2 Then
-                    lightmap_strfilename = Mid$(OpenFileDialog1.FileName, 1, OpenFileDialog1.FileName.LastIndexOf("\") + 1) + "shared.map"
+                    lightmap_strfilename = Mid$(OpenFileDialog1.FileName, 1, OpenFileDialog1.FileName.LastIndexOf(Path.DirectorySeparatorChar) + 1) + "shared.map"
                 ElseIf bsp.LightMapModelMap(i)(h) = 3 Then
-                    lightmap_strfilename = Mid$(OpenFileDialog1.FileName, 1, OpenFileDialog1.FileName.LastIndexOf("\") + 1) + "single_player_shared.map"
+                    lightmap_strfilename = Mid$(OpenFileDialog1.FileName, 1, OpenFileDialog1.FileName.LastIndexOf(Path.DirectorySeparatorChar) + 1) + "single_player_shared.map"
                 End If
 
                 fs = New FileStream(lightmap_strfilename, FileMode.Open)

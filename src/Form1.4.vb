@@ -11,6 +11,10 @@ Partial Public Class Form1
     Dim AI As AIData
     Dim bitm As BitmapData
     Dim bsp As MapInfo.Bsp
+    Dim ref As ReflexiveXXX
+    Dim import As ImportStorage
+    Dim prtm As ParticleModel
+    Dim decr As Decorator
 
     Friend WithEvents TreeView1 As System.Windows.Forms.TreeView
     Friend WithEvents OpenFileDialog1 As System.Windows.Forms.OpenFileDialog
@@ -25,7 +29,7 @@ Partial Public Class Form1
     ''' Recomputes the map checksum: XOR of every 32-bit word from offset 2048 to the end of the
     ''' file, stored at offset 720.
     ''' </summary>
-    Private Sub MenuItem4_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub MenuItem4_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SignMap.Click
         ' The reader and writer share this one stream, so a seek on either moves both.
         Dim fs As New FileStream(OpenFileDialog1.FileName, FileMode.Open)
         Dim br As New BinaryReader(fs)
@@ -219,7 +223,7 @@ Partial Public Class Form1
 
 #End Region
 
-    Private Sub TreeView1_AfterSelect(ByVal sender As Object, ByVal e As System.Windows.Forms.TreeViewEventArgs)
+    Private Sub TreeView1_AfterSelect(ByVal sender As Object, ByVal e As System.Windows.Forms.TreeViewEventArgs) Handles TreeView1.AfterSelect
         ' Stays -1 if no tag matches the selected node.
         map.SelectedTag = -1
         For x As Object = 0 To map.MetaCount - 1
@@ -296,6 +300,28 @@ Partial Public Class Form1
         Next
         ' Puts keyboard focus back on the tree so the arrow keys keep moving through tags.
         TreeView1.Focus()
+    End Sub
+
+    ''' <summary>
+    ''' Writes the edited name into the name table in place of the old one, zero-padded to its
+    ''' length, and the class and size into the tag's index entry, then reloads the map.
+    ''' </summary>
+    Private Sub Button4_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button4.Click
+        If map.SelectedTag = -1 Then Exit Sub
+        Dim fs As New FileStream(OpenFileDialog1.FileName, FileMode.Open)
+        Dim bw As New BinaryWriter(fs)
+        bw.Seek(my.NameOffset(map.SelectedTag), SeekOrigin.Begin)
+        bw.Write(metaname.Text.PadRight(Len(my.Name(map.SelectedTag)), Chr(0)).ToCharArray())
+        ' Index entries are 16 bytes: the class stored reversed, ident, address and size.
+        bw.Seek(map.TagsOffset + map.SelectedTag * 16, SeekOrigin.Begin)
+        bw.Write(StrReverse(tagtypes.Text).ToCharArray())
+        bw.Seek(8, SeekOrigin.Current)
+        bw.Write(CInt(Val(metasize.Text)))
+        bw.Close()
+        fs.Close()
+        map.Open = True
+        Open.PerformClick()
+        map.Open = False
     End Sub
 
 End Class

@@ -121,13 +121,13 @@ Partial Public Class Form1
                 Dim externalmapfile
                 externalmapfile = ""
                 If anim.ExternalMap(i) = 1 Then
-                    externalmapfile = Mid$(OpenFileDialog1.FileName, 1, OpenFileDialog1.FileName.LastIndexOf("\") + 1) & "mainmenu.map"
+                    externalmapfile = Mid$(OpenFileDialog1.FileName, 1, OpenFileDialog1.FileName.LastIndexOf(Path.DirectorySeparatorChar) + 1) & "mainmenu.map"
                 End If
                 If anim.ExternalMap(i) = 2 Then
-                    externalmapfile = Mid$(OpenFileDialog1.FileName, 1, OpenFileDialog1.FileName.LastIndexOf("\") + 1) & "shared.map"
+                    externalmapfile = Mid$(OpenFileDialog1.FileName, 1, OpenFileDialog1.FileName.LastIndexOf(Path.DirectorySeparatorChar) + 1) & "shared.map"
                 End If
                 If anim.ExternalMap(i) = 3 Then
-                    externalmapfile = Mid$(OpenFileDialog1.FileName, 1, OpenFileDialog1.FileName.LastIndexOf("\") + 1) & "single_player_shared.map"
+                    externalmapfile = Mid$(OpenFileDialog1.FileName, 1, OpenFileDialog1.FileName.LastIndexOf(Path.DirectorySeparatorChar) + 1) & "single_player_shared.map"
                 End If
                 Dim gfile1 As New FileStream(externalmapfile, FileMode.Open)
                 Dim g1 As New BinaryReader(gfile1)
@@ -154,6 +154,97 @@ Partial Public Class Form1
         End If
     End Function
 
+#End Region
+
+#Region "Bitmap, Particle Model and Decorator Info"
+    ''' <summary>
+    ''' Reads the bitm meta's bitmaps (count at +68, pointer at +72, 116 bytes each) and each
+    ''' one's raw blocks: up to six offsets at +28, ended by -1, with their sizes at +52.
+    ''' </summary>
+    Public Function BitmData(ByVal offset, ByVal xsize)
+        Dim gfile As New FileStream(OpenFileDialog1.FileName, FileMode.Open)
+        Dim g As New BinaryReader(gfile)
+        Dim n, k, count, pointer
+        Dim temp As Integer
+        Dim realsize = 0, nulltemp = 0, lastoffset = -1, lastsize = 0
+        g.BaseStream.Seek(offset + 68, 0)
+        count = g.ReadInt32
+        pointer = g.ReadInt32 - map.SecondaryMagic
+        ReDim bitm.RawOffset(count - 1), bitm.RawSize(count - 1), bitm.ExternalMap(count - 1), bitm.RawData(count - 1), bitm.SubMapCount(count - 1)
+        For n = 0 To count - 1
+            bitm.SubMapCount(n) = 0
+            ReDim bitm.RawOffset(n)(5), bitm.RawSize(n)(5), bitm.ExternalMap(n)(5), bitm.RawData(n)(5)
+            For k = 0 To 5
+                g.BaseStream.Seek(pointer + 116 * n + 28 + k * 4, 0)
+                temp = g.ReadInt32
+                If temp = -1 Then Exit For
+                g.BaseStream.Seek(pointer + 116 * n + 52 + k * 4, 0)
+                bitm.RawSize(n)(k) = g.ReadInt32
+                bitm.ExternalMap(n)(k) = (temp >> 30) And 3
+                bitm.RawOffset(n)(k) = temp And &H3FFFFFFF
+                bitm.RawData(n)(k) = ReadRaw(bitm.ExternalMap(n)(k), bitm.RawOffset(n)(k), bitm.RawSize(n)(k))
+                bitm.SubMapCount(n) = k + 1
+                ' As for animations, TotalSize spans the local blocks from the first one's start to
+                ' the last one's end, and RealSize adds up their sizes.
+                If bitm.ExternalMap(n)(k) = 0 Then
+                    If lastoffset <> -1 Then nulltemp += bitm.RawOffset(n)(k) - lastoffset
+                    lastoffset = bitm.RawOffset(n)(k)
+                    lastsize = bitm.RawSize(n)(k)
+                    realsize += lastsize
+                End If
+            Next
+        Next
+        g.Close()
+        gfile.Close()
+        bitm.RealSize = realsize
+        bitm.TotalSize = nulltemp + lastsize
+        modelrawsize.Text = realsize
+        If lastoffset <> -1 Then
+            modelexternal.Text = "False"
+        Else
+            modelexternal.Text = "External"
+        End If
+    End Function
+
+    ''' <summary>A particle model's raw offset is at +160 and its size at +164.</summary>
+    Public Function PRTMData(ByVal offset, ByVal xsize)
+        SingleRaw(offset + 160, prtm.RawOffset, prtm.RawSize, prtm.RawMap, prtm.RawData)
+    End Function
+
+    ''' <summary>A decorator's raw offset is at +56 and its size at +60.</summary>
+    Public Function DECRData(ByVal offset, ByVal xsize)
+        SingleRaw(offset + 56, decr.RawOffset, decr.RawSize, decr.RawMap, decr.RawData)
+    End Function
+
+    Private Sub SingleRaw(ByVal at As Long, ByRef rawoffset As Integer, ByRef rawsize As Integer, ByRef rawmap As Integer, ByRef rawdata() As Byte)
+        Dim gfile As New FileStream(OpenFileDialog1.FileName, FileMode.Open)
+        Dim g As New BinaryReader(gfile)
+        g.BaseStream.Seek(at, 0)
+        Dim temp As Integer = g.ReadInt32
+        rawsize = g.ReadInt32
+        g.Close()
+        gfile.Close()
+        rawmap = (temp >> 30) And 3
+        rawoffset = temp And &H3FFFFFFF
+        rawdata = ReadRaw(rawmap, rawoffset, rawsize)
+        modelrawsize.Text = rawsize
+        If rawmap = 0 Then modelexternal.Text = "False" Else modelexternal.Text = "External"
+    End Sub
+
+    ''' <summary>
+    ''' Reads a raw block from the file its map number names: 0 the opened map, 1 mainmenu.map,
+    ''' 2 shared.map and 3 single_player_shared.map beside it.
+    ''' </summary>
+    Private Function ReadRaw(ByVal rawmap, ByVal rawoffset, ByVal rawsize) As Byte()
+        Dim rawfile As String = OpenFileDialog1.FileName
+        If rawmap <> 0 Then rawfile = Mid(rawfile, 1, rawfile.LastIndexOf(Path.DirectorySeparatorChar) + 1) & Choose(rawmap, "mainmenu.map", "shared.map", "single_player_shared.map")
+        Dim gfile As New FileStream(rawfile, FileMode.Open)
+        Dim g As New BinaryReader(gfile)
+        g.BaseStream.Seek(rawoffset, 0)
+        ReadRaw = g.ReadBytes(rawsize)
+        g.Close()
+        gfile.Close()
+    End Function
 #End Region
 
 End Class

@@ -152,11 +152,11 @@ Partial Public Class Form1
             clone = ""
             If h2x.ModelData.ExternalMap(x) = 0 Then clone = OpenFileDialog1.FileName
             If h2x.ModelData.ExternalMap(x) = 1 Then _
-                clone = Mid(OpenFileDialog1.FileName, 1, OpenFileDialog1.FileName.LastIndexOf("\") + 1) & "mainmenu.map"
+                clone = Mid(OpenFileDialog1.FileName, 1, OpenFileDialog1.FileName.LastIndexOf(Path.DirectorySeparatorChar) + 1) & "mainmenu.map"
             If h2x.ModelData.ExternalMap(x) = 2 Then _
-                clone = Mid(OpenFileDialog1.FileName, 1, OpenFileDialog1.FileName.LastIndexOf("\") + 1) & "shared.map"
+                clone = Mid(OpenFileDialog1.FileName, 1, OpenFileDialog1.FileName.LastIndexOf(Path.DirectorySeparatorChar) + 1) & "shared.map"
             If h2x.ModelData.ExternalMap(x) = 3 Then _
-                clone = Mid(OpenFileDialog1.FileName, 1, OpenFileDialog1.FileName.LastIndexOf("\") + 1) & "single_player_shared.map"
+                clone = Mid(OpenFileDialog1.FileName, 1, OpenFileDialog1.FileName.LastIndexOf(Path.DirectorySeparatorChar) + 1) & "single_player_shared.map"
             fs = New FileStream(clone, FileMode.Open)
             writer = New BinaryReader(fs)
 

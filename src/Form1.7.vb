@@ -12,7 +12,7 @@ Partial Public Class Form1
     Dim dep As DependencyXXX
     Dim lone As LoneIDXXX
 
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
         If Not map.SelectedTag = -1 Then
             If Not recursive.Checked Then
                 ' This is true when the box is checked or indeterminate.
@@ -279,5 +279,49 @@ Partial Public Class Form1
         Next
         Return retval
     End Function
+
+    ''' <summary>
+    ''' Linear search that returns the first index whose meta holds the file offset xoff, or -1
+    ''' when it lies in no tag.
+    ''' </summary>
+    Function FindByOff(ByVal xoff)
+        Dim i
+        Dim retval As Object = -1
+        For i = 0 To map.MetaCount - 1
+            If xoff >= my.Offset(i) And xoff < my.Offset(i) + my.Size(i) Then retval = i : Exit For
+        Next
+        Return retval
+    End Function
+
+    ''' <summary>
+    ''' Finds the string-id references in tag xxx's meta: an Int16 item index, a zero byte and a
+    ''' byte holding that item name's length, at each word. Their item indexes go to
+    ''' my.CurrentItems and their offsets within the meta to my.CurrentItemsOff; with show set,
+    ''' their names are listed in ListView1.
+    ''' </summary>
+    Sub items(ByVal xxx, ByVal show)
+        Dim fs As New FileStream(OpenFileDialog1.FileName, FileMode.Open)
+        Dim sr As New BinaryReader(fs)
+        sr.BaseStream.Seek(my.Offset(xxx), SeekOrigin.Begin)
+        Dim data() As Byte = sr.ReadBytes(my.Size(xxx))
+        sr.Close()
+        fs.Close()
+        Dim found As New ArrayList, foundoff As New ArrayList
+        Dim i, index
+        For i = 0 To data.Length - 4 Step 4
+            index = BitConverter.ToInt16(data, i)
+            If index >= 0 And index <= UBound(item.itemname) And data(i + 2) = 0 Then
+                If data(i + 3) = Len(item.itemname(index)) Then found.Add(index) : foundoff.Add(i)
+            End If
+        Next
+        my.CurrentItems = found.ToArray()
+        my.CurrentItemsOff = foundoff.ToArray()
+        If show Then
+            ListView1.Items.Clear()
+            For Each index In found
+                ListView1.Items.Add(item.itemname(index))
+            Next
+        End If
+    End Sub
 
 End Class

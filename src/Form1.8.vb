@@ -184,6 +184,103 @@ Partial Public Class Form1
         ShowIt(True)
     End Sub
 
+    Private Sub reflex_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles reflex.Click
+        If pluginpanel.Visible = True Then Exit Sub
+
+        ' A second click turns the reflexive view off and redraws.
+        If prog.ShowReflexive = True Then prog.ShowReflexive = False : reflex.BackColor = Color.White : ShowIt(True) : Exit Sub
+        prog.ShowReflexive = True : reflex.BackColor = Color.CornflowerBlue
+        prog.ShowDepend = False : dependency.BackColor = Color.White
+        prog.ShowLoneID = False : prog.ShowItems = False
+        loneid.BackColor = Color.White : it.BackColor = Color.White
+        ' A reflexive row has nothing to swap.
+        tagtypes2.Visible = False : names.Visible = False : swap.Visible = False
+
+        If TreeView1.SelectedNode Is Nothing Then Exit Sub
+        ScanSelected()
+        ShowIt(True)
+    End Sub
+
+    Private Sub it_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles it.Click
+        If pluginpanel.Visible = True Then Exit Sub
+
+        If prog.ShowItems = True Then prog.ShowItems = False : it.BackColor = Color.White : ShowIt(True) : Exit Sub
+        prog.ShowItems = True : it.BackColor = Color.CornflowerBlue
+        prog.ShowDepend = False : dependency.BackColor = Color.White
+        prog.ShowLoneID = False : prog.ShowReflexive = False
+        loneid.BackColor = Color.White : reflex.BackColor = Color.White
+        ' The string-id picker takes the class picker's place.
+        tagtypes2.Visible = False : names.Visible = True : swap.Visible = True : names.Left = tagtypes2.Left : names.Width = Me.Width - names.Location.X - 10
+
+        If TreeView1.SelectedNode Is Nothing Then Exit Sub
+
+        ' Every string-id name in item order, so that a name's position is its item index.
+        names.Sorted = False
+        names.Items.Clear()
+        names.Items.AddRange(item.itemname)
+        items(map.SelectedTag, True)
+    End Sub
+
+    ''' <summary>
+    ''' Writes the pick over the reference in the row selected in ListView1: a tag's class and
+    ''' ident in the dependency view ("Nulled Out" is ident -1), its ident in the lone ID view, a
+    ''' string id's index, zero byte and length in the items view. Then rescans and redraws.
+    ''' </summary>
+    Private Sub swap_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles swap.Click
+        If map.SelectedTag = -1 Or ListView1.SelectedIndices.Count = 0 Or names.SelectedIndex = -1 Then Exit Sub
+        Dim row As Integer = ListView1.SelectedIndices(0)
+        Dim x, picked
+        picked = -1
+        For x = 0 To map.MetaCount - 1
+            If my.TagType(x) = tagtypes2.Text And my.Name(x) = names.Text Then picked = x : Exit For
+        Next
+
+        Dim fs As New IO.FileStream(OpenFileDialog1.FileName, IO.FileMode.Open)
+        Dim bw As New IO.BinaryWriter(fs)
+        If prog.ShowItems Then
+            bw.Seek(my.Offset(map.SelectedTag) + my.CurrentItemsOff(row), 0)
+            bw.Write(CShort(names.SelectedIndex))
+            bw.Write(CByte(0))
+            bw.Write(CByte(Len(names.Text)))
+        ElseIf prog.ShowDepend Then
+            bw.Seek(my.Offset(map.SelectedTag) + dep.Location(row) - 4, 0)
+            bw.Write(StrReverse(tagtypes2.Text).ToCharArray())
+            If picked = -1 Then bw.Write(-1) Else bw.Write(my.Ident(picked))
+        ElseIf prog.ShowLoneID And picked <> -1 Then
+            bw.Seek(my.Offset(map.SelectedTag) + lone.Location(row), 0)
+            bw.Write(my.Ident(picked))
+        End If
+        bw.Close()
+        fs.Close()
+
+        map.Scanned = False
+        If prog.ShowItems Then
+            items(map.SelectedTag, True)
+        Else
+            ScanSelected()
+            ShowIt(True)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Scans the selected tag, as the toggles above do, unless it has been scanned since
+    ''' map.Scanned was last reset.
+    ''' </summary>
+    Private Sub ScanSelected()
+        Dim xx, getit
+        If map.Scanned = True Then Exit Sub
+        If my.TagType(map.SelectedTag) <> "sbsp" Then
+            ScanMeta(my.Offset(map.SelectedTag), my.Size(map.SelectedTag), True, False, OpenFileDialog1.FileName)
+        Else
+            getit = 0
+            For xx = 0 To bsp.Magic.Length - 1
+                If bsp.Tag(xx) = map.SelectedTag Then getit = xx : Exit For
+            Next
+            ScanBSP(my.Offset(map.SelectedTag), my.Size(map.SelectedTag), getit, True, False)
+        End If
+        map.Scanned = True
+    End Sub
+
     Private Sub tagtypes2_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tagtypes2.SelectedIndexChanged
         'This is called when the user chooses a different tag type from the ComboBox dropdown list.
         Dim x, y

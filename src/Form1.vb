@@ -27,6 +27,37 @@ Partial Public Class Form1
     Friend WithEvents parseit As System.Windows.Forms.CheckBox
     Friend WithEvents upyours As System.Windows.Forms.TextBox
     Friend WithEvents Button7 As System.Windows.Forms.Button
+    Friend WithEvents MainMenu1 As System.Windows.Forms.MainMenu
+    Friend WithEvents File As System.Windows.Forms.MenuItem
+    Friend WithEvents Open As System.Windows.Forms.MenuItem
+    Friend WithEvents Tools As System.Windows.Forms.MenuItem
+    Friend WithEvents SignMap As System.Windows.Forms.MenuItem
+    Friend WithEvents Panel1 As System.Windows.Forms.Panel
+    Friend WithEvents Panel2 As System.Windows.Forms.Panel
+    Friend WithEvents signature As System.Windows.Forms.Label
+    Friend WithEvents primarymagic As System.Windows.Forms.Label
+    Friend WithEvents secondarymagic As System.Windows.Forms.Label
+    Friend WithEvents Label3 As System.Windows.Forms.Label
+    Friend WithEvents Label4 As System.Windows.Forms.Label
+    Friend WithEvents Label5 As System.Windows.Forms.Label
+    Friend WithEvents Label6 As System.Windows.Forms.Label
+    Friend WithEvents Label7 As System.Windows.Forms.Label
+    Friend WithEvents Label8 As System.Windows.Forms.Label
+    Friend WithEvents Label9 As System.Windows.Forms.Label
+    Friend WithEvents Button1 As System.Windows.Forms.Button
+    Friend WithEvents Button2 As System.Windows.Forms.Button
+    Friend WithEvents Button4 As System.Windows.Forms.Button
+    Friend WithEvents Button5 As System.Windows.Forms.Button
+    Friend WithEvents SaveFileDialog1 As System.Windows.Forms.SaveFileDialog
+    Friend WithEvents SaveFileDialog2 As System.Windows.Forms.SaveFileDialog
+    Friend WithEvents SaveFileDialog3 As System.Windows.Forms.SaveFileDialog
+    Friend WithEvents OpenFileDialog2 As System.Windows.Forms.OpenFileDialog
+    Friend WithEvents ListView3 As System.Windows.Forms.ListView
+
+    Public Sub New()
+        MyBase.New()
+        InitializeComponent()
+    End Sub
 
 #End Region
 

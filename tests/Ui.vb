@@ -1,0 +1,125 @@
+Imports System.Reflection
+Imports System.Runtime.ExceptionServices
+Imports System.Threading
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Runs the program's main window under its own message loop and answers the dialogs it opens
+''' the way a user would: a path typed into a file or folder dialog and confirmed, a button
+''' pressed in a message box.
+''' </summary>
+Public Class Ui
+    ''' <summary>The texts of the message boxes answered in this run, in order.</summary>
+    Public Shared ReadOnly Messages As New List(Of String)
+    Private Shared ReadOnly answers As New Queue(Of Object)
+    Private Shared ReadOnly answered As New Dictionary(Of Form, Date)
+    Private Shared failure As Exception
+    Private Const Hidden = BindingFlags.Instance Or BindingFlags.NonPublic
+
+    ''' <summary>
+    ''' Shows a new main window, runs script on it once its loop runs, then closes it. What the
+    ''' script throws, or a dialog no answer was queued for, fails the caller.
+    ''' </summary>
+    Public Shared Sub Drive(ByVal script As Action(Of h2x.Form1))
+        Messages.Clear() : answers.Clear() : answered.Clear() : failure = Nothing
+        Dim t As New Thread(
+            Sub()
+                Dim form As New h2x.Form1
+                Dim start As New Windows.Forms.Timer With {.Interval = 200}
+                Dim answerer As New Windows.Forms.Timer With {.Interval = 50}
+                AddHandler start.Tick,
+                    Sub()
+                        start.Stop()
+                        Try
+                            script(form)
+                            If answers.Count > 0 Then Throw New Exception(answers.Count & " dialog answers left unused")
+                        Catch ex As Exception
+                            If failure Is Nothing Then failure = ex
+                        End Try
+                        answerer.Stop()
+                        form.Close()
+                    End Sub
+                AddHandler answerer.Tick, AddressOf Answer
+                start.Start()
+                answerer.Start()
+                Application.Run(form)
+            End Sub)
+        t.SetApartmentState(ApartmentState.STA)
+        t.Start()
+        If Not t.Join(TimeSpan.FromMinutes(5)) Then Throw New TimeoutException("the main window did not close")
+        If failure IsNot Nothing Then ExceptionDispatchInfo.Capture(failure).Throw()
+    End Sub
+
+    ''' <summary>
+    ''' Queues the answers to the next dialogs, in order: a path for a file or folder dialog, a
+    ''' DialogResult for a message box.
+    ''' </summary>
+    Public Shared Sub Expect(ByVal ParamArray replies() As Object)
+        For Each r In replies
+            answers.Enqueue(r)
+        Next
+    End Sub
+
+    ''' <summary>Runs what a user does in another window, once the window's loop runs.</summary>
+    Public Shared Sub Later(ByVal action As Action)
+        Dim t As New Windows.Forms.Timer With {.Interval = 300}
+        AddHandler t.Tick,
+            Sub()
+                t.Stop()
+                Try
+                    action()
+                Catch ex As Exception
+                    If failure Is Nothing Then failure = ex
+                End Try
+            End Sub
+        t.Start()
+    End Sub
+
+    Private Shared Sub Answer(ByVal sender As Object, ByVal e As EventArgs)
+        Dim forms As New List(Of Form)
+        For Each f As Form In Application.OpenForms
+            forms.Add(f)
+        Next
+        For Each f In forms
+            Dim kind = f.GetType().Name
+            If Not f.Visible Or (kind <> "MessageBoxForm" And kind <> "DialogForm") Then Continue For
+            If answered.ContainsKey(f) AndAlso Date.Now < answered(f).AddSeconds(1) Then Continue For
+            If kind = "MessageBoxForm" AndAlso Not CBool(Field(f, "buttons_placed")) Then Continue For
+            Try
+                Dim text = If(kind = "MessageBoxForm", CStr(Field(f, "msgbox_text")), f.Text)
+                If answers.Count = 0 Then Throw New Exception("unexpected dialog: " & text)
+                Dim reply = answers.Dequeue()
+                answered(f) = Date.Now
+                If kind = "MessageBoxForm" Then
+                    Messages.Add(text)
+                    For Each b As Button In Field(f, "buttons")
+                        If b IsNot Nothing AndAlso b.DialogResult = reply Then b.PerformClick() : Exit Try
+                    Next
+                    Throw New Exception("no " & reply.ToString() & " button in: " & text)
+                End If
+                Dim owner = Field(f, "owner")
+                If TypeOf owner Is FolderBrowserDialog Then
+                    owner.GetType().GetField("selectedPath", Hidden).SetValue(owner, CStr(reply))
+                    CType(Field(owner, "okButton"), Button).PerformClick()
+                Else
+                    Dim files As ListView = Field(owner, "mwfFileView", GetType(FileDialog))
+                    files.SelectedItems.Clear()
+                    CType(Field(owner, "fileNameComboBox", GetType(FileDialog)), ComboBox).Text = CStr(reply)
+                    CType(Field(owner, "openSaveButton", GetType(FileDialog)), Button).PerformClick()
+                End If
+            Catch ex As Exception
+                If failure Is Nothing Then failure = ex
+                f.DialogResult = DialogResult.Cancel
+            End Try
+        Next
+    End Sub
+
+    Private Shared Function Field(ByVal o As Object, ByVal name As String, Optional ByVal declaring As Type = Nothing) As Object
+        Dim t = If(declaring, o.GetType())
+        Do Until t.GetField(name, Hidden) IsNot Nothing
+            t = t.BaseType
+        Loop
+        Return t.GetField(name, Hidden).GetValue(o)
+    End Function
+End Class
