@@ -182,7 +182,6 @@ Partial Public Class Form1
                 bitm.RawSize(n)(k) = g.ReadInt32
                 bitm.ExternalMap(n)(k) = (temp >> 30) And 3
                 bitm.RawOffset(n)(k) = temp And &H3FFFFFFF
-                bitm.RawData(n)(k) = ReadRaw(bitm.ExternalMap(n)(k), bitm.RawOffset(n)(k), bitm.RawSize(n)(k))
                 bitm.SubMapCount(n) = k + 1
                 ' As for animations, TotalSize spans the local blocks from the first one's start to
                 ' the last one's end, and RealSize adds up their sizes.
@@ -196,6 +195,11 @@ Partial Public Class Form1
         Next
         g.Close()
         gfile.Close()
+        For n = 0 To count - 1
+            For k = 0 To bitm.SubMapCount(n) - 1
+                bitm.RawData(n)(k) = ReadRaw(bitm.ExternalMap(n)(k), bitm.RawOffset(n)(k), bitm.RawSize(n)(k))
+            Next
+        Next
         bitm.RealSize = realsize
         bitm.TotalSize = nulltemp + lastsize
         modelrawsize.Text = realsize

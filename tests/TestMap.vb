@@ -228,9 +228,9 @@ Public Class TestMap
         For c = 0 To 1 : Put(f, m + &H48 + 8 * c, BitConverter.GetBytes(-1.0F)) : Put(f, m + &H4C + 8 * c, BitConverter.GetBytes(CSng(32767 / 32768))) : Next
         Dim R = &H60, P = R + 16 * regions.Length, lod = 0
         I32(f, m + 28, regions.Length) : I32(f, m + 32, A(m + R))
-        For r = 0 To regions.Length - 1
-            Sid(f, m + R + 16 * r, Array.IndexOf(Items, regions(r))) : I32(f, m + R + 16 * r + 8, perms(r).Length) : I32(f, m + R + 16 * r + 12, A(m + P))
-            For Each pn In perms(r)
+        For g = 0 To regions.Length - 1
+            Sid(f, m + R + 16 * g, Array.IndexOf(Items, regions(g))) : I32(f, m + R + 16 * g + 8, perms(g).Length) : I32(f, m + R + 16 * g + 12, A(m + P))
+            For Each pn In perms(g)
                 Sid(f, m + P, Array.IndexOf(Items, pn))
                 For k = 0 To 4 : I16(f, m + P + 4 + 2 * k, lods(lod)(k)) : Next
                 P += 16 : lod += 1
@@ -256,7 +256,7 @@ Public Class TestMap
     End Function
 
     Private Shared Sub Pad(ByVal s As MemoryStream)
-        s.SetLength((s.Length + 511) \ 512 * 512)
+        s.SetLength(((s.Length + 511) \ 512) * 512)
     End Sub
 
     Private Shared Sub Put(ByVal s As MemoryStream, ByVal off As Integer, ByVal data() As Byte)

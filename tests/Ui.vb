@@ -76,6 +76,33 @@ Public Class Ui
         t.Start()
     End Sub
 
+    ''' <summary>Opens the map through File > Open, answering its file dialog.</summary>
+    Public Shared Sub Open(ByVal f As h2x.Form1, ByVal m As TestMap)
+        Expect(m.Path)
+        f.Open.PerformClick()
+    End Sub
+
+    ''' <summary>Selects tag i of the test map in the tree, as a click on its node does.</summary>
+    Public Shared Sub SelectTag(ByVal f As h2x.Form1, ByVal i As Integer)
+        For Each group As TreeNode In f.TreeView1.Nodes
+            If group.Text.StartsWith(TestMap.Tags(i, 0) & " - ") Then
+                For Each node As TreeNode In group.Nodes
+                    If node.Text = TestMap.Tags(i, 1) Then f.TreeView1.SelectedNode = node : Exit Sub
+                Next
+            End If
+        Next
+        Throw New Exception("no node for tag " & i)
+    End Sub
+
+    ''' <summary>The rows ListView1 shows.</summary>
+    Public Shared Function Rows(ByVal f As h2x.Form1) As List(Of String)
+        Dim r As New List(Of String)
+        For Each row As ListViewItem In f.ListView1.Items
+            r.Add(row.Text)
+        Next
+        Return r
+    End Function
+
     Private Shared Sub Answer(ByVal sender As Object, ByVal e As EventArgs)
         Dim forms As New List(Of Form)
         For Each f As Form In Application.OpenForms
@@ -94,7 +121,7 @@ Public Class Ui
                 If kind = "MessageBoxForm" Then
                     Messages.Add(text)
                     For Each b As Button In Field(f, "buttons")
-                        If b IsNot Nothing AndAlso b.DialogResult = reply Then b.PerformClick() : Exit Try
+                        If b IsNot Nothing AndAlso b.Text.Replace("&", "") = reply.ToString() Then b.PerformClick() : Exit Try
                     Next
                     Throw New Exception("no " & reply.ToString() & " button in: " & text)
                 End If
