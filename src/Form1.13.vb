@@ -56,6 +56,8 @@ Partial Public Class Form1
             Dim TempDirectoryContents As String()
 
             Metafile = System.IO.Directory.GetFiles(directoryselect, "*.meta")
+            ' Structure BSPs are exported as .sbsp and take their slots like the metas.
+            Metafile = Metafile.Concat(System.IO.Directory.GetFiles(directoryselect, "*.sbsp")).ToArray()
             TempDirectoryContents = System.IO.Directory.GetDirectories(directoryselect)
 
 #Region "Meta Stuff"

@@ -1,0 +1,128 @@
+''' <summary>Save Meta, Extract Map, Inject Meta, Rebuild Map, Add To Map and Sign Map.</summary>
+Public Class ToolTests
+    Private ReadOnly m As New TestMap(Path.Combine(Path.GetTempPath(), "h2x-tools"))
+    Private ReadOnly out As String = Path.Combine(Path.GetTempPath(), "h2x-tools-out")
+
+    Public Sub New()
+        If Directory.Exists(out) Then Directory.Delete(out, True)
+        Directory.CreateDirectory(out)
+    End Sub
+
+    <Fact>
+    Public Sub SaveMetaWritesTheMetaAndItsReferences()
+        Dim file = Path.Combine(out, "rifle[weap].meta")
+        Ui.Drive(Sub(f)
+                     Ui.Open(f, m)
+                     Ui.SelectTag(f, TestMap.Weap)
+                     f.parseit.Checked = False
+                     Ui.Expect(file, DialogResult.OK)
+                     f.Button1.PerformClick()
+                 End Sub)
+        Assert.Equal(m.Data.Skip(m.Offset(TestMap.Weap)).Take(96), IO.File.ReadAllBytes(file))
+        Assert.Equal({"Filename|" & TestMap.Tags(TestMap.Weap, 1), "TagType|weap",
+                      "Reflexive|32|64|2|weap-" & TestMap.Tags(TestMap.Weap, 1) & "|96",
+                      "TagReference|12|" & TestMap.Tags(TestMap.Mode1, 1) & "|mode",
+                      "TagReference|28|" & TestMap.Tags(TestMap.Jmad, 1) & "|jmad",
+                      "ScriptReference|primary_trigger|40"}, IO.File.ReadAllLines(file & ".data"))
+    End Sub
+
+    <Fact>
+    Public Sub ExtractMapWritesEveryTag()
+        Ui.Drive(Sub(f)
+                     Ui.Open(f, m)
+                     Ui.Expect(out, DialogResult.OK)
+                     f.MenuItem1.PerformClick()
+                 End Sub)
+        For i = 0 To 14
+            Dim ext = If(i = TestMap.Sbsp, ".sbsp", ".meta")
+            Dim file = Path.Combine(out, TestMap.Tags(i, 1).Replace("\", "/") & "[" & TestMap.Tags(i, 0) & "]" & ext)
+            Assert.True(IO.File.Exists(file), file)
+            Assert.True(IO.File.Exists(file & ".data"), file)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub InjectMetaOfAnExportedTagOverItselfChangesNothing()
+        Dim file = Path.Combine(out, "rifle[weap].meta")
+        Ui.Drive(Sub(f)
+                     Ui.Open(f, m)
+                     Ui.SelectTag(f, TestMap.Weap)
+                     f.parseit.Checked = False
+                     Ui.Expect(file, DialogResult.OK, file, DialogResult.OK)
+                     f.Button1.PerformClick()
+                     f.Button2.PerformClick()
+                 End Sub)
+        Assert.Equal(m.Data, m.Bytes())
+    End Sub
+
+    ''' <summary>Extracts the map unparsed into out, as Tools > Extract Map does.</summary>
+    Private Sub Extract(ByVal f As h2x.Form1)
+        f.parseit.Checked = False
+        Ui.Expect(out, DialogResult.OK)
+        f.MenuItem1.PerformClick()
+    End Sub
+
+    ''' <summary>Class, name and size of every tag, as the open map shows them.</summary>
+    Private Shared Function Listed(ByVal f As h2x.Form1) As List(Of String)
+        Dim tags As New List(Of String)
+        For Each group As TreeNode In f.TreeView1.Nodes
+            For Each node As TreeNode In group.Nodes
+                f.TreeView1.SelectedNode = node
+                tags.Add(f.tagtypes.Text & "|" & node.Text & "|" & f.metasize.Text)
+            Next
+        Next
+        tags.Sort()
+        Return tags
+    End Function
+
+    <Fact>
+    Public Sub RebuildMapFromAnExtractedFolderKeepsTheTags()
+        Ui.Drive(Sub(f)
+                     Ui.Open(f, m)
+                     Dim before = Listed(f)
+                     Extract(f)
+                     Ui.Expect(out, DialogResult.OK)
+                     f.MenuItem2.PerformClick()
+                     Ui.Open(f, m)
+                     Assert.Equal(before, Listed(f))
+                 End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub AddToMapAddsAnExportedTagUnderANewName()
+        Dim add = Path.Combine(out, "add")
+        Dim file = Path.Combine(add, "gun[weap].meta")
+        Ui.Drive(Sub(f)
+                     Ui.Open(f, m)
+                     Dim before = Listed(f)
+                     Ui.SelectTag(f, TestMap.Weap)
+                     f.parseit.Checked = False
+                     Directory.CreateDirectory(add)
+                     Ui.Expect(file, DialogResult.OK)
+                     f.Button1.PerformClick()
+                     Dim lines = IO.File.ReadAllLines(file & ".data")
+                     lines(0) = "Filename|objects\weapons\gun\gun"
+                     IO.File.WriteAllLines(file & ".data", lines)
+                     Ui.Expect(add, DialogResult.OK)
+                     f.MenuItem3.PerformClick()
+                     Ui.Open(f, m)
+                     before.Add("weap|objects\weapons\gun\gun|96")
+                     before.Sort()
+                     Assert.Equal(before, Listed(f))
+                 End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub SignMapStoresTheChecksum()
+        Dim x = 0
+        For k = 2048 To m.Data.Length - 4 Step 4
+            x = x Xor BitConverter.ToInt32(m.Data, k)
+        Next
+        Ui.Drive(Sub(f)
+                     Ui.Open(f, m)
+                     Ui.Expect(DialogResult.OK)
+                     f.SignMap.PerformClick()
+                 End Sub)
+        Assert.Equal(x, BitConverter.ToInt32(m.Bytes(), 720))
+    End Sub
+End Class
