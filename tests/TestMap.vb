@@ -43,6 +43,7 @@ Public Class TestMap
     Public Sub New(ByVal dir As String)
         Folder = dir
         Path = IO.Path.Combine(dir, "test.map")
+        If Directory.Exists(dir) Then Directory.Delete(dir, True)
         Directory.CreateDirectory(dir)
         f.SetLength(2048) : sh.SetLength(&H600)
         Model1 = {Sec(0, 12, {0, 0, 0}, {0, 1, 2, 3}, {{1.0, 2.0, -3.0}, {-1.5, 0.5, 4.0}, {2.25, -8.0, 0.0}, {0.0, 0.0, 10.0}},

@@ -1,6 +1,7 @@
 Imports System.Reflection
 Imports System.Runtime.ExceptionServices
 Imports System.Threading
+Imports System.Linq
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
@@ -23,6 +24,8 @@ Public Class Ui
     ''' </summary>
     Public Shared Sub Drive(ByVal script As Action(Of h2x.Form1))
         Messages.Clear() : answers.Clear() : answered.Clear() : failure = Nothing
+        Install("moonTexture.jpg")
+        Dim ran = False
         Dim t As New Thread(
             Sub()
                 Dim form As New h2x.Form1
@@ -31,6 +34,7 @@ Public Class Ui
                 AddHandler start.Tick,
                     Sub()
                         start.Stop()
+                        ran = True
                         Try
                             script(form)
                             If answers.Count > 0 Then Throw New Exception(answers.Count & " dialog answers left unused")
@@ -47,8 +51,9 @@ Public Class Ui
             End Sub)
         t.SetApartmentState(ApartmentState.STA)
         t.Start()
-        If Not t.Join(TimeSpan.FromMinutes(5)) Then Throw New TimeoutException("the main window did not close")
+        If Not t.Join(TimeSpan.FromMinutes(2)) Then Throw New TimeoutException("the main window did not close")
         If failure IsNot Nothing Then ExceptionDispatchInfo.Capture(failure).Throw()
+        If Not ran Then Throw New Exception("the main window closed before the script ran")
     End Sub
 
     ''' <summary>
@@ -71,9 +76,31 @@ Public Class Ui
                     action()
                 Catch ex As Exception
                     If failure Is Nothing Then failure = ex
+                    For Each f In Application.OpenForms.Cast(Of Form).ToList()
+                        f.Close()
+                    Next
                 End Try
             End Sub
         t.Start()
+    End Sub
+
+    ''' <summary>
+    ''' The program finds its texture and plugins beside the running exe, which under the test
+    ''' runner is the runner's own: a file of the program's output goes there, as an install would
+    ''' put it.
+    ''' </summary>
+    Public Shared Sub Install(ByVal file As String)
+        Dim target = Path.Combine(Application.StartupPath, file)
+        Directory.CreateDirectory(Path.GetDirectoryName(target))
+        IO.File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, file), target, True)
+    End Sub
+
+    ''' <summary>Posts a key press to the window, as the keyboard does.</summary>
+    Public Shared Sub Press(ByVal window As Form, ByVal key As Keys)
+        Dim xplat = GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUI")
+        Dim post = xplat.GetMethods(BindingFlags.Static Or BindingFlags.NonPublic).First(Function(x) x.Name = "PostMessage" And x.GetParameters().Length = 4)
+        Dim msg = post.GetParameters()(1).ParameterType
+        post.Invoke(Nothing, {window.Handle, [Enum].ToObject(msg, &H100), New IntPtr(key), IntPtr.Zero})
     End Sub
 
     ''' <summary>Opens the map through File > Open, answering its file dialog.</summary>
@@ -121,25 +148,33 @@ Public Class Ui
                 If kind = "MessageBoxForm" Then
                     Messages.Add(text)
                     For Each b As Button In Field(f, "buttons")
-                        If b IsNot Nothing AndAlso b.Text.Replace("&", "") = reply.ToString() Then b.PerformClick() : Exit Try
+                        If b IsNot Nothing AndAlso b.Text.Replace("&", "") = reply.ToString() Then Click(b) : Exit Try
                     Next
                     Throw New Exception("no " & reply.ToString() & " button in: " & text)
                 End If
                 Dim owner = Field(f, "owner")
                 If TypeOf owner Is FolderBrowserDialog Then
                     owner.GetType().GetField("selectedPath", Hidden).SetValue(owner, CStr(reply))
-                    CType(Field(owner, "okButton"), Button).PerformClick()
+                    Click(Field(owner, "okButton"))
                 Else
                     Dim files As ListView = Field(owner, "mwfFileView", GetType(FileDialog))
                     files.SelectedItems.Clear()
                     CType(Field(owner, "fileNameComboBox", GetType(FileDialog)), ComboBox).Text = CStr(reply)
-                    CType(Field(owner, "openSaveButton", GetType(FileDialog)), Button).PerformClick()
+                    Click(Field(owner, "openSaveButton", GetType(FileDialog)))
                 End If
             Catch ex As Exception
                 If failure Is Nothing Then failure = ex
                 f.DialogResult = DialogResult.Cancel
             End Try
         Next
+    End Sub
+
+    ''' <summary>
+    ''' Presses the button once this tick is over, so that a dialog the press opens is answered
+    ''' by a later tick.
+    ''' </summary>
+    Private Shared Sub Click(ByVal b As Button)
+        b.BeginInvoke(New Action(AddressOf b.PerformClick))
     End Sub
 
     Private Shared Function Field(ByVal o As Object, ByVal name As String, Optional ByVal declaring As Type = Nothing) As Object
