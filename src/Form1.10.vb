@@ -48,7 +48,7 @@ Partial Public Class Form1
 
         objReader = New StreamReader(filetocheckcolor)
         que = New BinaryReader(infile)
-        PluginData.Tabs.ControlCount = New Object(100000) {}
+        PluginData.Tabs.ControlCount = New Integer(100000) {}
         'The old system of calculating how many chuncks to skip was taken out.
         'Basically it would take the File pointer of the parent, add the offset stored at the location
         'but that failed when you have multiple refexives in one structure

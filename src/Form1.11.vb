@@ -89,7 +89,7 @@ Partial Public Class Form1
                 Dim fs As New System.IO.FileStream(OpenFileDialog1.FileName, System.IO.FileMode.Open)
                 Dim write As New System.IO.BinaryWriter(fs)
                 write.BaseStream.Seek(PluginData.Controls.ReflexiveOffset(i), IO.SeekOrigin.Begin)
-                Dim d As ComboBox = PluginData.TabXXX(num).Controls(i)
+                Dim d As ComboBox = PluginData.TabXXX(num).Controls(num2)
                 Dim newitemtext As String = PluginData.TabXXX(num).Controls(num2).text
                 ' Writes the selected index as Int16, then a zero byte, then the length of that
                 ' item's name as one byte.
@@ -134,7 +134,7 @@ Partial Public Class Form1
 
                 Dim fs As New System.IO.FileStream(OpenFileDialog1.FileName, System.IO.FileMode.Open)
                 Dim write As New System.IO.BinaryWriter(fs)
-                Dim b As CheckBox = PluginData.TabXXX(num).Controls(i)
+                Dim b As CheckBox = PluginData.TabXXX(num).Controls(num2)
                 Dim ByteNumber As Object = PluginData.OtherStuff(PluginData.Controls.ReflexiveControlLoc(i))
                 ' ByteNumber is a bit index counted from the start of the field. ByteNumber2 is
                 ' the byte offset and ByteNumber3 the bit within that byte (0-7). For example, 11

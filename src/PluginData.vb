@@ -49,7 +49,7 @@ Public Class PluginData
     End Class
 
     Public Class Tabs
-        Public Shared ControlCount(10000)
+        Public Shared ControlCount(10000) As Integer
     End Class
 
 End Class
