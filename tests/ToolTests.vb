@@ -8,15 +8,20 @@ Public Class ToolTests
         Directory.CreateDirectory(out)
     End Sub
 
+    ''' <summary>Exports the weap tag unparsed through Save Meta.</summary>
+    Private Shared Sub SaveWeap(ByVal f As h2x.Form1, ByVal file As String)
+        Ui.SelectTag(f, TestMap.Weap)
+        f.parseit.Checked = False
+        Ui.Expect(file, DialogResult.OK)
+        f.Button1.PerformClick()
+    End Sub
+
     <Fact>
     Public Sub SaveMetaWritesTheMetaAndItsReferences()
         Dim file = Path.Combine(out, "rifle[weap].meta")
         Ui.Drive(Sub(f)
                      Ui.Open(f, m)
-                     Ui.SelectTag(f, TestMap.Weap)
-                     f.parseit.Checked = False
-                     Ui.Expect(file, DialogResult.OK)
-                     f.Button1.PerformClick()
+                     SaveWeap(f, file)
                  End Sub)
         Assert.Equal(m.Data.Skip(m.Offset(TestMap.Weap)).Take(96), IO.File.ReadAllBytes(file))
         Assert.Equal({"Filename|" & TestMap.Tags(TestMap.Weap, 1), "TagType|weap",
@@ -46,10 +51,8 @@ Public Class ToolTests
         Dim file = Path.Combine(out, "rifle[weap].meta")
         Ui.Drive(Sub(f)
                      Ui.Open(f, m)
-                     Ui.SelectTag(f, TestMap.Weap)
-                     f.parseit.Checked = False
-                     Ui.Expect(file, DialogResult.OK, file, DialogResult.OK)
-                     f.Button1.PerformClick()
+                     SaveWeap(f, file)
+                     Ui.Expect(file, DialogResult.OK)
                      f.Button2.PerformClick()
                  End Sub)
         Assert.Equal(m.Data, m.Bytes())
@@ -95,11 +98,8 @@ Public Class ToolTests
         Ui.Drive(Sub(f)
                      Ui.Open(f, m)
                      Dim before = Listed(f)
-                     Ui.SelectTag(f, TestMap.Weap)
-                     f.parseit.Checked = False
                      Directory.CreateDirectory(add)
-                     Ui.Expect(file, DialogResult.OK)
-                     f.Button1.PerformClick()
+                     SaveWeap(f, file)
                      Dim lines = IO.File.ReadAllLines(file & ".data")
                      lines(0) = "Filename|objects\weapons\gun\gun"
                      IO.File.WriteAllLines(file & ".data", lines)
