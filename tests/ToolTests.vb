@@ -32,6 +32,25 @@ Public Class ToolTests
     End Sub
 
     <Fact>
+    Public Sub RecursiveSaveMetaWritesTheTagAndEveryTagItRefersTo()
+        Ui.Drive(Sub(f)
+                     Ui.Open(f, m)
+                     Ui.SelectTag(f, TestMap.Weap)
+                     f.recursive.Checked = True
+                     Ui.Expect(out)
+                     f.Button1.PerformClick()
+                 End Sub)
+        Dim model = Path.Combine(out, "objects/weapons/rifle/models/rifle[mode].meta")
+        Assert.Equal({"animations", "models", "rifle[weap].meta", "rifle[weap].meta.data"},
+                     Directory.GetFileSystemEntries(Path.Combine(out, "objects/weapons/rifle")).Select(Function(e) Path.GetFileName(e)).OrderBy(Function(e) e, StringComparer.Ordinal))
+        Assert.True(IO.File.Exists(Path.Combine(out, "objects/weapons/rifle/animations/rifle[jmad].meta")))
+        Dim s = m.Model1
+        Assert.Equal({"RawSize|" & (s(1).RawOffset - s(0).RawOffset + s(1).RawSize), "External|0", s(0).RawSize & "|" & s(0).RawOffset & "|0", s(1).RawSize & "|" & s(1).RawOffset & "|0"},
+                     IO.File.ReadAllLines(model & ".rawd"))
+        Assert.Equal(m.Data.Skip(s(1).RawOffset).Take(s(1).RawSize), IO.File.ReadAllBytes(model & "(1).raw"))
+    End Sub
+
+    <Fact>
     Public Sub ExtractMapWritesEveryTag()
         Ui.Drive(Sub(f)
                      Ui.Open(f, m)

@@ -25,6 +25,8 @@ Public Class Ui
     Public Shared Sub Drive(ByVal script As Action(Of h2x.Form1))
         Messages.Clear() : answers.Clear() : answered.Clear() : failure = Nothing
         Install("moonTexture.jpg")
+        ' Add To Map moves the current folder into the one it reads; each run starts where the first did.
+        Dim folder = Environment.CurrentDirectory
         Dim ran = False
         Dim t As New Thread(
             Sub()
@@ -42,6 +44,8 @@ Public Class Ui
                             If failure Is Nothing Then failure = ex
                         End Try
                         answerer.Stop()
+                        ' A tool that failed midway may leave the window disabled, which Mono won't close.
+                        form.Enabled = True
                         form.Close()
                     End Sub
                 AddHandler answerer.Tick, AddressOf Answer
@@ -52,6 +56,7 @@ Public Class Ui
         t.SetApartmentState(ApartmentState.STA)
         t.Start()
         If Not t.Join(TimeSpan.FromMinutes(2)) Then Throw New TimeoutException("the main window did not close")
+        Environment.CurrentDirectory = folder
         If failure IsNot Nothing Then ExceptionDispatchInfo.Capture(failure).Throw()
         If Not ran Then Throw New Exception("the main window closed before the script ran")
     End Sub
