@@ -77,6 +77,34 @@ Public Class ToolTests
         Assert.Equal(m.Data, m.Bytes())
     End Sub
 
+    <Fact>
+    Public Sub InjectMetaRefusesAMetaLargerThanTheTag()
+        Dim file = Path.Combine(out, "big[weap].meta")
+        IO.File.WriteAllBytes(file, New Byte(96) {})
+        Ui.Drive(Sub(f)
+                     Ui.Open(f, m)
+                     Ui.SelectTag(f, TestMap.Weap)
+                     Ui.Expect(file, DialogResult.OK)
+                     f.Button2.PerformClick()
+                 End Sub)
+        Assert.Equal({"Too Big"}, Ui.Messages)
+        Assert.Equal(m.Data, m.Bytes())
+    End Sub
+
+    ''' <summary>Clears the string id in an exported weap meta, for the .data to write it back.</summary>
+    Private Shared Sub ClearStringId(ByVal file As String)
+        Dim b = IO.File.ReadAllBytes(file)
+        Array.Clear(b, 40, 4)
+        IO.File.WriteAllBytes(file, b)
+    End Sub
+
+    ''' <summary>The string id of the weap tag named name in the open map, where its .data put it.</summary>
+    Private Function StringId(ByVal f As h2x.Form1, ByVal name As String) As Byte()
+        Dim weapons = f.TreeView1.Nodes.Cast(Of TreeNode).Single(Function(n) n.Text = "weap - Weapon")
+        f.TreeView1.SelectedNode = weapons.Nodes.Cast(Of TreeNode).Single(Function(n) n.Text = name)
+        Return m.Bytes().Skip(CInt("&H" & f.offset.Text) + 40).Take(4).ToArray()
+    End Function
+
     ''' <summary>Extracts the map unparsed into out, as Tools > Extract Map does.</summary>
     Private Sub Extract(ByVal f As h2x.Form1)
         f.parseit.Checked = False
@@ -103,10 +131,12 @@ Public Class ToolTests
                      Ui.Open(f, m)
                      Dim before = Listed(f)
                      Extract(f)
+                     ClearStringId(Path.Combine(out, "objects/weapons/rifle/rifle[weap].meta"))
                      Ui.Expect(out, DialogResult.OK)
                      f.MenuItem2.PerformClick()
                      Ui.Open(f, m)
                      Assert.Equal(before, Listed(f))
+                     Assert.Equal(New Byte() {7, 0, 0, 15}, StringId(f, TestMap.Tags(TestMap.Weap, 1)))
                  End Sub)
     End Sub
 
@@ -122,12 +152,14 @@ Public Class ToolTests
                      Dim lines = IO.File.ReadAllLines(file & ".data")
                      lines(0) = "Filename|objects\weapons\gun\gun"
                      IO.File.WriteAllLines(file & ".data", lines)
+                     ClearStringId(file)
                      Ui.Expect(add, DialogResult.OK)
                      f.MenuItem3.PerformClick()
                      Ui.Open(f, m)
                      before.Add("weap|objects\weapons\gun\gun|96")
                      before.Sort()
                      Assert.Equal(before, Listed(f))
+                     Assert.Equal(New Byte() {7, 0, 0, 15}, StringId(f, "objects\weapons\gun\gun"))
                  End Sub)
     End Sub
 
