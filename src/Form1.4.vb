@@ -274,6 +274,7 @@ Partial Public Class Form1
                             ShowIt(True)
                         End If
                     End If
+                    If prog.ShowItems = True Then items(map.SelectedTag, True)
                     If pluginpanel.Visible = True Then
                         ' ReDim without Preserve clears the positions left from the previous tag
                         ' before the plugin is parsed.

@@ -18,7 +18,7 @@ Namespace Microsoft.DirectX
     Public Structure Matrix
         Public M11, M12, M13, M14, M21, M22, M23, M24, M31, M32, M33, M34, M41, M42, M43, M44 As Single
 
-        Public Shared ReadOnly Property Identity() As Matrix
+        Friend Shared ReadOnly Property Identity() As Matrix
             Get
                 Dim m As New Matrix
                 m.M11 = 1 : m.M22 = 1 : m.M33 = 1 : m.M44 = 1
@@ -47,7 +47,7 @@ Namespace Microsoft.DirectX
             Return FromArray(a)
         End Function
 
-        Public Shared Function Multiply(ByVal left As Matrix, ByVal right As Matrix) As Matrix
+        Private Shared Function Multiply(ByVal left As Matrix, ByVal right As Matrix) As Matrix
             Dim a() As Single = left.ToArray(), b() As Single = right.ToArray(), c(15) As Single
             For r As Integer = 0 To 3
                 For col As Integer = 0 To 3

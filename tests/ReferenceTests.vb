@@ -17,6 +17,8 @@ Public Class ReferenceTests
                      f.it.PerformClick()
                      Assert.Equal({"primary_trigger"}, Ui.Rows(f))
                      Assert.Equal(TestMap.Items, f.names.Items.Cast(Of Object).ToArray())
+                     Ui.SelectTag(f, TestMap.Mode2)
+                     Assert.Equal({"torso", "default"}, Ui.Rows(f))
                      f.it.PerformClick()
                      Assert.Empty(Ui.Rows(f))
                  End Sub)
