@@ -45,10 +45,10 @@ Partial Public Class Form1
             If PluginData.Controls.Type(i) = "Int16" Then
                 ' Each field opens and closes the file on its own, so each write reaches the file
                 ' before the next field is handled.
+                Dim single1 As Int16 = Val(PluginData.tabxxx(num).controls(num2).text)
                 Dim fs As New System.IO.FileStream(OpenFileDialog1.FileName, System.IO.FileMode.Open)
                 Dim write As New System.IO.BinaryWriter(fs)
                 write.BaseStream.Seek(PluginData.Controls.ReflexiveOffset(i), IO.SeekOrigin.Begin)
-                Dim single1 As Int16 = Val(PluginData.tabxxx(num).controls(num2).text)
                 write.Write(single1)
                 write.Close()
                 fs.Close()
@@ -68,10 +68,10 @@ Partial Public Class Form1
                 fs.Close()
             End If
             If PluginData.Controls.Type(i) = "Int32" Then
+                Dim single1 As Int32 = Val(PluginData.tabxxx(num).controls(num2).text)
                 Dim fs As New System.IO.FileStream(OpenFileDialog1.FileName, System.IO.FileMode.Open)
                 Dim write As New System.IO.BinaryWriter(fs)
                 write.BaseStream.Seek(PluginData.Controls.ReflexiveOffset(i), IO.SeekOrigin.Begin)
-                Dim single1 As Int32 = Val(PluginData.tabxxx(num).controls(num2).text)
                 write.Write(single1)
                 write.Close()
                 fs.Close()
@@ -85,7 +85,8 @@ Partial Public Class Form1
                 write.Close()
                 fs.Close()
             End If
-            If PluginData.Controls.Type(i) = "Script" Then
+            ' A script whose stored value names no item shows nothing selected, and is left as it is.
+            If PluginData.Controls.Type(i) = "Script" AndAlso PluginData.TabXXX(num).Controls(num2).SelectedIndex <> -1 Then
                 Dim fs As New System.IO.FileStream(OpenFileDialog1.FileName, System.IO.FileMode.Open)
                 Dim write As New System.IO.BinaryWriter(fs)
                 write.BaseStream.Seek(PluginData.Controls.ReflexiveOffset(i), IO.SeekOrigin.Begin)
@@ -194,9 +195,9 @@ Partial Public Class Form1
                 Dim taq As ComboBox = PluginData.TabXXX(num).Controls(PluginData.Controls.ControlNumber(i) - 1)
                 Dim b As ComboBox = PluginData.TabXXX(num).Controls(PluginData.Controls.ControlNumber(i))
                 Dim single1 As Int32 = -1
-                ' Stays -1 when "Nulled Out" is chosen or when no entry matches both type and
-                ' name. When names repeat, the first match wins.
-                If b.Items(b.SelectedIndex) <> "Nulled Out" Then
+                ' Stays -1 when "Nulled Out" or no name is chosen, or when no entry matches both
+                ' type and name. When names repeat, the first match wins.
+                If b.SelectedIndex <> -1 AndAlso b.Items(b.SelectedIndex) <> "Nulled Out" Then
                     For q As Object = 0 To map.MetaCount - 1
                         If my.TagType(q) = taq.Items(taq.SelectedIndex) And my.Name(q) = b.Items(b.SelectedIndex) Then
                             single1 = my.Ident(q)
