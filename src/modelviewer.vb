@@ -47,7 +47,7 @@ Partial Public Class ModelViewer
             device.RenderState.FillMode = FillMode.WireFrame
             device.RenderState.CullMode = Cull.CounterClockwise
 
-            device.Transform.Projection = Matrix.PerspectiveFovLH(Math.PI / 4, 1.1F, 0.0F, 100.0F)
+            device.Transform.Projection = Matrix.PerspectiveFovLH(Math.PI / 4, 1.1F, 1.0F, 100.0F)
 
             ' Two slots, indices 0 and 1; Render alternates between them per LOD.
             ReDim MoonTexture(1)
@@ -77,7 +77,7 @@ Partial Public Class ModelViewer
             ' Takes the last entry of LOD(i); LODCount(i) must be at least 1 or the index becomes
             ' -1.
             ModelData.modnum = ModelData.LOD(i)(ModelData.LODCount(i) - 1)
-            vertexBuffer(i) = New VertexBuffer(GetType(Microsoft.DirectX.Direct3D.CustomVertex.PositionTextured), ModelData.VerticeCount(ModelData.modnum), device, Usage.WriteOnly, VertexFormats.Position, Pool.Managed)
+            vertexBuffer(i) = New VertexBuffer(GetType(Microsoft.DirectX.Direct3D.CustomVertex.PositionTextured), ModelData.VerticeCount(ModelData.modnum), device, Usage.WriteOnly, CustomVertex.PositionTextured.Format, Pool.Managed)
             ' Indices are 16-bit, so each value copied in below must fit in a Short; a larger one
             ' throws OverflowException on assignment.
             indexBuffer(i) = New IndexBuffer(GetType(Short), ModelData.IndiceCount(ModelData.modnum), device, Usage.WriteOnly, Pool.Managed)
@@ -106,7 +106,7 @@ Partial Public Class ModelViewer
             dataArray(0) = ModelData.IndiceCount(ModelData.modnum)
 
             Dim Indicies() As Short
-            Indicies = indexBuffer(i).Lock(0, LockFlags.NoSystemLock)
+            Indicies = indexBuffer(i).Lock(0, GetType(Short), LockFlags.NoSystemLock, dataArray)
 
             For j = 0 To ModelData.IndiceCount(ModelData.modnum) - 1
                 Indicies(j) = ModelData.Indices(ModelData.modnum)(j)
@@ -147,7 +147,8 @@ Partial Public Class ModelViewer
             If j > 1 Then j = 0
 
             Dim c = ModelData.VerticeCount(ModelData.modnum)
-            device.DrawIndexedPrimitives(PrimitiveType.TriangleStrip, 0, 0, c, 0, ModelData.IndiceCount(ModelData.modnum))
+            ' A strip of n indices holds n - 2 triangles.
+            device.DrawIndexedPrimitives(PrimitiveType.TriangleStrip, 0, 0, c, 0, ModelData.IndiceCount(ModelData.modnum) - 2)
         Next
 
         device.EndScene()
@@ -209,32 +210,32 @@ Partial Public Class ModelViewer
         ElseIf e.KeyCode = Keys.A Then
             ModelX = ModelX - 0.2F
             device.Transform.World = Matrix.RotationYawPitchRoll(Xangle, Zangle, 0)
-            device.Transform.World = Matrix.Add(device.Transform.World, Matrix.Translation(New Microsoft.DirectX.Vector3(ModelX, ModelY, Zoom)))
+            device.Transform.World = Matrix.Multiply(device.Transform.World, Matrix.Translation(New Microsoft.DirectX.Vector3(ModelX, ModelY, Zoom)))
             Exit Sub
         ElseIf e.KeyCode = Keys.D Then
             ModelX = ModelX + 0.2F
             device.Transform.World = Matrix.RotationYawPitchRoll(Xangle, Zangle, 0)
-            device.Transform.World = Matrix.Add(device.Transform.World, Matrix.Translation(New Microsoft.DirectX.Vector3(ModelX, ModelY, Zoom)))
+            device.Transform.World = Matrix.Multiply(device.Transform.World, Matrix.Translation(New Microsoft.DirectX.Vector3(ModelX, ModelY, Zoom)))
             Exit Sub
         ElseIf e.KeyCode = Keys.W Then
             ModelY = ModelY - 0.2F
             device.Transform.World = Matrix.RotationYawPitchRoll(Xangle, Zangle, 0)
-            device.Transform.World = Matrix.Add(device.Transform.World, Matrix.Translation(New Microsoft.DirectX.Vector3(ModelX, ModelY, Zoom)))
+            device.Transform.World = Matrix.Multiply(device.Transform.World, Matrix.Translation(New Microsoft.DirectX.Vector3(ModelX, ModelY, Zoom)))
             Exit Sub
         ElseIf e.KeyCode = Keys.S Then
             ModelY = ModelY + 0.2F
             device.Transform.World = Matrix.RotationYawPitchRoll(Xangle, Zangle, 0)
-            device.Transform.World = Matrix.Add(device.Transform.World, Matrix.Translation(New Microsoft.DirectX.Vector3(ModelX, ModelY, Zoom)))
+            device.Transform.World = Matrix.Multiply(device.Transform.World, Matrix.Translation(New Microsoft.DirectX.Vector3(ModelX, ModelY, Zoom)))
             Exit Sub
         ElseIf e.KeyCode = Keys.Z Then
             Zoom = Zoom - 0.2F
             device.Transform.World = Matrix.RotationYawPitchRoll(Xangle, Zangle, 0)
-            device.Transform.World = Matrix.Add(device.Transform.World, Matrix.Translation(New Microsoft.DirectX.Vector3(ModelX, ModelY, Zoom)))
+            device.Transform.World = Matrix.Multiply(device.Transform.World, Matrix.Translation(New Microsoft.DirectX.Vector3(ModelX, ModelY, Zoom)))
             Exit Sub
         ElseIf e.KeyCode = Keys.X Then
             Zoom = Zoom + 0.2F
             device.Transform.World = Matrix.RotationYawPitchRoll(Xangle, Zangle, 0)
-            device.Transform.World = Matrix.Add(device.Transform.World, Matrix.Translation(New Microsoft.DirectX.Vector3(ModelX, ModelY, Zoom)))
+            device.Transform.World = Matrix.Multiply(device.Transform.World, Matrix.Translation(New Microsoft.DirectX.Vector3(ModelX, ModelY, Zoom)))
             Exit Sub
         ElseIf e.KeyCode = Keys.Space Then
             Zangle = Zangle + 0.1F
@@ -242,7 +243,7 @@ Partial Public Class ModelViewer
                 Zangle = 0
             End If
             device.Transform.World = Matrix.RotationYawPitchRoll(Xangle, Zangle, 0)
-            device.Transform.World = Matrix.Add(device.Transform.World, Matrix.Translation(New Microsoft.DirectX.Vector3(ModelX, ModelY, Zoom)))
+            device.Transform.World = Matrix.Multiply(device.Transform.World, Matrix.Translation(New Microsoft.DirectX.Vector3(ModelX, ModelY, Zoom)))
             Exit Sub
         ElseIf e.KeyCode = Keys.ControlKey Then
             Xangle = Xangle + 0.2F
@@ -250,7 +251,7 @@ Partial Public Class ModelViewer
                 Xangle = 0
             End If
             device.Transform.World = Matrix.RotationYawPitchRoll(Xangle, Zangle, 0)
-            device.Transform.World = Matrix.Add(device.Transform.World, Matrix.Translation(New Microsoft.DirectX.Vector3(ModelX, ModelY, Zoom)))
+            device.Transform.World = Matrix.Multiply(device.Transform.World, Matrix.Translation(New Microsoft.DirectX.Vector3(ModelX, ModelY, Zoom)))
             Exit Sub
         ElseIf e.KeyCode = Keys.Tab Then
             ' Tab toggles between wireframe and solid on every press.

@@ -1,10 +1,14 @@
 ' Stand-in for Managed DirectX's Microsoft.DirectX.Direct3D namespace, a renderer that can't be
 ' had here: only the members that modelviewer.vb calls. The device keeps the state and buffers it
-' is given and draws nothing.
+' is given, draws nothing, and refuses a draw that reads past its index buffer.
 Imports System.IO
 Imports System.Windows.Forms
 
 Namespace Microsoft.DirectX.Direct3D
+
+    Public Class InvalidCallException
+        Inherits DirectXException
+    End Class
 
     Public Enum DeviceType
         Hardware = 1
@@ -116,13 +120,13 @@ Namespace Microsoft.DirectX.Direct3D
     End Class
 
     Public Class IndexBuffer
-        Private ReadOnly data As Array
+        Friend ReadOnly data As Array
 
         Public Sub New(ByVal typeIndexType As Type, ByVal numberIndices As Integer, ByVal device As Device, ByVal usage As Usage, ByVal pool As Pool)
             data = Array.CreateInstance(typeIndexType, numberIndices)
         End Sub
 
-        Public Function Lock(ByVal offsetToLock As Integer, ByVal flags As LockFlags) As Array
+        Public Function Lock(ByVal offsetToLock As Integer, ByVal typeLock As Type, ByVal flags As LockFlags, ByVal ParamArray ranks() As Integer) As Array
             Return data
         End Function
 
@@ -174,7 +178,9 @@ Namespace Microsoft.DirectX.Direct3D
         Public Sub Clear(ByVal flags As ClearFlags, ByVal color As Color, ByVal zdepth As Single, ByVal stencil As Integer)
         End Sub
 
+        ''' <summary>Draws nothing; like the real device, it refuses a strip that reads past its index buffer.</summary>
         Public Sub DrawIndexedPrimitives(ByVal primitiveType As PrimitiveType, ByVal baseVertex As Integer, ByVal minVertexIndex As Integer, ByVal numVertices As Integer, ByVal startIndex As Integer, ByVal primCount As Integer)
+            If startIndex + primCount + 2 > Indices.data.Length Then Throw New InvalidCallException
         End Sub
     End Class
 

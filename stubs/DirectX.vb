@@ -39,15 +39,7 @@ Namespace Microsoft.DirectX
             Return m
         End Function
 
-        Public Shared Function Add(ByVal left As Matrix, ByVal right As Matrix) As Matrix
-            Dim a() As Single = left.ToArray(), b() As Single = right.ToArray()
-            For k As Integer = 0 To 15
-                a(k) += b(k)
-            Next
-            Return FromArray(a)
-        End Function
-
-        Private Shared Function Multiply(ByVal left As Matrix, ByVal right As Matrix) As Matrix
+        Public Shared Function Multiply(ByVal left As Matrix, ByVal right As Matrix) As Matrix
             Dim a() As Single = left.ToArray(), b() As Single = right.ToArray(), c(15) As Single
             For r As Integer = 0 To 3
                 For col As Integer = 0 To 3

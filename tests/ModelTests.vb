@@ -51,6 +51,7 @@ Public Class ModelTests
                      f.rawdata.PerformClick()
                      Ui.Later(Sub()
                                   viewer = Application.OpenForms.Cast(Of Form).Single(Function(x) TypeOf x Is h2x.ModelViewer)
+                                  Ui.Press(viewer, Keys.Space)
                                   Ui.Press(viewer, Keys.A)
                                   Ui.Press(viewer, Keys.Escape)
                               End Sub)
@@ -67,9 +68,11 @@ Public Class ModelTests
             For k = 0 To 3
                 Assert.Equal({s.Pos(k, 0), s.Pos(k, 1), s.Pos(k, 2), s.Uv(k, 0), s.Uv(k, 1)}, {CDbl(v(k).X), v(k).Y, v(k).Z, v(k).Tu, v(k).Tv})
             Next
-            Assert.Equal(s.Idx, indices(b).Lock(0, LockFlags.None))
+            Assert.Equal(s.Idx, indices(b).Lock(0, GetType(Short), LockFlags.None, 4))
         Next
-        Assert.Equal(-0.2F, device.Transform.World.M41, 5)
+        ' The pitch of one Space press, then the move of A.
+        Dim world = device.Transform.World
+        Assert.Equal({Math.Cos(0.1), Math.Sin(0.1), -0.2, 1.0}.Select(Function(v) Math.Round(v, 5)), {world.M22, world.M23, world.M41, world.M44}.Select(Function(v) Math.Round(v, 5)))
         Assert.False(viewer.Visible)
     End Sub
 End Class
