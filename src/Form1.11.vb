@@ -340,7 +340,7 @@ Partial Public Class Form1
             sw.WriteLine(String.Format(inv, "vt {0} {1}", h2x.ModelData.xyz.U(s)(v), h2x.ModelData.xyz.V(s)(v)))
             sw.WriteLine(String.Format(inv, "vn {0} {1} {2}", h2x.ModelData.xyz.nX(s)(v), h2x.ModelData.xyz.nY(s)(v), h2x.ModelData.xyz.nZ(s)(v)))
         Next
-        ' OBJ counts vertices from 1. A triangle list holds one spare entry at its end.
+        ' OBJ counts vertices from 1.
         For b = 0 To h2x.ModelData.InfoBlockCount(s) - 1
             Dim tri() As Short = h2x.ModelData.FixedIndices(s)(b)
             For t = 0 To UBound(tri) - 2 Step 3

@@ -114,13 +114,13 @@ Partial Public Class Form1
         map.Signature = bw.ReadInt32
 
         If Len(Hex(map.Signature)) <> 8 Then
-            signature.Text = Mid(Hex(map.Signature), 9, 8)
-        Else
             signature.Text = Hex(map.Signature)
 
             Do While Len(signature.Text) < 8
-                signature.Text += "0"   'Appends a zero to the end
+                signature.Text = "0" + signature.Text   'Puts back a leading zero
             Loop
+        Else
+            signature.Text = Hex(map.Signature)
         End If
 
         'Primary Magic, Tag Index Address
@@ -350,10 +350,12 @@ Partial Public Class Form1
             k = bw.ReadInt32 - bsp.Magic(i)
 
             ' The block at +580 is followed to its first element, whose own count at +16 lists
-            ' 44-byte entries with offset and size at the start.
-            bw.BaseStream.Seek(k + 16, &H0)
-            j = CheckedCount(bw.ReadInt32, 44, bw.BaseStream)
-            k = bw.ReadInt32 - bsp.Magic(i)
+            ' 44-byte entries with offset and size at the start. An empty block lists none.
+            If j <> 0 Then
+                bw.BaseStream.Seek(k + 16, &H0)
+                j = CheckedCount(bw.ReadInt32, 44, bw.BaseStream)
+                k = bw.ReadInt32 - bsp.Magic(i)
+            End If
 
             Dim asdf_BSPModel4(j - 1) As Integer
             bsp.BSPModel4Offset(i) = asdf_BSPModel4
@@ -633,7 +635,7 @@ Partial Public Class Form1
         bw.BaseStream.Seek(map.ItemsStringsOffset + 0, &H0)
         idx = 0
         itemstr = ""
-        Do
+        Do While idx < map.ItemCount
             bt = bw.ReadByte
             If bt = 0 Then
                 item.itemname(idx) = itemstr
@@ -642,7 +644,7 @@ Partial Public Class Form1
             Else
                 itemstr += Chr(bt)
             End If
-        Loop While idx < map.ItemCount
+        Loop
 
         bw.Close()
         fs.Close()

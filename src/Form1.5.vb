@@ -134,6 +134,8 @@ Partial Public Class Form1
                 If gfile1.Length < 1 Then
                     ' Leaving here skips setting RealSize, TotalSize and the labels. Later entries
                     ' keep their zero-filled buffers.
+                    g1.Close()
+                    gfile1.Close()
                     Exit Function
                 End If
                 g1.BaseStream.Seek(anim.RawOffset(i), 0)

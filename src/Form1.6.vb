@@ -262,7 +262,7 @@ Partial Public Class Form1
                 Loop While iix < (h2x.ModelData.IndiceStart(x)(ix) + (h2x.ModelData.IndiceCount2(x)(ix) - 2))
 
                 h2x.ModelData.FixedIndices(x)(ix) = buffer
-                ReDim Preserve h2x.ModelData.FixedIndices(x)(ix)(ilist)
+                ReDim Preserve h2x.ModelData.FixedIndices(x)(ix)(ilist - 1)
             Next
 
             Do

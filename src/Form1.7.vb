@@ -76,105 +76,109 @@ Partial Public Class Form1
         If disable = True Then Enabled = False
         Dim fs As New FileStream(path, FileMode.Open)
         sr = New BinaryReader(fs)
-        sr.BaseStream.Seek(xoff, SeekOrigin.Begin)
-        For i = 0 To xsize / 4 - 1
-            If progress = False Then
-                ' Progress is a percentage of words read. For xsize = 400 there are 100 words,
-                ' so i = 99 gives 100. A False progress flag means the bar is shown.
-                ProgressBar1.Value = i / ((xsize / 4 - 1) / 100)
-                Application.DoEvents()
-            End If
-            intagtypes = sr.ReadInt32()
-            maybepointer = intagtypes - map.SecondaryMagic
+        Try
+            sr.BaseStream.Seek(xoff, SeekOrigin.Begin)
+            For i = 0 To xsize / 4 - 1
+                If progress = False Then
+                    ' Progress is a percentage of words read. For xsize = 400 there are 100 words,
+                    ' so i = 99 gives 100. A False progress flag means the bar is shown.
+                    If xsize / 4 > 1 Then ProgressBar1.Value = i / ((xsize / 4 - 1) / 100)
+                    Application.DoEvents()
+                End If
+                intagtypes = sr.ReadInt32()
+                maybepointer = intagtypes - map.SecondaryMagic
 
-            ' A word is treated as a reflexive pointer when, after subtracting the secondary
-            ' magic, it lands between the first meta's offset and the end of the file.
-            ' Anything else is checked as a tag ident.
-            If (maybepointer > my.Offset(0)) And (maybepointer < map.FileSize) Then
-                tmpcalc = xoff + ((i - 1) * 4)
+                ' A word is treated as a reflexive pointer when, after subtracting the secondary
+                ' magic, it lands between the first meta's offset and the end of the file.
+                ' Anything else is checked as a tag ident.
+                If (maybepointer > my.Offset(0)) And (maybepointer < map.FileSize) Then
+                    tmpcalc = xoff + ((i - 1) * 4)
 
-                ' Step back one word so the 8-byte header (int16 chunk count, int16 field id,
-                ' int32 pointer) is read as a unit. The trailing ReadInt32 re-reads the
-                ' pointer, which leaves the stream at the next word in the loop.
-                sr.BaseStream.Seek(tmpcalc, SeekOrigin.Begin)
-                Dim locIntChunkCount As Integer = sr.ReadInt16()
-                Dim tagFieldID As Integer = sr.ReadInt16()
-                sr.ReadInt32()
-                ' A header only counts as a reflexive when it has a positive chunk count and a
-                ' zero field id.
-                If (locIntChunkCount > 0) And (tagFieldID = 0) Then
-                    ref.InTag(ref.Count) = FindByOff(maybepointer)
+                    ' Step back one word so the 8-byte header (int16 chunk count, int16 field id,
+                    ' int32 pointer) is read as a unit. The trailing ReadInt32 re-reads the
+                    ' pointer, which leaves the stream at the next word in the loop.
+                    sr.BaseStream.Seek(tmpcalc, SeekOrigin.Begin)
+                    Dim locIntChunkCount As Integer = sr.ReadInt16()
+                    Dim tagFieldID As Integer = sr.ReadInt16()
+                    sr.ReadInt32()
+                    ' A header only counts as a reflexive when it has a positive chunk count and a
+                    ' zero field id.
+                    If (locIntChunkCount > 0) And (tagFieldID = 0) Then
+                        ref.InTag(ref.Count) = FindByOff(maybepointer)
 
-                    If Not ref.InTag(ref.Count) = -1 Then
-                        ' The stored location is the header start relative to xoff, one word
-                        ' before the pointer. For example, i = 3 gives 8.
-                        ref.Location(ref.Count) = (i * 4) - 4
-                        ref.Translation(ref.Count) = maybepointer
-                        ref.PacketCount(ref.Count) = locIntChunkCount
+                        If Not ref.InTag(ref.Count) = -1 Then
+                            ' The stored location is the header start relative to xoff, one word
+                            ' before the pointer. For example, i = 3 gives 8.
+                            ref.Location(ref.Count) = (i * 4) - 4
+                            ref.Translation(ref.Count) = maybepointer
+                            ref.PacketCount(ref.Count) = locIntChunkCount
 
-                        ' Inside the selected tag the offset is taken from the scan start. For
-                        ' any other tag it is taken from that tag's own meta offset.
-                        If Not ref.InTag(ref.Count) = map.SelectedTag Then
-                            ref.TranslationMinusOffset(ref.Count) = maybepointer - my.Offset(ref.InTag(ref.Count))
+                            ' Inside the selected tag the offset is taken from the scan start. For
+                            ' any other tag it is taken from that tag's own meta offset.
+                            If Not ref.InTag(ref.Count) = map.SelectedTag Then
+                                ref.TranslationMinusOffset(ref.Count) = maybepointer - my.Offset(ref.InTag(ref.Count))
+                            Else
+                                ref.TranslationMinusOffset(ref.Count) = maybepointer - xoff
+                            End If
+
+                            ref.Count += 1
+                        End If
+                    End If
+                Else
+                    foundident = Array.IndexOf(my.Ident, intagtypes)
+                    ' An ident of -1 counts as a nulled reference. A match at index MetaCount is
+                    ' not counted.
+                    If ((Not foundident = -1) Or (intagtypes = -1)) And Not foundident = map.MetaCount Then
+                        ' At the very start of the file there is no preceding word to read a type
+                        ' from, so the read is skipped.
+                        If (xoff = 0) And (i = 0) Then
                         Else
-                            ref.TranslationMinusOffset(ref.Count) = maybepointer - xoff
+                            refID = xoff + ((i - 1) * 4)
+
+                            sr.BaseStream.Seek(refID, SeekOrigin.Begin)
+                            ' The tag type is the four bytes before the ident, stored reversed.
+                            ' The trailing ReadInt32 re-reads the ident and restores the stream
+                            ' position.
+                            metast = StrReverse(Chr(sr.ReadByte()) & Chr(sr.ReadByte()) & Chr(sr.ReadByte()) & Chr(sr.ReadByte()))
+                            sr.ReadInt32()
                         End If
 
-                        ref.Count += 1
-                    End If
-                End If
-            Else
-                foundident = Array.IndexOf(my.Ident, intagtypes)
-                ' An ident of -1 counts as a nulled reference. A match at index MetaCount is
-                ' not counted.
-                If ((Not foundident = -1) Or (intagtypes = -1)) And Not foundident = map.MetaCount Then
-                    ' At the very start of the file there is no preceding word to read a type
-                    ' from, so the read is skipped.
-                    If (xoff = 0) And (i = 0) Then
-                    Else
-                        refID = xoff + ((i - 1) * 4)
 
-                        sr.BaseStream.Seek(refID, SeekOrigin.Begin)
-                        ' The tag type is the four bytes before the ident, stored reversed.
-                        ' The trailing ReadInt32 re-reads the ident and restores the stream
-                        ' position.
-                        metast = StrReverse(Chr(sr.ReadByte()) & Chr(sr.ReadByte()) & Chr(sr.ReadByte()) & Chr(sr.ReadByte()))
-                        sr.ReadInt32()
-                    End If
-
-
-                    ' If the type matches a known tag type, the entry is a dependency.
-                    ' Otherwise a non-null ident is listed as a lone ID under its own tag's
-                    ' type.
-                    tagtypeid = tagtypes.FindString(metast)
-                    If Not tagtypeid = -1 Then
-                        dep.InTag(dep.Count) = foundident
-                        dep.ID(dep.Count) = intagtypes
-                        dep.TagType(dep.Count) = metast
-                        If Not intagtypes = -1 Then dep.Name(dep.Count) = my.Name(foundident) Else dep.Name(dep.Count) = "Nulled Out"
-                        ' Dependency locations point at the ident word itself, not at the type
-                        ' word before it.
-                        dep.Location(dep.Count) = i * 4
-                        dep.Count += 1
-                    Else
-                        If Not intagtypes = -1 Then
-                            lone.InTag(lone.Count) = foundident
-                            lone.ID(lone.Count) = intagtypes
-                            lone.TagType(lone.Count) = my.TagType(foundident)
-                            lone.Name(lone.Count) = my.Name(foundident)
-                            lone.Location(lone.Count) = i * 4
-                            lone.Count += 1
+                        ' If the type matches a known tag type, the entry is a dependency.
+                        ' Otherwise a non-null ident is listed as a lone ID under its own tag's
+                        ' type.
+                        tagtypeid = tagtypes.FindString(metast)
+                        If Not tagtypeid = -1 Then
+                            dep.InTag(dep.Count) = foundident
+                            dep.ID(dep.Count) = intagtypes
+                            dep.TagType(dep.Count) = metast
+                            If Not intagtypes = -1 Then dep.Name(dep.Count) = my.Name(foundident) Else dep.Name(dep.Count) = "Nulled Out"
+                            ' Dependency locations point at the ident word itself, not at the type
+                            ' word before it.
+                            dep.Location(dep.Count) = i * 4
+                            dep.Count += 1
+                        Else
+                            If Not intagtypes = -1 Then
+                                lone.InTag(lone.Count) = foundident
+                                lone.ID(lone.Count) = intagtypes
+                                lone.TagType(lone.Count) = my.TagType(foundident)
+                                lone.Name(lone.Count) = my.Name(foundident)
+                                lone.Location(lone.Count) = i * 4
+                                lone.Count += 1
+                            End If
                         End If
                     End If
                 End If
-            End If
 
 
-        Next
-        ProgressBar1.Value = 0
-        If disable = True Then Enabled = True
-        sr.Close()
-        fs.Close()
+            Next
+        Finally
+            ' A scan that fails midway still releases the map and the window.
+            ProgressBar1.Value = 0
+            If disable = True Then Enabled = True
+            sr.Close()
+            fs.Close()
+        End Try
 
     End Sub
 
@@ -202,68 +206,72 @@ Partial Public Class Form1
         ' Reads the file last chosen in the open dialog, not a path argument.
         Dim fs As New FileStream(OpenFileDialog1.FileName, FileMode.Open)
         sr = New BinaryReader(fs)
-        sr.BaseStream.Seek(xoff, SeekOrigin.Begin)
-        For i = 0 To xsize / 4 - 1
-            If progress = False Then
-                ProgressBar1.Value = i / ((xsize / 4 - 1) / 100)
-                Application.DoEvents()
-            End If
-            intagtypes = sr.ReadInt32()
-            maybepointer = intagtypes - bsp.Magic(bspnum)
-
-            ' In a BSP a pointer must fall inside that BSP's block, and its magic is per BSP.
-            If (maybepointer > bsp.Offset(bspnum)) And (maybepointer < (bsp.Offset(bspnum) + bsp.Size(bspnum))) Then
-                tmpcalc = xoff + ((i - 1) * 4)
-
-                sr.BaseStream.Seek(tmpcalc, SeekOrigin.Begin)
-                Dim locIntChunkCount As Integer = sr.ReadInt16()
-                Dim tagFieldID As Integer = sr.ReadInt16()
-                sr.ReadInt32()
-                ' BSP reflexives skip the count and field-id test. Their offset is always
-                ' taken from the scan start.
-                ref.InTag(ref.Count) = FindByOff(maybepointer)
-
-                If Not ref.InTag(ref.Count) = -1 Then
-                    ref.Location(ref.Count) = (i * 4) - 4
-                    ref.Translation(ref.Count) = maybepointer
-                    ref.PacketCount(ref.Count) = locIntChunkCount
-                    ref.TranslationMinusOffset(ref.Count) = maybepointer - xoff
-                    ref.Count += 1
+        Try
+            sr.BaseStream.Seek(xoff, SeekOrigin.Begin)
+            For i = 0 To xsize / 4 - 1
+                If progress = False Then
+                    If xsize / 4 > 1 Then ProgressBar1.Value = i / ((xsize / 4 - 1) / 100)
+                    Application.DoEvents()
                 End If
+                intagtypes = sr.ReadInt32()
+                maybepointer = intagtypes - bsp.Magic(bspnum)
 
-            Else
-                foundident = Array.IndexOf(my.Ident, intagtypes)
-                If ((Not foundident = -1) Or (intagtypes = -1)) And Not foundident = map.MetaCount Then
-                    refID = xoff + ((i - 1) * 4)
+                ' In a BSP a pointer must fall inside that BSP's block, and its magic is per BSP.
+                If (maybepointer > bsp.Offset(bspnum)) And (maybepointer < (bsp.Offset(bspnum) + bsp.Size(bspnum))) Then
+                    tmpcalc = xoff + ((i - 1) * 4)
 
-                    sr.BaseStream.Seek(refID, SeekOrigin.Begin)
-                    metast = StrReverse(Chr(sr.ReadByte()) & Chr(sr.ReadByte()) & Chr(sr.ReadByte()) & Chr(sr.ReadByte()))
+                    sr.BaseStream.Seek(tmpcalc, SeekOrigin.Begin)
+                    Dim locIntChunkCount As Integer = sr.ReadInt16()
+                    Dim tagFieldID As Integer = sr.ReadInt16()
                     sr.ReadInt32()
+                    ' BSP reflexives skip the count and field-id test. Their offset is always
+                    ' taken from the scan start.
+                    ref.InTag(ref.Count) = FindByOff(maybepointer)
 
-                    If tagtypes.FindString(metast) <> -1 Then
-                        dep.InTag(dep.Count) = foundident
-                        dep.ID(dep.Count) = intagtypes
-                        dep.TagType(dep.Count) = metast
-                        If Not intagtypes = -1 Then dep.Name(dep.Count) = my.Name(foundident) Else dep.Name(dep.Count) = "Nulled Out"
-                        dep.Location(dep.Count) = i * 4
-                        dep.Count += 1
-                    Else
-                        If Not intagtypes = -1 Then
-                            lone.InTag(lone.Count) = foundident
-                            lone.ID(lone.Count) = intagtypes
-                            lone.TagType(lone.Count) = my.TagType(foundident)
-                            lone.Name(lone.Count) = my.Name(foundident)
-                            lone.Location(lone.Count) = i * 4
-                            lone.Count += 1
+                    If Not ref.InTag(ref.Count) = -1 Then
+                        ref.Location(ref.Count) = (i * 4) - 4
+                        ref.Translation(ref.Count) = maybepointer
+                        ref.PacketCount(ref.Count) = locIntChunkCount
+                        ref.TranslationMinusOffset(ref.Count) = maybepointer - xoff
+                        ref.Count += 1
+                    End If
+
+                Else
+                    foundident = Array.IndexOf(my.Ident, intagtypes)
+                    If ((Not foundident = -1) Or (intagtypes = -1)) And Not foundident = map.MetaCount Then
+                        refID = xoff + ((i - 1) * 4)
+
+                        sr.BaseStream.Seek(refID, SeekOrigin.Begin)
+                        metast = StrReverse(Chr(sr.ReadByte()) & Chr(sr.ReadByte()) & Chr(sr.ReadByte()) & Chr(sr.ReadByte()))
+                        sr.ReadInt32()
+
+                        If tagtypes.FindString(metast) <> -1 Then
+                            dep.InTag(dep.Count) = foundident
+                            dep.ID(dep.Count) = intagtypes
+                            dep.TagType(dep.Count) = metast
+                            If Not intagtypes = -1 Then dep.Name(dep.Count) = my.Name(foundident) Else dep.Name(dep.Count) = "Nulled Out"
+                            dep.Location(dep.Count) = i * 4
+                            dep.Count += 1
+                        Else
+                            If Not intagtypes = -1 Then
+                                lone.InTag(lone.Count) = foundident
+                                lone.ID(lone.Count) = intagtypes
+                                lone.TagType(lone.Count) = my.TagType(foundident)
+                                lone.Name(lone.Count) = my.Name(foundident)
+                                lone.Location(lone.Count) = i * 4
+                                lone.Count += 1
+                            End If
                         End If
                     End If
                 End If
-            End If
-        Next
-        ProgressBar1.Value = 0
-        If disable = True Then Enabled = True
-        sr.Close()
-        fs.Close()
+            Next
+        Finally
+            ' A scan that fails midway still releases the map and the window.
+            ProgressBar1.Value = 0
+            If disable = True Then Enabled = True
+            sr.Close()
+            fs.Close()
+        End Try
 
     End Sub
 

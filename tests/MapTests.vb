@@ -4,6 +4,8 @@ Public Class MapTests
 
     <Fact>
     Public Sub OpenFillsTitleLabelsTreeAndPickers()
+        ' The BSP's geometry block at +580 is empty: no count, no pointer.
+        m.Patch(m.Bsp + 580, New Byte(7) {})
         Ui.Drive(Sub(f)
                      Ui.Open(f, m)
                      Assert.Equal("h2x - testmap" & New String(Chr(0), 29), f.Text)

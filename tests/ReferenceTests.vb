@@ -25,6 +25,19 @@ Public Class ReferenceTests
     End Sub
 
     <Fact>
+    Public Sub AScanPastTheMapsEndLeavesTheMapAndWindowUsable()
+        m.Patch(m.TagsOffset + 16 * TestMap.Weap + 12, BitConverter.GetBytes(m.FileSize))
+        Ui.Drive(Sub(f)
+                     Ui.Open(f, m)
+                     f.dependency.PerformClick()
+                     Assert.ThrowsAny(Of EndOfStreamException)(Sub() Ui.SelectTag(f, TestMap.Weap))
+                     Assert.True(f.Enabled)
+                     Using New FileStream(m.Path, FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+                     End Using
+                 End Sub)
+    End Sub
+
+    <Fact>
     Public Sub SwapRewritesTheSelectedReference()
         Dim w = m.Offset(TestMap.Weap)
         Ui.Drive(Sub(f)

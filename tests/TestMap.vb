@@ -159,6 +159,13 @@ Public Class TestMap
         File.WriteAllBytes(IO.Path.Combine(dir, "shared.map"), sh.ToArray())
     End Sub
 
+    ''' <summary>Overwrites bytes of the map on disk, for a test's own odd input.</summary>
+    Public Sub Patch(ByVal off As Integer, ByVal data() As Byte)
+        Using s As New FileStream(Path, FileMode.Open)
+            s.Position = off : s.Write(data, 0, data.Length)
+        End Using
+    End Sub
+
     ''' <summary>The map as it is on disk now.</summary>
     Public Function Bytes() As Byte()
         Return File.ReadAllBytes(Path)
