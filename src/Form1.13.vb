@@ -295,19 +295,19 @@ Partial Public Class Form1
         ' FilesIndex moves by the change in name-table size.
         map.FilesIndex = (map.FilesIndex - map.FileTableSize) + offsetcount
 
+        ' Bytes after the old name index (FileCount entries of 4) are moved to follow the new one
+        ' of iter entries. They are read before the new index is written over their start.
+        FileTotalOffset5 = (map.FileSize - (map.FilesIndex + (map.FileCount * 4)))
+        ReDim data5array(FileTotalOffset5 - 1)
+        rdsb2.BaseStream.Seek(map.FilesIndex + (map.FileCount * 4), 0)
+        data5array = rdsb2.ReadBytes(FileTotalOffset5)
+
         rdsc2.BaseStream.Seek(map.FilesIndex, 0)
         For i = 0 To iter - 1
             ProgressBar1.Value = i / ((iter - 1) / 100)
             Application.DoEvents()
             rdsc2.Write(Filetableoffset(i))
         Next i
-
-        ' Bytes after the old name index (FileCount entries of 4) are moved to follow the new one
-        ' of iter entries.
-        FileTotalOffset5 = (map.FileSize - (map.FilesIndex + (map.FileCount * 4)))
-        ReDim data5array(FileTotalOffset5 - 1)
-        rdsb2.BaseStream.Seek(map.FilesIndex + (map.FileCount * 4), 0)
-        data5array = rdsb2.ReadBytes(FileTotalOffset5)
 
         rdsc2.BaseStream.Seek((map.FilesIndex + (iter * 4)), 0)
         rdsc2.BaseStream.Write(data5array, 0, data5array.Length)
@@ -576,17 +576,17 @@ Partial Public Class Form1
                 birdie = New BinaryWriter(file_num)
                 Dim i5 As Object
                 ' For each 92-byte element of reflexive 2, the value at +56 gets b with its top
-                ' two bits set from the first line's c. When that c is not 1 to 3, the line-2
+                ' two bits set from its own line's c. When that c is not 1 to 3, the line-2
                 ' digit is used instead: b = &H1234 with flag 2 gives &H80001234.
                 For i5 = 0 To (import.PacketCount(2) - 1)
                     birdie.Seek((((NewAddCount + import.TranslationMinusOffset(2)) + (i5 * 92)) + 56), SeekOrigin.Begin)
                     Dim a5 As Integer = a2(i5)
                     Dim a6 As Object = a5
-                    If (a3(0) = 1) Then
+                    If (a3(i5) = 1) Then
                         a6 = a5 Or &H40000000
-                    ElseIf (a3(0) = 2) Then
+                    ElseIf (a3(i5) = 2) Then
                         a6 = a5 Or &H80000000
-                    ElseIf (a3(0) = 3) Then
+                    ElseIf (a3(i5) = 3) Then
                         a6 = a5 Or &HC0000000
                     Else
                         If (temp1 = 1) Then
@@ -644,7 +644,7 @@ Partial Public Class Form1
         rdsb2.BaseStream.Seek(344, 0)
         Dim tempenobe2 As Integer
         ' The value at 344 is shifted by the name-table and name-index changes.
-        tempenobe2 = (rdsb2.ReadInt32 - map.FileTableSize + offsetcount - (map.FileCount * 4)) + ((iter - 1) * 4)
+        tempenobe2 = (rdsb2.ReadInt32 - map.FileTableSize + offsetcount - (map.FileCount * 4)) + (iter * 4)
 
         rdsc2.BaseStream.Seek(344, 0)
         rdsc2.Write(tempenobe2)

@@ -984,13 +984,13 @@ Partial Public Class Form1
                     shadofs = mod2(rn)
                     shadoffs = shadofs
                     ' Flags 1 to 3 go into the top two bits of the stored offset. Flag 0 points to
-                    ' the inserted model raw, advancing by padded size like the write pass. Here
-                    ' the first chunk's flag decides for every chunk.
-                    If mod3(0) = 1 Then
+                    ' the inserted model raw, advancing by padded size like the write pass. As
+                    ' there, each chunk's own flag decides.
+                    If mod3(rn) = 1 Then
                         shadoffs = shadofs Or &H40000000
-                    ElseIf mod3(0) = 2 Then
+                    ElseIf mod3(rn) = 2 Then
                         shadoffs = shadofs Or &H80000000
-                    ElseIf mod3(0) = 3 Then
+                    ElseIf mod3(rn) = 3 Then
                         shadoffs = shadofs Or &HC0000000
                     ElseIf bu = 1 Then
                         shadoffs = shadofs Or &H40000000

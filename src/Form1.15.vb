@@ -55,11 +55,13 @@ Done:
                     If stk(sptr) = pngwii(sptr) Then GoTo Done
                     ' Skips -1, empty entries and the frame's own tag, so a self reference isn't
                     ' pushed.
-                    If nka <> -1 And nka <> Nothing And nka <> kka Then
+                    ' A tag already on the walk's path is not pushed again, so a reference cycle ends.
+                    If nka <> -1 And nka <> Nothing And nka <> kka And Array.IndexOf(index, nka, 0, sptr) = -1 Then
                         ' Remembers the parent tag so the pop below can restore nka.
                         index(sptr) = kka
                         sptr += 1
-                        stk(sptr) = 0 : lock(sptr) = 0
+                        ' The new frame scans its own tag, not the list a sibling left at this depth.
+                        stk(sptr) = 0 : lock(sptr) = 0 : tag(sptr) = 0
                         Exit Do
                     End If
                     stk(sptr) += 1
@@ -103,10 +105,10 @@ Done1:
                 Do
                     nka = kid(sptr)(stk(sptr))
                     If (stk(sptr) = pngwii(sptr)) Then GoTo Done1
-                    If nka <> -1 And nka <> Nothing And nka <> kka Then
+                    If nka <> -1 And nka <> Nothing And nka <> kka And Array.IndexOf(index, nka, 0, sptr) = -1 Then
                         index(sptr) = kka
                         sptr += 1
-                        stk(sptr) = 0 : lock(sptr) = 0
+                        stk(sptr) = 0 : lock(sptr) = 0 : tag(sptr) = 0
                         Exit Do
                     End If
                     stk(sptr) += 1

@@ -58,8 +58,8 @@ Partial Public Class Form1
             Dim msread As New StreamReader(mstream)
 
 
-            If stream1.Length < 1 Then Exit Sub
-            If mstream.Length < 1 Then Exit Sub
+            If stream1.Length < 1 Then msread.Close() : bWrite.Close() : Exit Sub
+            If mstream.Length < 1 Then msread.Close() : bWrite.Close() : Exit Sub
 
             Dim line = msread.ReadLine
             Dim kk = Mid(line, 10, Len(line))
@@ -266,6 +266,7 @@ Partial Public Class Form1
                     modelextered = 1
                 Else
                     MsgBox("Error")
+                    msread.Close() : bWrite.Close()
                     Exit Sub
                 End If
 
@@ -274,19 +275,20 @@ Partial Public Class Form1
                 For i = 0 To (import.PacketCount(2) - 1)
                     If Not WithinSelectedTag(import.TranslationMinusOffset(2) + 56 + (i * 92), 4) Then Exit For
                     bWrite.Seek(my.Offset(map.SelectedTag) + import.TranslationMinusOffset(2) + 56 + (i * 92), 0)
-                    If modelextered = 0 Then
+                    ' As in the write pass, each chunk's own flag says whether its raw was written here.
+                    If modelextered = 0 And tagtype(i) = 0 Then
                         Dim inted As Integer = h2x.ModelData.RawOffset(0) + rawoffinc
                         bWrite.Write(inted)
-
+                        rawoffinc = rawoffinc + modelrawsize(i)
                     Else
 
                         Dim inted As Integer = modelrawoffset(i)
-                        Dim flagged As Object
-                        If tagtype(0) = 1 Then
+                        Dim flagged As Object = inted
+                        If tagtype(i) = 1 Then
                             flagged = inted Or 1 << 30
-                        ElseIf tagtype(0) = 2 Then
+                        ElseIf tagtype(i) = 2 Then
                             flagged = inted Or 1 << 31
-                        ElseIf tagtype(0) = 3 Then
+                        ElseIf tagtype(i) = 3 Then
                             flagged = inted Or 1 << 30 Or 1 << 31
                         ElseIf headersto = 1 Then
                             flagged = inted Or 1 << 30
@@ -297,7 +299,6 @@ Partial Public Class Form1
                         End If
                         bWrite.Write(flagged)
                     End If
-                    rawoffinc = rawoffinc + modelrawsize(i)
                 Next
                 binaryx.Close()
             End If
@@ -457,13 +458,13 @@ Partial Public Class Form1
                 rawmstream.Close()
 
                 Dim bitmextered As Boolean = 0
-                If tagtype(0) = 0 And sectorsbitm = 0 And bitm.ExternalMap(0)(0) = 0 And my.TagType(map.SelectedTag) = "mode" Then
+                If tagtype(0) = 0 And sectorsbitm = 0 And bitm.ExternalMap(0)(0) = 0 And my.TagType(map.SelectedTag) = "bitm" Then
 
                     Dim dwa = MsgBox("Do you want to inject the raw data too?", 4)
                     If dwa <> 6 Then GoTo dabye
                     If Not RawFits(modelrawsize, n, bitm.TotalSize) Then MsgBox("Not Enough Room For Raw Data") : GoTo dabye
 
-                    Dim rawoff As Object = bitm.RawOffset(0)
+                    Dim rawoff As Object = bitm.RawOffset(0)(0)
                     For i = 0 To (n - 1)
                         If tagtype(i) = 0 And sectorsbitm = 0 Then
                             Dim rawfstream As New FileStream(OpenFileDialog2.FileName + "(" + Trim(Str(i)) + ").raw", FileMode.Open)
@@ -490,8 +491,8 @@ Partial Public Class Form1
                     Else
                         GoTo dabye
                     End If
-                ElseIf sectorsbitm = 0 And tagtype(0) = 0 And (bitm.ExternalMap(0)(0) <> 0 Or my.TagType(map.SelectedTag) <> "mode") Then
-                    MsgBox("The raw data for the bitmap you are injecting was not located externally. You must inject over another internal model for it to work.")
+                ElseIf sectorsbitm = 0 And tagtype(0) = 0 And (bitm.ExternalMap(0)(0) <> 0 Or my.TagType(map.SelectedTag) <> "bitm") Then
+                    MsgBox("The raw data for the bitmap you are injecting was not located externally. You must inject over another internal bitmap for it to work.")
                     GoTo dabye
                 End If
 
