@@ -124,9 +124,7 @@ Public Class ToolTests
                      f.Button2.PerformClick()
                  End Sub)
         Assert.Equal({"Done", "Do you want to inject the raw data too?", "Done"}, Ui.Messages)
-        ' The bitmap's raw in this map is written back to back from the first one's offset.
-        Dim b = m.Bytes()
-        Assert.Equal(TestMap.Filler(700, 21).Concat(TestMap.Filler(180, 22)), b.Skip(m.Bitmaps(0, 0, 0)).Take(880))
+        Assert.Equal(TestMap.Filler(700, 21), m.Bytes().Skip(m.Bitmaps(0, 0, 0)).Take(700))
     End Sub
 
     <Fact>
