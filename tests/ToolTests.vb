@@ -37,10 +37,15 @@ Public Class ToolTests
 
     ''' <summary>The raw offset stored for section k of the mode tag named name in the open map.</summary>
     Private Function SectionRaw(ByVal f As h2x.Form1, ByVal name As String, ByVal k As Integer) As Integer
-        Dim models = f.TreeView1.Nodes.Cast(Of TreeNode).Single(Function(n) n.Text = "mode - Model")
-        f.TreeView1.SelectedNode = models.Nodes.Cast(Of TreeNode).Single(Function(n) n.Text = name)
         Dim sections = BitConverter.ToInt32(m.Data, m.Offset(TestMap.Mode1) + 40) - m.SecondaryMagic - m.Offset(TestMap.Mode1)
-        Return BitConverter.ToInt32(m.Bytes(), CInt("&H" & f.offset.Text) + sections + 92 * k + 56)
+        Return BitConverter.ToInt32(m.Bytes(), TagOffset(f, "mode - Model", name) + sections + 92 * k + 56)
+    End Function
+
+    ''' <summary>Selects the tag named name under the tree's group, and returns the offset the window shows.</summary>
+    Private Shared Function TagOffset(ByVal f As h2x.Form1, ByVal group As String, ByVal name As String) As Integer
+        Dim tags = f.TreeView1.Nodes.Cast(Of TreeNode).Single(Function(n) n.Text = group)
+        f.TreeView1.SelectedNode = tags.Nodes.Cast(Of TreeNode).Single(Function(n) n.Text = name)
+        Return CInt("&H" & f.offset.Text)
     End Function
 
     <Fact>
@@ -164,9 +169,7 @@ Public Class ToolTests
 
     ''' <summary>The string id of the weap tag named name in the open map, where its .data put it.</summary>
     Private Function StringId(ByVal f As h2x.Form1, ByVal name As String) As Byte()
-        Dim weapons = f.TreeView1.Nodes.Cast(Of TreeNode).Single(Function(n) n.Text = "weap - Weapon")
-        f.TreeView1.SelectedNode = weapons.Nodes.Cast(Of TreeNode).Single(Function(n) n.Text = name)
-        Return m.Bytes().Skip(CInt("&H" & f.offset.Text) + 40).Take(4).ToArray()
+        Return m.Bytes().Skip(TagOffset(f, "weap - Weapon", name) + 40).Take(4).ToArray()
     End Function
 
     ''' <summary>Extracts the map unparsed into out, as Tools > Extract Map does.</summary>
