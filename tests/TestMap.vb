@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Text
 
 ''' <summary>
-''' Writes a small synthetic test.map, with shared.map beside it, laid out as Form1.3.vb reads it:
+''' Writes a small synthetic test.map, with shared.map beside it, laid out as Form1.OpenMap.vb reads it:
 ''' header, BSP and raw data, string ids, tag names, tag index and metas. The fields hold what is
 ''' where, for the tests to check against.
 ''' </summary>
