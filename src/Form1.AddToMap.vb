@@ -7,7 +7,7 @@ Imports Microsoft.DirectX.Direct3D
 
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
-    Private Sub MenuItem3_Click(ByVal sender As Object, ByVal e As EventArgs) Handles MenuItem3.Click
+    Private Sub AddToMap_Click(ByVal sender As Object, ByVal e As EventArgs) Handles AddToMap.Click
         If FolderBrowserDialog1.ShowDialog = DialogResult.Cancel Then
             Exit Sub
         End If

@@ -23,11 +23,11 @@ Partial Public Class Form1
         Me.Open = New System.Windows.Forms.MenuItem
         Me.Tools = New System.Windows.Forms.MenuItem
         Me.SignMap = New System.Windows.Forms.MenuItem
-        Me.MenuItem1 = New System.Windows.Forms.MenuItem
-        Me.MenuItem2 = New System.Windows.Forms.MenuItem
-        Me.MenuItem3 = New System.Windows.Forms.MenuItem
-        Me.MenuItem4 = New System.Windows.Forms.MenuItem
-        Me.MenuItem5 = New System.Windows.Forms.MenuItem
+        Me.ExtractMap = New System.Windows.Forms.MenuItem
+        Me.RebuildMap = New System.Windows.Forms.MenuItem
+        Me.AddToMap = New System.Windows.Forms.MenuItem
+        Me.OptionsMenu = New System.Windows.Forms.MenuItem
+        Me.MakeRawInternal = New System.Windows.Forms.MenuItem
         Me.Panel1 = New System.Windows.Forms.Panel
         Me.signature = New System.Windows.Forms.Label
         Me.Label8 = New System.Windows.Forms.Label
@@ -37,7 +37,7 @@ Partial Public Class Form1
         Me.Label5 = New System.Windows.Forms.Label
         Me.Panel2 = New System.Windows.Forms.Panel
         Me.metasize = New System.Windows.Forms.TextBox
-        Me.Button4 = New System.Windows.Forms.Button
+        Me.savetagbutton = New System.Windows.Forms.Button
         Me.metaname = New System.Windows.Forms.TextBox
         Me.tagtypes = New System.Windows.Forms.ComboBox
         Me.offset = New System.Windows.Forms.Label
@@ -46,8 +46,8 @@ Partial Public Class Form1
         Me.Label7 = New System.Windows.Forms.Label
         Me.Label9 = New System.Windows.Forms.Label
         Me.Label1 = New System.Windows.Forms.Label
-        Me.Button1 = New System.Windows.Forms.Button
-        Me.Button2 = New System.Windows.Forms.Button
+        Me.savemetabutton = New System.Windows.Forms.Button
+        Me.injectmetabutton = New System.Windows.Forms.Button
         Me.SaveFileDialog1 = New System.Windows.Forms.SaveFileDialog
         Me.dependency = New System.Windows.Forms.Button
         Me.loneid = New System.Windows.Forms.Button
@@ -67,11 +67,11 @@ Partial Public Class Form1
         Me.SaveFileDialog2 = New System.Windows.Forms.SaveFileDialog
         Me.SaveFileDialog3 = New System.Windows.Forms.SaveFileDialog
         Me.modelPanel = New System.Windows.Forms.Panel
-        Me.Button5 = New System.Windows.Forms.Button
-        Me.Button3 = New System.Windows.Forms.Button
+        Me.viewbutton = New System.Windows.Forms.Button
+        Me.exportbutton = New System.Windows.Forms.Button
         Me.ListView3 = New System.Windows.Forms.ListView
         Me.scnrpanel = New System.Windows.Forms.Panel
-        Me.Button6 = New System.Windows.Forms.Button
+        Me.savepluginbutton = New System.Windows.Forms.Button
         Me.rawdata = New System.Windows.Forms.Button
         Me.pluginbutton = New System.Windows.Forms.Button
         Me.pluginpanel = New System.Windows.Forms.TabControl
@@ -79,8 +79,8 @@ Partial Public Class Form1
         Me.rebuildinfo = New System.Windows.Forms.Label
         Me.recursive = New System.Windows.Forms.CheckBox
         Me.parseit = New System.Windows.Forms.CheckBox
-        Me.upyours = New System.Windows.Forms.TextBox
-        Me.Button7 = New System.Windows.Forms.Button
+        Me.findoffset = New System.Windows.Forms.TextBox
+        Me.findbutton = New System.Windows.Forms.Button
         Me.Panel1.SuspendLayout()
         Me.Panel2.SuspendLayout()
         Me.Panel3.SuspendLayout()
@@ -105,7 +105,7 @@ Partial Public Class Form1
         '
         'MainMenu1
         '
-        Me.MainMenu1.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.File, Me.Tools, Me.MenuItem4})
+        Me.MainMenu1.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.File, Me.Tools, Me.OptionsMenu})
         '
         'File
         '
@@ -121,7 +121,7 @@ Partial Public Class Form1
         'Tools
         '
         Me.Tools.Index = 1
-        Me.Tools.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.SignMap, Me.MenuItem1, Me.MenuItem2, Me.MenuItem3})
+        Me.Tools.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.SignMap, Me.ExtractMap, Me.RebuildMap, Me.AddToMap})
         Me.Tools.Text = "Tools"
         '
         'SignMap
@@ -129,31 +129,31 @@ Partial Public Class Form1
         Me.SignMap.Index = 0
         Me.SignMap.Text = "Sign Map"
         '
-        'MenuItem1
+        'ExtractMap
         '
-        Me.MenuItem1.Index = 1
-        Me.MenuItem1.Text = "Extract Map"
+        Me.ExtractMap.Index = 1
+        Me.ExtractMap.Text = "Extract Map"
         '
-        'MenuItem2
+        'RebuildMap
         '
-        Me.MenuItem2.Index = 2
-        Me.MenuItem2.Text = "Rebuild Map"
+        Me.RebuildMap.Index = 2
+        Me.RebuildMap.Text = "Rebuild Map"
         '
-        'MenuItem3
+        'AddToMap
         '
-        Me.MenuItem3.Index = 3
-        Me.MenuItem3.Text = "Add To Map"
+        Me.AddToMap.Index = 3
+        Me.AddToMap.Text = "Add To Map"
         '
-        'MenuItem4
+        'OptionsMenu
         '
-        Me.MenuItem4.Index = 2
-        Me.MenuItem4.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.MenuItem5})
-        Me.MenuItem4.Text = "Options"
+        Me.OptionsMenu.Index = 2
+        Me.OptionsMenu.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.MakeRawInternal})
+        Me.OptionsMenu.Text = "Options"
         '
-        'MenuItem5
+        'MakeRawInternal
         '
-        Me.MenuItem5.Index = 0
-        Me.MenuItem5.Text = "Make Raw Internal"
+        Me.MakeRawInternal.Index = 0
+        Me.MakeRawInternal.Text = "Make Raw Internal"
         '
         'Panel1
         '
@@ -232,7 +232,7 @@ Partial Public Class Form1
         Me.Panel2.BackColor = System.Drawing.Color.White
         Me.Panel2.BorderStyle = System.Windows.Forms.BorderStyle.FixedSingle
         Me.Panel2.Controls.Add(Me.metasize)
-        Me.Panel2.Controls.Add(Me.Button4)
+        Me.Panel2.Controls.Add(Me.savetagbutton)
         Me.Panel2.Controls.Add(Me.metaname)
         Me.Panel2.Controls.Add(Me.tagtypes)
         Me.Panel2.Controls.Add(Me.offset)
@@ -257,14 +257,14 @@ Partial Public Class Form1
         Me.metasize.Text = "0"
         Me.metasize.TextAlign = System.Windows.Forms.HorizontalAlignment.Center
         '
-        'Button4
+        'savetagbutton
         '
-        Me.Button4.FlatStyle = System.Windows.Forms.FlatStyle.Flat
-        Me.Button4.Location = New System.Drawing.Point(4, 102)
-        Me.Button4.Name = "Button4"
-        Me.Button4.Size = New System.Drawing.Size(148, 22)
-        Me.Button4.TabIndex = 18
-        Me.Button4.Text = "Save Changes"
+        Me.savetagbutton.FlatStyle = System.Windows.Forms.FlatStyle.Flat
+        Me.savetagbutton.Location = New System.Drawing.Point(4, 102)
+        Me.savetagbutton.Name = "savetagbutton"
+        Me.savetagbutton.Size = New System.Drawing.Size(148, 22)
+        Me.savetagbutton.TabIndex = 18
+        Me.savetagbutton.Text = "Save Changes"
         '
         'metaname
         '
@@ -341,25 +341,25 @@ Partial Public Class Form1
         Me.Label1.Text = "Tag Type:"
         Me.Label1.TextAlign = System.Drawing.ContentAlignment.MiddleLeft
         '
-        'Button1
+        'savemetabutton
         '
-        Me.Button1.BackColor = System.Drawing.Color.White
-        Me.Button1.FlatStyle = System.Windows.Forms.FlatStyle.Flat
-        Me.Button1.Location = New System.Drawing.Point(2, 200)
-        Me.Button1.Name = "Button1"
-        Me.Button1.Size = New System.Drawing.Size(80, 22)
-        Me.Button1.TabIndex = 3
-        Me.Button1.Text = "Save Meta"
+        Me.savemetabutton.BackColor = System.Drawing.Color.White
+        Me.savemetabutton.FlatStyle = System.Windows.Forms.FlatStyle.Flat
+        Me.savemetabutton.Location = New System.Drawing.Point(2, 200)
+        Me.savemetabutton.Name = "savemetabutton"
+        Me.savemetabutton.Size = New System.Drawing.Size(80, 22)
+        Me.savemetabutton.TabIndex = 3
+        Me.savemetabutton.Text = "Save Meta"
         '
-        'Button2
+        'injectmetabutton
         '
-        Me.Button2.BackColor = System.Drawing.Color.White
-        Me.Button2.FlatStyle = System.Windows.Forms.FlatStyle.Flat
-        Me.Button2.Location = New System.Drawing.Point(86, 200)
-        Me.Button2.Name = "Button2"
-        Me.Button2.Size = New System.Drawing.Size(72, 22)
-        Me.Button2.TabIndex = 4
-        Me.Button2.Text = "Inject Meta"
+        Me.injectmetabutton.BackColor = System.Drawing.Color.White
+        Me.injectmetabutton.FlatStyle = System.Windows.Forms.FlatStyle.Flat
+        Me.injectmetabutton.Location = New System.Drawing.Point(86, 200)
+        Me.injectmetabutton.Name = "injectmetabutton"
+        Me.injectmetabutton.Size = New System.Drawing.Size(72, 22)
+        Me.injectmetabutton.TabIndex = 4
+        Me.injectmetabutton.Text = "Inject Meta"
         '
         'SaveFileDialog1
         '
@@ -514,8 +514,8 @@ Partial Public Class Form1
         '
         Me.modelPanel.BackColor = System.Drawing.Color.White
         Me.modelPanel.BorderStyle = System.Windows.Forms.BorderStyle.FixedSingle
-        Me.modelPanel.Controls.Add(Me.Button5)
-        Me.modelPanel.Controls.Add(Me.Button3)
+        Me.modelPanel.Controls.Add(Me.viewbutton)
+        Me.modelPanel.Controls.Add(Me.exportbutton)
         Me.modelPanel.Controls.Add(Me.ListView3)
         Me.modelPanel.Location = New System.Drawing.Point(474, 4)
         Me.modelPanel.Name = "modelPanel"
@@ -523,25 +523,25 @@ Partial Public Class Form1
         Me.modelPanel.TabIndex = 27
         Me.modelPanel.Visible = False
         '
-        'Button5
+        'viewbutton
         '
-        Me.Button5.BackColor = System.Drawing.Color.White
-        Me.Button5.FlatStyle = System.Windows.Forms.FlatStyle.Flat
-        Me.Button5.Location = New System.Drawing.Point(4, 6)
-        Me.Button5.Name = "Button5"
-        Me.Button5.Size = New System.Drawing.Size(78, 22)
-        Me.Button5.TabIndex = 28
-        Me.Button5.Text = "View"
+        Me.viewbutton.BackColor = System.Drawing.Color.White
+        Me.viewbutton.FlatStyle = System.Windows.Forms.FlatStyle.Flat
+        Me.viewbutton.Location = New System.Drawing.Point(4, 6)
+        Me.viewbutton.Name = "viewbutton"
+        Me.viewbutton.Size = New System.Drawing.Size(78, 22)
+        Me.viewbutton.TabIndex = 28
+        Me.viewbutton.Text = "View"
         '
-        'Button3
+        'exportbutton
         '
-        Me.Button3.BackColor = System.Drawing.Color.White
-        Me.Button3.FlatStyle = System.Windows.Forms.FlatStyle.Flat
-        Me.Button3.Location = New System.Drawing.Point(256, 6)
-        Me.Button3.Name = "Button3"
-        Me.Button3.Size = New System.Drawing.Size(76, 22)
-        Me.Button3.TabIndex = 27
-        Me.Button3.Text = "Export"
+        Me.exportbutton.BackColor = System.Drawing.Color.White
+        Me.exportbutton.FlatStyle = System.Windows.Forms.FlatStyle.Flat
+        Me.exportbutton.Location = New System.Drawing.Point(256, 6)
+        Me.exportbutton.Name = "exportbutton"
+        Me.exportbutton.Size = New System.Drawing.Size(76, 22)
+        Me.exportbutton.TabIndex = 27
+        Me.exportbutton.Text = "Export"
         '
         'ListView3
         '
@@ -564,16 +564,16 @@ Partial Public Class Form1
         Me.scnrpanel.TabIndex = 29
         Me.scnrpanel.Visible = False
         '
-        'Button6
+        'savepluginbutton
         '
-        Me.Button6.BackColor = System.Drawing.SystemColors.Highlight
-        Me.Button6.FlatStyle = System.Windows.Forms.FlatStyle.Flat
-        Me.Button6.Location = New System.Drawing.Point(12, 390)
-        Me.Button6.Name = "Button6"
-        Me.Button6.Size = New System.Drawing.Size(124, 24)
-        Me.Button6.TabIndex = 31
-        Me.Button6.Text = "Save Changes"
-        Me.Button6.Visible = False
+        Me.savepluginbutton.BackColor = System.Drawing.SystemColors.Highlight
+        Me.savepluginbutton.FlatStyle = System.Windows.Forms.FlatStyle.Flat
+        Me.savepluginbutton.Location = New System.Drawing.Point(12, 390)
+        Me.savepluginbutton.Name = "savepluginbutton"
+        Me.savepluginbutton.Size = New System.Drawing.Size(124, 24)
+        Me.savepluginbutton.TabIndex = 31
+        Me.savepluginbutton.Text = "Save Changes"
+        Me.savepluginbutton.Visible = False
         '
         'rawdata
         '
@@ -629,31 +629,31 @@ Partial Public Class Form1
         Me.parseit.TabIndex = 38
         Me.parseit.Text = "Parsed"
         '
-        'upyours
+        'findoffset
         '
-        Me.upyours.Location = New System.Drawing.Point(108, 354)
-        Me.upyours.Name = "upyours"
-        Me.upyours.Size = New System.Drawing.Size(48, 20)
-        Me.upyours.TabIndex = 39
-        Me.upyours.Text = "0"
+        Me.findoffset.Location = New System.Drawing.Point(108, 354)
+        Me.findoffset.Name = "findoffset"
+        Me.findoffset.Size = New System.Drawing.Size(48, 20)
+        Me.findoffset.TabIndex = 39
+        Me.findoffset.Text = "0"
         '
-        'Button7
+        'findbutton
         '
-        Me.Button7.BackColor = System.Drawing.Color.White
-        Me.Button7.FlatStyle = System.Windows.Forms.FlatStyle.Flat
-        Me.Button7.Location = New System.Drawing.Point(108, 378)
-        Me.Button7.Name = "Button7"
-        Me.Button7.Size = New System.Drawing.Size(50, 22)
-        Me.Button7.TabIndex = 40
-        Me.Button7.Text = "Find"
+        Me.findbutton.BackColor = System.Drawing.Color.White
+        Me.findbutton.FlatStyle = System.Windows.Forms.FlatStyle.Flat
+        Me.findbutton.Location = New System.Drawing.Point(108, 378)
+        Me.findbutton.Name = "findbutton"
+        Me.findbutton.Size = New System.Drawing.Size(50, 22)
+        Me.findbutton.TabIndex = 40
+        Me.findbutton.Text = "Find"
         '
         'Form1
         '
         Me.AutoScaleBaseSize = New System.Drawing.Size(5, 13)
         Me.BackColor = System.Drawing.Color.SteelBlue
         Me.ClientSize = New System.Drawing.Size(908, 401)
-        Me.Controls.Add(Me.Button7)
-        Me.Controls.Add(Me.upyours)
+        Me.Controls.Add(Me.findbutton)
+        Me.Controls.Add(Me.findoffset)
         Me.Controls.Add(Me.parseit)
         Me.Controls.Add(Me.recursive)
         Me.Controls.Add(Me.rebuildinfo)
@@ -672,12 +672,12 @@ Partial Public Class Form1
         Me.Controls.Add(Me.ListView1)
         Me.Controls.Add(Me.loneid)
         Me.Controls.Add(Me.dependency)
-        Me.Controls.Add(Me.Button2)
-        Me.Controls.Add(Me.Button1)
+        Me.Controls.Add(Me.injectmetabutton)
+        Me.Controls.Add(Me.savemetabutton)
         Me.Controls.Add(Me.Panel2)
         Me.Controls.Add(Me.Panel1)
         Me.Controls.Add(Me.TreeView1)
-        Me.Controls.Add(Me.Button6)
+        Me.Controls.Add(Me.savepluginbutton)
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.Sizable
         Me.Menu = Me.MainMenu1
         Me.Name = "Form1"

@@ -16,12 +16,12 @@ Partial Public Class Form1
     Friend WithEvents modelPanel As System.Windows.Forms.Panel
 
 
-    Private Sub pluginpanel_Paint(ByVal sender As System.Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles scnrpanel.Paint
+    Private Sub scnrpanel_Paint(ByVal sender As System.Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles scnrpanel.Paint
 
     End Sub
 
-    Private Sub test(ByVal sender As Object, ByVal e As System.EventArgs)
-        Dim test213 As ComboBox = sender
+    Private Sub PluginReflexiveChunkChange(ByVal sender As Object, ByVal e As System.EventArgs)
+        Dim box As ComboBox = sender
         ' Store each reflexive combo's chosen chunk index before redrawing, so the plugin is
         ' rebuilt at those positions.
         For x As Object = 0 To PluginData.Controls.ReflexCount - 1
@@ -32,10 +32,10 @@ Partial Public Class Form1
         Dim Path As Object = Application.StartupPath & "\plugins\" & my.TagType(map.SelectedTag) & ".txt"
         Plugin(Path)
         ' Return focus to the combo that triggered the redraw.
-        test213.Focus()
+        box.Focus()
     End Sub
 
-    Private Sub Button6_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button6.Click
+    Private Sub savepluginbutton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles savepluginbutton.Click
         Dim num As Object = 0
         Dim num2 As Object = 0
         For i As Object = 0 To PluginData.Controls.Count - 1
@@ -222,13 +222,13 @@ Partial Public Class Form1
         Next
     End Sub
 
-    Private Sub Button8_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles pluginbutton.Click
+    Private Sub pluginbutton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles pluginbutton.Click
 
         If map.SelectedTag = -1 Then Exit Sub
         If pluginpanel.Visible = True Then
             pluginbutton.BackColor = Color.White
             Me.pluginpanel.Visible = False
-            Me.Button6.Visible = False
+            Me.savepluginbutton.Visible = False
 
         Else
             Me.rawdata.BackColor = Color.White
@@ -238,7 +238,7 @@ Partial Public Class Form1
             Me.swap.Visible = False
             Me.modelPanel.Visible = False
             Me.pluginpanel.Visible = True
-            Me.Button6.Visible = True
+            Me.savepluginbutton.Visible = True
             ' Reset the stored chunk positions (indexes 0-100000) to empty before a fresh plugin
             ' load.
             PluginData.Reflexives.ReflexPosition = New Object(100000) {}
@@ -267,7 +267,7 @@ Partial Public Class Form1
         b.SelectedIndex = -1
     End Sub
 
-    Private Sub MenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem1.Click
+    Private Sub ExtractMap_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ExtractMap.Click
         If FolderBrowserDialog1.ShowDialog() = Windows.Forms.DialogResult.Cancel Then Exit Sub
         Me.Enabled = False
         Dim tags As Object = map.MetaCount
@@ -304,7 +304,7 @@ Partial Public Class Form1
     End Sub
 
 
-    Private Sub Button7_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles rawdata.Click
+    Private Sub rawdata_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles rawdata.Click
         If map.SelectedTag = -1 Then MsgBox("Select a meta first.") : Exit Sub
         ' Only "mode" entries have model data; other types do nothing here.
         If my.TagType(map.SelectedTag) = "mode" Then
@@ -315,7 +315,7 @@ Partial Public Class Form1
                 Me.pluginbutton.BackColor = Color.White
                 Me.rawdata.BackColor = Color.CornflowerBlue
                 Me.pluginpanel.Visible = False
-                Me.Button6.Visible = False
+                Me.savepluginbutton.Visible = False
                 Me.modelPanel.Visible = True
                 ModelData(my.Offset(map.SelectedTag), my.Size(map.SelectedTag))
             End If
@@ -328,7 +328,7 @@ Partial Public Class Form1
     ''' Writes the LOD chosen in ListView3 as a Wavefront OBJ file: its section's positions,
     ''' texture coordinates and normals, and the triangles built from its strips.
     ''' </summary>
-    Private Sub Button3_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button3.Click
+    Private Sub exportbutton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles exportbutton.Click
         If ListView3.SelectedIndices.Count = 0 Then Exit Sub
         If SaveFileDialog2.ShowDialog() = Windows.Forms.DialogResult.Cancel Then Exit Sub
         Dim s As Integer = h2x.ModelData.ModelOrder(ListView3.SelectedIndices(0))
@@ -351,7 +351,7 @@ Partial Public Class Form1
         MsgBox("Done")
     End Sub
 
-    Private Sub Button5_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button5.Click
+    Private Sub viewbutton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles viewbutton.Click
         ModelViewer.Main()
     End Sub
 End Class

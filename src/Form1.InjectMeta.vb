@@ -8,7 +8,7 @@ Imports System.IO
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    Private Sub Button2_Click(ByVal sender As Object, ByVal e As EventArgs) Handles Button2.Click
+    Private Sub injectmetabutton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles injectmetabutton.Click
 
         If map.SelectedTag = -1 Then Exit Sub
         Dim i As Object

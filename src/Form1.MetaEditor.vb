@@ -250,7 +250,7 @@ DoWork:
                 If PluginData.Reflexives.ReflexPosition(count) > PluginData.Reflexives.ReflexiveCount(count) - 1 Then PluginData.Reflexives.ReflexPosition(count) = 0
                 box.SelectedIndex = 0
                 box.BackColor = Color.Cornsilk
-                AddHandler box.SelectedIndexChanged, AddressOf test
+                AddHandler box.SelectedIndexChanged, AddressOf PluginReflexiveChunkChange
                 If PluginData.Drawn = False Then
                     PluginData.TabXXX(i - 1).Controls.Add(box)
                 Else
@@ -260,9 +260,9 @@ DoWork:
                     For dl1 = 0 To PluginData.Reflexives.ReflexiveCount(count) - 1
                         CBX.Items.Add(Trim(Str(dl1)) + temparray(dl1))
                     Next
-                    RemoveHandler CBX.SelectedIndexChanged, AddressOf test
+                    RemoveHandler CBX.SelectedIndexChanged, AddressOf PluginReflexiveChunkChange
                     CBX.SelectedIndex = PluginData.Reflexives.ReflexPosition(count)
-                    AddHandler CBX.SelectedIndexChanged, AddressOf test
+                    AddHandler CBX.SelectedIndexChanged, AddressOf PluginReflexiveChunkChange
                 End If
                 PluginData.Controls.ReflexiveControlNumber(PluginData.Controls.ReflexCount) = PluginData.Tabs.ControlCount(i - 1)
                 PluginData.Controls.ReflexiveControlLoc(PluginData.Controls.ReflexCount) = count

@@ -144,12 +144,12 @@ skip:
         End If
     End Sub
 
-    Private Sub MenuItem4_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem4.Click
+    Private Sub OptionsMenu_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OptionsMenu.Click
     End Sub
 
-    Private Sub Button7_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button7.Click
+    Private Sub findbutton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles findbutton.Click
         Dim tmp1Real As Integer
-        tmp1Real = FindByOff(Val(upyours.Text))
+        tmp1Real = FindByOff(Val(findoffset.Text))
         If tmp1Real = -1 Then
             MsgBox("not in tag")
         Else

@@ -10,7 +10,7 @@ Partial Public Class Form1
     ''' Rebuilds the open map in place from the selected folder of .meta files. Each step reopens
     ''' the same file, and the map fields are updated as offsets move.
     ''' </summary>
-    Private Sub MenuItem2_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem2.Click
+    Private Sub RebuildMap_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles RebuildMap.Click
         If FolderBrowserDialog1.ShowDialog = DialogResult.Cancel Then Exit Sub
 
         ' Fixed 100001-entry tables. Collecting more metas than that throws

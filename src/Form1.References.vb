@@ -19,7 +19,7 @@ Partial Public Class Form1
 
 #End Region
 
-    Private Sub Button3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles dependency.Click
+    Private Sub dependency_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles dependency.Click
         Dim x, xx, yy, y, getit
 
         ' While the plugin panel is shown, these toggles do nothing.

@@ -2,7 +2,7 @@ Imports Microsoft.VisualBasic.FileIO.FileSystem
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    Private Sub Button1_BackColorChanged(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub savemetabutton_BackColorChanged(ByVal sender As Object, ByVal e As System.EventArgs)
 
     End Sub
 

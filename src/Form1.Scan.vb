@@ -12,7 +12,7 @@ Partial Public Class Form1
     Dim dep As DependencyXXX
     Dim lone As LoneIDXXX
 
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
+    Private Sub savemetabutton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles savemetabutton.Click
         If Not map.SelectedTag = -1 Then
             If Not recursive.Checked Then
                 ' This is true when the box is checked or indeterminate.

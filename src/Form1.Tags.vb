@@ -29,7 +29,7 @@ Partial Public Class Form1
     ''' Recomputes the map checksum: XOR of every 32-bit word from offset 2048 to the end of the
     ''' file, stored at offset 720.
     ''' </summary>
-    Private Sub MenuItem4_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SignMap.Click
+    Private Sub SignMap_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SignMap.Click
         ' The reader and writer share this one stream, so a seek on either moves both.
         Dim fs As New FileStream(OpenFileDialog1.FileName, FileMode.Open)
         Dim br As New BinaryReader(fs)
@@ -307,7 +307,7 @@ Partial Public Class Form1
     ''' Writes the edited name into the name table in place of the old one, zero-padded to its
     ''' length, and the class and size into the tag's index entry, then reloads the map.
     ''' </summary>
-    Private Sub Button4_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button4.Click
+    Private Sub savetagbutton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles savetagbutton.Click
         If map.SelectedTag = -1 Then Exit Sub
         Dim fs As New FileStream(OpenFileDialog1.FileName, FileMode.Open)
         Dim bw As New BinaryWriter(fs)

@@ -7,26 +7,26 @@ Partial Public Class Form1
     ''' Every field here is WithEvents, so Handles clauses attach to whatever control the field
     ''' holds; assigning another control moves those handlers, and setting Nothing detaches them.
     ''' </summary>
-    Friend WithEvents Button3 As System.Windows.Forms.Button
+    Friend WithEvents exportbutton As System.Windows.Forms.Button
     Friend WithEvents scnrpanel As System.Windows.Forms.Panel
-    Friend WithEvents Button6 As System.Windows.Forms.Button
+    Friend WithEvents savepluginbutton As System.Windows.Forms.Button
     Friend WithEvents rawdata As System.Windows.Forms.Button
     Friend WithEvents pluginbutton As System.Windows.Forms.Button
     Friend WithEvents pluginpanel As System.Windows.Forms.TabControl
     ''' <summary>
     ''' MenuItem belongs to the MainMenu and ContextMenu classes, not to MenuStrip.
     ''' </summary>
-    Friend WithEvents MenuItem1 As System.Windows.Forms.MenuItem
+    Friend WithEvents ExtractMap As System.Windows.Forms.MenuItem
     Friend WithEvents FolderBrowserDialog1 As System.Windows.Forms.FolderBrowserDialog
-    Friend WithEvents MenuItem2 As System.Windows.Forms.MenuItem
+    Friend WithEvents RebuildMap As System.Windows.Forms.MenuItem
     Friend WithEvents rebuildinfo As System.Windows.Forms.Label
-    Friend WithEvents MenuItem3 As System.Windows.Forms.MenuItem
+    Friend WithEvents AddToMap As System.Windows.Forms.MenuItem
     Friend WithEvents recursive As System.Windows.Forms.CheckBox
-    Friend WithEvents MenuItem4 As System.Windows.Forms.MenuItem
-    Friend WithEvents MenuItem5 As System.Windows.Forms.MenuItem
+    Friend WithEvents OptionsMenu As System.Windows.Forms.MenuItem
+    Friend WithEvents MakeRawInternal As System.Windows.Forms.MenuItem
     Friend WithEvents parseit As System.Windows.Forms.CheckBox
-    Friend WithEvents upyours As System.Windows.Forms.TextBox
-    Friend WithEvents Button7 As System.Windows.Forms.Button
+    Friend WithEvents findoffset As System.Windows.Forms.TextBox
+    Friend WithEvents findbutton As System.Windows.Forms.Button
     Friend WithEvents MainMenu1 As System.Windows.Forms.MainMenu
     Friend WithEvents File As System.Windows.Forms.MenuItem
     Friend WithEvents Open As System.Windows.Forms.MenuItem
@@ -44,10 +44,10 @@ Partial Public Class Form1
     Friend WithEvents Label7 As System.Windows.Forms.Label
     Friend WithEvents Label8 As System.Windows.Forms.Label
     Friend WithEvents Label9 As System.Windows.Forms.Label
-    Friend WithEvents Button1 As System.Windows.Forms.Button
-    Friend WithEvents Button2 As System.Windows.Forms.Button
-    Friend WithEvents Button4 As System.Windows.Forms.Button
-    Friend WithEvents Button5 As System.Windows.Forms.Button
+    Friend WithEvents savemetabutton As System.Windows.Forms.Button
+    Friend WithEvents injectmetabutton As System.Windows.Forms.Button
+    Friend WithEvents savetagbutton As System.Windows.Forms.Button
+    Friend WithEvents viewbutton As System.Windows.Forms.Button
     Friend WithEvents SaveFileDialog1 As System.Windows.Forms.SaveFileDialog
     Friend WithEvents SaveFileDialog2 As System.Windows.Forms.SaveFileDialog
     Friend WithEvents SaveFileDialog3 As System.Windows.Forms.SaveFileDialog

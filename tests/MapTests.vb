@@ -50,10 +50,10 @@ Public Class MapTests
         Ui.Drive(Sub(f)
                      Ui.Open(f, m)
                      Ui.Expect(DialogResult.OK, DialogResult.OK)
-                     f.upyours.Text = CStr(m.Offset(TestMap.Weap) + 40)
-                     f.Button7.PerformClick()
-                     f.upyours.Text = "100"
-                     f.Button7.PerformClick()
+                     f.findoffset.Text = CStr(m.Offset(TestMap.Weap) + 40)
+                     f.findbutton.PerformClick()
+                     f.findoffset.Text = "100"
+                     f.findbutton.PerformClick()
                      Assert.Equal({"weap - " & TestMap.Tags(TestMap.Weap, 1), "not in tag"}, Ui.Messages)
                  End Sub)
     End Sub

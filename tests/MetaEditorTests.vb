@@ -43,7 +43,7 @@ Public Class MetaEditorTests
                            CType(more(0), ComboBox).SelectedItem = "torso"
                            CType(more(1), CheckBox).Checked = True
                            more(3).Text = "99"
-                           f.Button6.PerformClick()
+                           f.savepluginbutton.PerformClick()
 
                            f.pluginpanel.SelectedIndex = 1
                            CType(more(2), ComboBox).SelectedIndex = 1
@@ -80,7 +80,7 @@ Public Class MetaEditorTests
                            Assert.Equal(2, index.SelectedIndex)
                            Assert.Equal(-1, script.SelectedIndex)
                            CType(main(0), ComboBox).SelectedItem = "bitm"
-                           f.Button6.PerformClick()
+                           f.savepluginbutton.PerformClick()
                        End Sub)
         Dim b = m.Bytes()
         Assert.Equal(-1, BitConverter.ToInt32(b, w + 12))

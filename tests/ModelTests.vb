@@ -20,7 +20,7 @@ Public Class ModelTests
                                   f.ListView3.Items.Cast(Of ListViewItem).Select(Function(i) i.Text))
                      f.ListView3.Items(0).Selected = True
                      Ui.Expect(file, DialogResult.OK)
-                     f.Button3.PerformClick()
+                     f.exportbutton.PerformClick()
                  End Sub)
         Dim s = m.Model1(0)
         Dim expected As New List(Of Double())
@@ -55,7 +55,7 @@ Public Class ModelTests
                                   Ui.Press(viewer, Keys.A)
                                   Ui.Press(viewer, Keys.Escape)
                               End Sub)
-                     f.Button5.PerformClick()
+                     f.viewbutton.PerformClick()
                  End Sub)
         Dim hidden = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
         Dim device As Device = GetType(h2x.ModelViewer).GetField("device", hidden).GetValue(viewer)

@@ -81,7 +81,7 @@ Public Class ReferenceTests
                      Ui.SelectTag(f, TestMap.Weap)
                      f.metaname.Text = "objects\weapons\gun"
                      f.metasize.Text = "80"
-                     f.Button4.PerformClick()
+                     f.savetagbutton.PerformClick()
                      Dim weapons = f.TreeView1.Nodes.Cast(Of TreeNode).Single(Function(n) n.Text = "weap - Weapon")
                      Assert.Equal("objects\weapons\gun", weapons.Nodes(0).Text)
                      Assert.Equal(15, f.TreeView1.Nodes.Cast(Of TreeNode).Sum(Function(n) n.Nodes.Count))

@@ -13,7 +13,7 @@ Public Class ToolTests
         Ui.SelectTag(f, i)
         f.parseit.Checked = False
         Ui.Expect(file, DialogResult.OK)
-        f.Button1.PerformClick()
+        f.savemetabutton.PerformClick()
     End Sub
 
     ''' <summary>Exports the weap tag unparsed through Save Meta.</summary>
@@ -77,7 +77,7 @@ Public Class ToolTests
                      Ui.SelectTag(f, TestMap.Weap)
                      f.recursive.Checked = True
                      Ui.Expect(out)
-                     f.Button1.PerformClick()
+                     f.savemetabutton.PerformClick()
                  End Sub)
         Dim model = Path.Combine(out, "objects/weapons/rifle/models/rifle[mode].meta")
         Assert.Equal({"animations", "bitmaps", "models", "rifle[weap].meta", "rifle[weap].meta.data"},
@@ -97,7 +97,7 @@ Public Class ToolTests
         Ui.Drive(Sub(f)
                      Ui.Open(f, m)
                      Ui.Expect(out, DialogResult.OK)
-                     f.MenuItem1.PerformClick()
+                     f.ExtractMap.PerformClick()
                  End Sub)
         For i = 0 To 14
             Dim ext = If(i = TestMap.Sbsp, ".sbsp", ".meta")
@@ -114,7 +114,7 @@ Public Class ToolTests
                      Ui.Open(f, m)
                      SaveWeap(f, file)
                      Ui.Expect(file, DialogResult.OK)
-                     f.Button2.PerformClick()
+                     f.injectmetabutton.PerformClick()
                  End Sub)
         Assert.Equal(m.Data, m.Bytes())
     End Sub
@@ -126,7 +126,7 @@ Public Class ToolTests
                      Ui.Open(f, m)
                      SaveTag(f, TestMap.Bitm, file)
                      Ui.Expect(file, DialogResult.Yes, DialogResult.OK)
-                     f.Button2.PerformClick()
+                     f.injectmetabutton.PerformClick()
                  End Sub)
         Assert.Equal({"Done", "Do you want to inject the raw data too?", "Done"}, Ui.Messages)
         Assert.Equal(TestMap.Filler(700, 21), m.Bytes().Skip(m.Bitmaps(0, 0, 0)).Take(700))
@@ -140,7 +140,7 @@ Public Class ToolTests
                      SaveTag(f, TestMap.Mode1, file)
                      ShareSecondSection(file)
                      Ui.Expect(file, DialogResult.Yes, DialogResult.OK)
-                     f.Button2.PerformClick()
+                     f.injectmetabutton.PerformClick()
                      Assert.Equal(m.Model1(0).RawOffset, SectionRaw(f, TestMap.Tags(TestMap.Mode1, 1), 0))
                      Assert.Equal(m.Model2(0).RawOffset Or &H80000000, SectionRaw(f, TestMap.Tags(TestMap.Mode1, 1), 1))
                  End Sub)
@@ -154,7 +154,7 @@ Public Class ToolTests
                      Ui.Open(f, m)
                      Ui.SelectTag(f, TestMap.Weap)
                      Ui.Expect(file, DialogResult.OK)
-                     f.Button2.PerformClick()
+                     f.injectmetabutton.PerformClick()
                  End Sub)
         Assert.Equal({"Too Big"}, Ui.Messages)
         Assert.Equal(m.Data, m.Bytes())
@@ -176,7 +176,7 @@ Public Class ToolTests
     Private Sub Extract(ByVal f As h2x.Form1)
         f.parseit.Checked = False
         Ui.Expect(out, DialogResult.OK)
-        f.MenuItem1.PerformClick()
+        f.ExtractMap.PerformClick()
     End Sub
 
     ''' <summary>Class, name and size of every tag, as the open map shows them.</summary>
@@ -206,7 +206,7 @@ Public Class ToolTests
                      Rename(gun, "objects\weapons\gun")
                      ShareSecondSection(Path.Combine(out, "objects/weapons/rifle/models/rifle[mode].meta"))
                      Ui.Expect(out, DialogResult.OK)
-                     f.MenuItem2.PerformClick()
+                     f.RebuildMap.PerformClick()
                      Ui.Open(f, m)
                      before.Add("weap|objects\weapons\gun|96")
                      before.Sort()
@@ -237,7 +237,7 @@ Public Class ToolTests
                      Rename(model, "objects\weapons\gun\models\gun")
                      ShareSecondSection(model)
                      Ui.Expect(add, DialogResult.OK)
-                     f.MenuItem3.PerformClick()
+                     f.AddToMap.PerformClick()
                      Ui.Open(f, m)
                      before.Add("weap|objects\weapons\gun\gun|96")
                      before.Add("mode|objects\weapons\gun\models\gun|" & m.Size(TestMap.Mode1))
