@@ -39,7 +39,7 @@ Partial Public Class Form1
             Dim deltaSize = my.Size(map.SelectedTag) - stream1.Length
             Dim originalSize = stream1.Length
             Dim mydata1(stream1.Length - 1) As Byte
-            binary1.BaseStream.Seek(0, 0)
+            binary1.BaseStream.Seek(0, SeekOrigin.Begin)
             mydata1 = binary1.ReadBytes(stream1.Length)
             binary1.Close()
             stream1.Close()
@@ -47,10 +47,10 @@ Partial Public Class Form1
 
             stream1 = New FileStream(OpenFileDialog1.FileName, FileMode.Open)
             Dim bWrite As New BinaryWriter(stream1)
-            bWrite.Seek(my.Offset(map.SelectedTag), 0)
+            bWrite.Seek(my.Offset(map.SelectedTag), SeekOrigin.Begin)
             bWrite.Write(CType(mydata1, Byte()))
             Dim fillByte(deltaSize - 1) As Byte
-            bWrite.Seek((my.Offset(map.SelectedTag) + originalSize), 0)
+            bWrite.Seek((my.Offset(map.SelectedTag) + originalSize), SeekOrigin.Begin)
             bWrite.Write(fillByte)
 
 
@@ -91,15 +91,15 @@ Partial Public Class Form1
                             For i = 0 To (map.MetaCount - 1)
                                 If Trim(my.TagType(CInt(i))) = Trim(lotsisthere3) Then
                                     If Trim(lotsisthere2) = Trim(my.Name(CInt(i))) Then
-                                        bWrite.Seek((my.Offset(map.SelectedTag) + lotsisthere), 0)
+                                        bWrite.Seek((my.Offset(map.SelectedTag) + lotsisthere), SeekOrigin.Begin)
                                         bWrite.Write(my.Ident(i))
                                         Exit For
                                     Else
-                                        If lotsisthere2 = kk And lotsisthere3 = my.TagType(map.SelectedTag) Then bWrite.Seek((my.Offset(map.SelectedTag) + lotsisthere), 0) : bWrite.Write(my.Ident(map.SelectedTag)) : Exit For
+                                        If lotsisthere2 = kk And lotsisthere3 = my.TagType(map.SelectedTag) Then bWrite.Seek((my.Offset(map.SelectedTag) + lotsisthere), SeekOrigin.Begin) : bWrite.Write(my.Ident(map.SelectedTag)) : Exit For
                                     End If
                                     jcnt = i
                                 End If
-                                If i = (map.MetaCount - 1) Then If jcnt <> -1 Then bWrite.Seek((my.Offset(map.SelectedTag) + lotsisthere), 0) : bWrite.Write(my.Ident(jcnt))
+                                If i = (map.MetaCount - 1) Then If jcnt <> -1 Then bWrite.Seek((my.Offset(map.SelectedTag) + lotsisthere), SeekOrigin.Begin) : bWrite.Write(my.Ident(jcnt))
                             Next
 
                         End If
@@ -129,7 +129,7 @@ Partial Public Class Form1
                         import.Count = import.Count + 1
 
                         If WithinSelectedTag(reflexoffset, 8) Then
-                            bWrite.Seek((my.Offset(map.SelectedTag) + reflexoffset), 0)
+                            bWrite.Seek((my.Offset(map.SelectedTag) + reflexoffset), SeekOrigin.Begin)
                             Dim count As Integer = import.PacketCount(import.Count - 1)
                             bWrite.Write(count)
 
@@ -166,7 +166,7 @@ Partial Public Class Form1
                         For i = 0 To (map.ItemCount - 1)
                             If scriptname = item.itemname(i) Then
                                 Dim id As Short = i
-                                bWrite.Seek(my.Offset(map.SelectedTag) + scriptoffset, 0)
+                                bWrite.Seek(my.Offset(map.SelectedTag) + scriptoffset, SeekOrigin.Begin)
                                 bWrite.Write(id)
 
                                 Dim itemlen As Byte = Len(item.itemname(i))
@@ -178,7 +178,7 @@ Partial Public Class Form1
                             ElseIf i = (map.ItemCount - 1) Then
 
                                 Dim id As Short = 1
-                                bWrite.Seek(my.Offset(map.SelectedTag) + scriptoffset, 0)
+                                bWrite.Seek(my.Offset(map.SelectedTag) + scriptoffset, SeekOrigin.Begin)
                                 bWrite.Write(id)
                                 Dim itemlen As Byte = 7
                                 Dim itemlen2 As Byte = 0
@@ -246,7 +246,7 @@ Partial Public Class Form1
                                 Dim extra(extrazero - 1) As Byte
 
                                 rawfread.BaseStream.Read(rawdata, 0, modelrawsize(i))
-                                bWrite.Seek(rawoff, 0)
+                                bWrite.Seek(rawoff, SeekOrigin.Begin)
                                 bWrite.Write(rawdata)
                                 bWrite.Write(extra)
                                 rawoff = rawoff + modelrawsize(i)
@@ -274,7 +274,7 @@ Partial Public Class Form1
                 Dim binaryx As New BinaryReader(stream1)
                 For i = 0 To (import.PacketCount(2) - 1)
                     If Not WithinSelectedTag(import.TranslationMinusOffset(2) + 56 + (i * 92), 4) Then Exit For
-                    bWrite.Seek(my.Offset(map.SelectedTag) + import.TranslationMinusOffset(2) + 56 + (i * 92), 0)
+                    bWrite.Seek(my.Offset(map.SelectedTag) + import.TranslationMinusOffset(2) + 56 + (i * 92), SeekOrigin.Begin)
                     ' As in the write pass, each chunk's own flag says whether its raw was written here.
                     If modelextered = 0 And tagtype(i) = 0 Then
                         Dim inted As Integer = h2x.ModelData.RawOffset(0) + rawoffinc
@@ -370,7 +370,7 @@ Partial Public Class Form1
                             Dim extrazero = anim.TotalSize - totalrawsizeanimation
                             ReDim extradata(extrazero - 1)
                             rawfread.BaseStream.Read(rawdata, 0, animationrawsize(i))
-                            bWrite.Seek(theplace, 0)
+                            bWrite.Seek(theplace, SeekOrigin.Begin)
                             bWrite.Write(rawdata)
                             bWrite.Write(extradata)
 
@@ -392,7 +392,7 @@ Partial Public Class Form1
                 Dim binaryxl As New BinaryReader(stream1)
                 For i = 0 To (import.PacketCount(totaloffbyeveryincrement) - 1)
                     If Not WithinSelectedTag(import.TranslationMinusOffset(totaloffbyeveryincrement) + 8 + (i * 20), 8) Then Exit For
-                    bWrite.Seek(my.Offset(map.SelectedTag) + import.TranslationMinusOffset(totaloffbyeveryincrement) + 8 + (i * 20), 0)
+                    bWrite.Seek(my.Offset(map.SelectedTag) + import.TranslationMinusOffset(totaloffbyeveryincrement) + 8 + (i * 20), SeekOrigin.Begin)
 
                     If tagtype(i) = 0 And headersto = 0 Then
                         Dim inted As Integer = anim.RawOffset(headerstoan) + rawoffinca
@@ -476,7 +476,7 @@ Partial Public Class Form1
                             Dim extra(extrazero - 1) As Byte
 
                             rawfread.BaseStream.Read(rawdata, 0, modelrawsize(i))
-                            bWrite.Seek(rawoff, 0)
+                            bWrite.Seek(rawoff, SeekOrigin.Begin)
                             bWrite.Write(rawdata)
                             bWrite.Write(extra)
                             rawoff = rawoff + modelrawsize(i)
@@ -500,7 +500,7 @@ Partial Public Class Form1
                 Dim binary As New BinaryReader(stream1)
                 For i = 0 To (import.PacketCount(2) - 1)
                     If Not WithinSelectedTag(import.TranslationMinusOffset(2) + 56 + (i * 92), 4) Then Exit For
-                    bWrite.Seek(my.Offset(map.SelectedTag) + import.TranslationMinusOffset(2) + 56 + (i * 92), 0)
+                    bWrite.Seek(my.Offset(map.SelectedTag) + import.TranslationMinusOffset(2) + 56 + (i * 92), SeekOrigin.Begin)
                     If bitmextered = 0 Then
                         Dim inted As Integer = bitm.RawOffset(0)(0) + rawoffinc
                         bWrite.Write(inted)

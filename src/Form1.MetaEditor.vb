@@ -122,10 +122,10 @@ DoWork:
                         count = asdf - asdf2
                         If PluginData.ChunkSize(asdf - asdf2) = 1 Then
                             PluginData.Reflexives.ReflexiveCount(asdf - asdf2) = 1
-                            que.BaseStream.Seek(roffset + PluginData.Location(asdf - asdf2), 0)
+                            que.BaseStream.Seek(roffset + PluginData.Location(asdf - asdf2), SeekOrigin.Begin)
                             PluginData.ChunkSize(asdf - asdf2) = que.ReadInt32
                         Else
-                            que.BaseStream.Seek(roffset + PluginData.Location(asdf - asdf2), 0)
+                            que.BaseStream.Seek(roffset + PluginData.Location(asdf - asdf2), SeekOrigin.Begin)
                             PluginData.Reflexives.ReflexiveCount(asdf - asdf2) = que.ReadInt32
                         End If
                         'count the number of controls that are spacers, labels, and tabs
@@ -221,7 +221,7 @@ DoWork:
                             'if the control is scripty, get it from the name
                             If PluginData.Type(tempasdf) = "Script" Then
                                 tempasdf2 = PluginData.Reflexives.MainReflexiveOffset(count) + PluginData.Location(tempasdf) + (PluginData.ChunkSize(count) * (ab))
-                                que.BaseStream.Seek(tempasdf2, 0)
+                                que.BaseStream.Seek(tempasdf2, SeekOrigin.Begin)
                                 tempasdf2 = que.ReadInt16
                                 If tempasdf2 < 0 Then tempasdf2 = tempasdf2 * -1
                                 If tempasdf2 < item.itemname.Length Then
@@ -232,7 +232,7 @@ DoWork:
                                 If ab <> PluginData.Reflexives.ReflexiveCount(count) Then Continue Do
                             Else
                                 'else if the control is a string, get the text from the string
-                                que.BaseStream.Seek(PluginData.Reflexives.MainReflexiveOffset(count) + PluginData.Location(tempasdf) + (PluginData.ChunkSize(count) * (ab)), 0)
+                                que.BaseStream.Seek(PluginData.Reflexives.MainReflexiveOffset(count) + PluginData.Location(tempasdf) + (PluginData.ChunkSize(count) * (ab)), SeekOrigin.Begin)
                                 tempasdf2 = que.ReadChars(PluginData.OtherStuff(tempasdf))
                                 temparray(ab) = " - " + tempasdf2
                                 tempasdf = asdf
@@ -324,7 +324,7 @@ DoWork:
                 End If
                 If PluginData.Type(asdf) = "Float" Then
                     Dim asdf4 As Object
-                    que.BaseStream.Seek(PluginData.Reflexives.ReflexiveOffset(count) + PluginData.Location(asdf), 0)
+                    que.BaseStream.Seek(PluginData.Reflexives.ReflexiveOffset(count) + PluginData.Location(asdf), SeekOrigin.Begin)
                     asdf4 = que.ReadSingle
                     Dim txt As New System.Windows.Forms.TextBox
                     txt.Text = asdf4
@@ -344,7 +344,7 @@ DoWork:
                 End If
                 If PluginData.Type(asdf) = "Int16" Then
                     Dim asdf4 As Object
-                    que.BaseStream.Seek(PluginData.Reflexives.ReflexiveOffset(count) + PluginData.Location(asdf), 0)
+                    que.BaseStream.Seek(PluginData.Reflexives.ReflexiveOffset(count) + PluginData.Location(asdf), SeekOrigin.Begin)
                     asdf4 = que.ReadInt16
                     Dim txt As New System.Windows.Forms.TextBox
                     txt.Text = asdf4
@@ -363,7 +363,7 @@ DoWork:
                     PluginData.Tabs.ControlCount(i - 1) += 1
                 End If
                 If PluginData.Type(asdf) = "Int32" Then
-                    que.BaseStream.Seek(PluginData.Reflexives.ReflexiveOffset(count) + PluginData.Location(asdf), 0)
+                    que.BaseStream.Seek(PluginData.Reflexives.ReflexiveOffset(count) + PluginData.Location(asdf), SeekOrigin.Begin)
                     Dim asdf4 As Object
                     asdf4 = que.ReadInt32
                     Dim txt As New System.Windows.Forms.TextBox
@@ -388,7 +388,7 @@ DoWork:
                 If PluginData.Type(asdf) = "Script" Then
                     Dim j2, asdf4 As Object
                     j2 = PluginData.Reflexives.ReflexiveOffset(count) + PluginData.Location(asdf)
-                    que.BaseStream.Seek(j2, 0)
+                    que.BaseStream.Seek(j2, SeekOrigin.Begin)
                     asdf4 = que.ReadInt16
                     If asdf4 < 0 Then asdf4 = asdf4 * -1
                     If PluginData.OtherStuff(asdf) <> "Invisible" Then
@@ -422,7 +422,7 @@ DoWork:
                 End If
                 If PluginData.Type(asdf) = "String" Then
                     Dim asdf4 As Object
-                    que.BaseStream.Seek(PluginData.Reflexives.ReflexiveOffset(count) + PluginData.Location(asdf), 0)
+                    que.BaseStream.Seek(PluginData.Reflexives.ReflexiveOffset(count) + PluginData.Location(asdf), SeekOrigin.Begin)
                     asdf4 = que.ReadChars(PluginData.OtherStuff(asdf))
                     If PluginData.OtherOtherStuff(asdf) <> "Invisible" Then
                         Dim box As New System.Windows.Forms.TextBox
@@ -453,7 +453,7 @@ DoWork:
                     flagcount = Math.Floor([typeof] / 8)
                     redir = [typeof] - (flagcount * 8)
                     temp1 = PluginData.Reflexives.ReflexiveOffset(count) + PluginData.Location(asdf) + flagcount
-                    que.BaseStream.Seek(temp1, 0)
+                    que.BaseStream.Seek(temp1, SeekOrigin.Begin)
                     tempbit = Hex(que.ReadByte())
                     If Len(tempbit) = 1 Then tempbit = "0" + tempbit
                     temp1 = 0
@@ -486,7 +486,7 @@ DoWork:
                 If PluginData.Type(asdf) = "Ident" Then
                     Dim j2, asdf4 As Object
                     j2 = PluginData.Reflexives.ReflexiveOffset(count) + PluginData.Location(asdf)
-                    que.BaseStream.Seek(j2, 0)
+                    que.BaseStream.Seek(j2, SeekOrigin.Begin)
                     asdf4 = que.ReadInt32
                     Dim refcount, describe, box2 As Object
                     refcount = FindByID(asdf4)
@@ -581,11 +581,11 @@ DoWork:
                     Dim box As System.Windows.Forms.ComboBox
 
                     searchthru = PluginData.Reflexives.ReflexiveOffset(count) + PluginData.OtherOtherStuff(asdf)
-                    que.BaseStream.Seek(searchthru, 0)
+                    que.BaseStream.Seek(searchthru, SeekOrigin.Begin)
                     tempjunk = que.ReadInt16
 
                     searchthru = my.Offset(map.SelectedTag) + PluginData.Location(asdf)
-                    que.BaseStream.Seek(searchthru, 0)
+                    que.BaseStream.Seek(searchthru, SeekOrigin.Begin)
                     g = que.ReadInt32
 
                     temp = que.ReadInt32 - map.SecondaryMagic
@@ -596,7 +596,7 @@ DoWork:
                     box = New System.Windows.Forms.ComboBox
                     For dl1 = 0 To g - 1
                         If PluginData.OtherOtherCrap(asdf) = "Ident" Then
-                            que.BaseStream.Seek(temp + (dl1 * PluginData.ChunkSize(asdf)) + PluginData.OtherStuff(asdf), 0)
+                            que.BaseStream.Seek(temp + (dl1 * PluginData.ChunkSize(asdf)) + PluginData.OtherStuff(asdf), SeekOrigin.Begin)
                             cbx2 = que.ReadInt32
                             If cbx2 = -1 Or FindByID(cbx2) = -1 Then
                                 ra(dl1) = "Nulled Out"
@@ -605,7 +605,7 @@ DoWork:
                             End If
                             box.Items.Add(Trim(Str(dl1)) + " - " + ra(dl1))
                         ElseIf PluginData.OtherOtherCrap(asdf) = "String" Then
-                            que.BaseStream.Seek(temp + (dl1 * PluginData.ChunkSize(asdf)) + PluginData.OtherStuff(asdf), 0)
+                            que.BaseStream.Seek(temp + (dl1 * PluginData.ChunkSize(asdf)) + PluginData.OtherStuff(asdf), SeekOrigin.Begin)
                             Dim tempstring As String
                             tempstring = que.ReadChars(PluginData.OtherShit(asdf))
                             ra(dl1) = tempstring

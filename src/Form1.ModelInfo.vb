@@ -19,7 +19,7 @@ Partial Public Class Form1
         Dim gamombers, ix, iix
 
         For x = 0 To 2
-            writer.BaseStream.Seek(offset + chpointerloc(x), 0)
+            writer.BaseStream.Seek(offset + chpointerloc(x), SeekOrigin.Begin)
             chunkcount(x) = writer.ReadInt32()
             chunkoffset(x) = writer.ReadInt32() - map.SecondaryMagic
         Next
@@ -44,7 +44,7 @@ Partial Public Class Form1
         ReDim h2x.ModelData.xyz.nX(chunkcount(2) - 1)
         ReDim h2x.ModelData.xyz.nY(chunkcount(2) - 1)
         ReDim h2x.ModelData.xyz.nZ(chunkcount(2) - 1)
-        writer.BaseStream.Seek(chunkoffset(0), 0)
+        writer.BaseStream.Seek(chunkoffset(0), SeekOrigin.Begin)
 
         h2x.ModelData.MinX = writer.ReadSingle()
         h2x.ModelData.MaxX = writer.ReadSingle()
@@ -63,14 +63,14 @@ Partial Public Class Form1
         md = 0
         ReDim h2x.ModelData.ModelOrder(500)
         For x = 0 To chunkcount(1) - 1
-            writer.BaseStream.Seek(chunkoffset(1) + (x * 16), 0)
+            writer.BaseStream.Seek(chunkoffset(1) + (x * 16), SeekOrigin.Begin)
             y = writer.ReadInt16()
             h2x.ModelData.LODName(x) = item.itemname(y)
             ilist = writer.ReadInt16
             y = writer.ReadInt32
             y = writer.ReadInt32
             ipointer = writer.ReadInt32() - map.SecondaryMagic
-            writer.BaseStream.Seek(ipointer, 0)
+            writer.BaseStream.Seek(ipointer, SeekOrigin.Begin)
             gamombers = writer.ReadInt16
             ReDim h2x.ModelData.LODName2(x)(0)
             h2x.ModelData.LODName2(x)(0) = item.itemname(gamombers)
@@ -96,7 +96,7 @@ Partial Public Class Form1
         Next
         ss = 0
         For x = 0 To chunkcount(2) - 1
-            writer.BaseStream.Seek(chunkoffset(2) + 4 + (92 * x), 0)
+            writer.BaseStream.Seek(chunkoffset(2) + 4 + (92 * x), SeekOrigin.Begin)
 
 
             h2x.ModelData.VerticeCount(x) = writer.ReadInt16
@@ -111,7 +111,7 @@ Partial Public Class Form1
             ReDim h2x.ModelData.xyz.nY(x)(h2x.ModelData.VerticeCount(x) - 1)
             ReDim h2x.ModelData.xyz.nZ(x)(h2x.ModelData.VerticeCount(x) - 1)
 
-            writer.BaseStream.Seek(chunkoffset(2) + (92 * x) + 56, 0)
+            writer.BaseStream.Seek(chunkoffset(2) + (92 * x) + 56, SeekOrigin.Begin)
 
             check = writer.ReadInt32
             current = Hex(check)
@@ -162,27 +162,27 @@ Partial Public Class Form1
 
             clone = 0
 
-            writer.BaseStream.Seek(h2x.ModelData.RawOffset(x), 0)
+            writer.BaseStream.Seek(h2x.ModelData.RawOffset(x), SeekOrigin.Begin)
             h2x.ModelData.RawData(x) = writer.ReadBytes(h2x.ModelData.RawSize(x))
 
 
-            writer.BaseStream.Seek(h2x.ModelData.RawOffset(x) + 8, 0)
+            writer.BaseStream.Seek(h2x.ModelData.RawOffset(x) + 8, SeekOrigin.Begin)
             h2x.ModelData.InfoBlockCount(x) = writer.ReadInt16
             If h2x.ModelData.InfoBlockCount(x) > 0 Then _
                 clone = clone + 4
             ReDim h2x.ModelData.IndiceCount2(x)(h2x.ModelData.InfoBlockCount(x) - 1)
             ReDim h2x.ModelData.IndiceStart(x)(h2x.ModelData.InfoBlockCount(x) - 1)
-            writer.BaseStream.Seek(h2x.ModelData.RawOffset(x) + 16, 0)
+            writer.BaseStream.Seek(h2x.ModelData.RawOffset(x) + 16, SeekOrigin.Begin)
             h2x.ModelData.UnkCount1(x) = writer.ReadInt16
             If h2x.ModelData.UnkCount1(x) > 0 Then _
                 clone = clone + 4
-            writer.BaseStream.Seek(h2x.ModelData.RawOffset(x) + 24, 0)
+            writer.BaseStream.Seek(h2x.ModelData.RawOffset(x) + 24, SeekOrigin.Begin)
             h2x.ModelData.UnkCount2(x) = writer.ReadInt16
             If h2x.ModelData.UnkCount2(x) > 0 Then _
                 clone = clone + 4
-            writer.BaseStream.Seek(h2x.ModelData.RawOffset(x) + 64, 0)
+            writer.BaseStream.Seek(h2x.ModelData.RawOffset(x) + 64, SeekOrigin.Begin)
             h2x.ModelData.UnkCount3(x) = writer.ReadInt16
-            writer.BaseStream.Seek(h2x.ModelData.RawOffset(x) + 40, 0)
+            writer.BaseStream.Seek(h2x.ModelData.RawOffset(x) + 40, SeekOrigin.Begin)
             h2x.ModelData.IndiceCount(x) = writer.ReadInt16
             y = writer.ReadInt16
             Dim b As Integer()
@@ -199,11 +199,11 @@ Partial Public Class Form1
                 End If
             Next
             For x2 = 0 To h2x.ModelData.InfoBlockCount(x) - 1
-                writer.BaseStream.Seek(h2x.ModelData.RawOffset(x) + b(0) + 4 + (72 * x2) + 6, 0)
+                writer.BaseStream.Seek(h2x.ModelData.RawOffset(x) + b(0) + 4 + (72 * x2) + 6, SeekOrigin.Begin)
                 h2x.ModelData.IndiceStart(x)(x2) = writer.ReadInt16
                 h2x.ModelData.IndiceCount2(x)(x2) = writer.ReadInt16
 
-                writer.BaseStream.Seek(h2x.ModelData.RawOffset(x) + b(0) + 4 + (72 * x2) + 48, 0)
+                writer.BaseStream.Seek(h2x.ModelData.RawOffset(x) + b(0) + 4 + (72 * x2) + 48, SeekOrigin.Begin)
                 h2x.ModelData.MinnX = writer.ReadSingle
                 h2x.ModelData.MinnY = writer.ReadSingle
                 h2x.ModelData.MinnZ = writer.ReadSingle
@@ -217,7 +217,7 @@ Partial Public Class Form1
             chunkoffset(1) = h2x.ModelData.RawOffset(x) + (b(0)) + h2x.ModelData.InfoBlockCount(x) * 72 + (h2x.ModelData.UnkCount1(x) * 8) + (h2x.ModelData.UnkCount2(x) * 20) + 4 + clone
             clone = clone + 4
 
-            writer.BaseStream.Seek(chunkoffset(1), 0)
+            writer.BaseStream.Seek(chunkoffset(1), SeekOrigin.Begin)
 
             For x2 = 0 To h2x.ModelData.IndiceCount(x) - 1
                 h2x.ModelData.Indices(x)(x2) = writer.ReadInt16
@@ -232,7 +232,7 @@ Partial Public Class Form1
                 ilist = 0
                 Dim flag As Boolean = False
                 Do
-                    writer.BaseStream.Seek(chunkoffset(1) + (iix * 2), 0)
+                    writer.BaseStream.Seek(chunkoffset(1) + (iix * 2), SeekOrigin.Begin)
                     ipointer = writer.ReadInt16
                     gcounter = writer.ReadInt16
                     gamombers = writer.ReadInt16
@@ -280,7 +280,7 @@ Partial Public Class Form1
             Next
             For x2 = 0 To h2x.ModelData.VerticeCount(x) - 1
                 ilist = chunkoffset(2) + (x2 * stride)
-                writer.BaseStream.Seek(ilist, 0)
+                writer.BaseStream.Seek(ilist, SeekOrigin.Begin)
                 sv = writer.ReadInt16
                 h2x.ModelData.xyz.X(x)(x2) = Signed16ToFloat(sv, h2x.ModelData.MinX, h2x.ModelData.MaxX)
                 sv = writer.ReadInt16
@@ -291,7 +291,7 @@ Partial Public Class Form1
             '*
             clone = chunkoffset(2) + (h2x.ModelData.VerticeCount(x) * stride) + 4
             For x2 = 0 To h2x.ModelData.VerticeCount(x) - 1
-                writer.BaseStream.Seek(clone + (x2 * 4), 0)
+                writer.BaseStream.Seek(clone + (x2 * 4), SeekOrigin.Begin)
                 sv = writer.ReadInt16
                 h2x.ModelData.xyz.U(x)(x2) = Signed16ToFloat(sv, h2x.ModelData.MinU, h2x.ModelData.MaxU)
 
@@ -304,7 +304,7 @@ Partial Public Class Form1
 
             For x2 = 0 To h2x.ModelData.VerticeCount(x) - 1
                 gamombers = ilist + (x2 * 12)
-                writer.BaseStream.Seek(gamombers, 0)
+                writer.BaseStream.Seek(gamombers, SeekOrigin.Begin)
                 sv = writer.ReadInt16
                 h2x.ModelData.xyz.nX(x)(x2) = Signed16ToFloat(sv, -1, 1)
                 sv = writer.ReadInt16

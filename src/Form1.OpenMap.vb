@@ -20,7 +20,6 @@ Partial Public Class Form1
 
         Dim bw As BinaryReader 'Binary Reader
         Dim fs As FileStream
-        Dim str2bw As StreamReader 'String reader object
 
         Dim i, j, k, h, n, PC
         Dim p, p2, p4, pL
@@ -38,10 +37,6 @@ Partial Public Class Form1
         ' FileMode.Open throws if the file is missing, before any state is touched.
         fs = New FileStream(OpenFileDialog1.FileName, FileMode.Open)
         bw = New BinaryReader(fs)
-
-        'Open Reader File, and Read String File
-
-        str2bw = New StreamReader(fs)
 
         map.SelectedTag = -1
 
@@ -71,13 +66,13 @@ Partial Public Class Form1
         map.ItemsStringsOffset = bw.ReadInt32()
 
         'Map Name
-        bw.BaseStream.Seek(&H198, &H0)
+        bw.BaseStream.Seek(&H198, SeekOrigin.Begin)
         map.MapName = New String(bw.ReadChars(36))
 
         Me.Text = "h2x - " + map.MapName
 
         'Scenario Name
-        bw.BaseStream.Seek(444, 0)
+        bw.BaseStream.Seek(444, SeekOrigin.Begin)
         ' Trim removes spaces only, so any null characters from the fixed 64-char field stay in
         ' the name.
         map.ScenarioName = Trim(New String(bw.ReadChars(64)))
@@ -102,7 +97,7 @@ Partial Public Class Form1
         End If
 
         'File Offsets and Sizes
-        bw.BaseStream.Seek(&H2C0, &H0) '704
+        bw.BaseStream.Seek(&H2C0, SeekOrigin.Begin) '704
         map.FileCount = bw.ReadInt32
 
         map.FileTableOffset = bw.ReadInt32
@@ -124,7 +119,7 @@ Partial Public Class Form1
         End If
 
         'Primary Magic, Tag Index Address
-        bw.BaseStream.Seek(map.IndexOffset, &H0)
+        bw.BaseStream.Seek(map.IndexOffset, SeekOrigin.Begin)
         ' The value at the index start is an address; subtracting IndexOffset + 32 gives the magic
         ' that turns index addresses into file offsets.
         map.PrimaryMagic = bw.ReadInt32 - (map.IndexOffset + 32)
@@ -151,7 +146,7 @@ Partial Public Class Form1
         'Get Tag Names
         Dim tmp6 As Object = 0
         Dim tmp7 As Object = 0
-        bw.BaseStream.Seek(map.FileTableOffset, &H0)
+        bw.BaseStream.Seek(map.FileTableOffset, SeekOrigin.Begin)
 
         ' Names are null-terminated. Extra zero bytes are skipped so padding never produces empty
         ' names, and name n is later shown for tag n.
@@ -181,7 +176,7 @@ Partial Public Class Form1
                             ' The loop has consumed the first byte of the next name; stepping back
                             ' one and seeking there makes the outer loop read it again.
                             tmp6 = tmp6 - 1 '<- fix, otherwise it reads one char of the next filename
-                            bw.BaseStream.Seek(map.FileTableOffset + tmp6, 0)
+                            bw.BaseStream.Seek(map.FileTableOffset + tmp6, SeekOrigin.Begin)
                             Exit Do
                         End If
 
@@ -200,10 +195,7 @@ Partial Public Class Form1
         ReDim map.TagTypes(10000)
 
         'Load Tags Start
-        bw.BaseStream.Seek(map.TagsOffset, &H0)
-
-        Dim tmp10 As Object
-        tmp10 = 0
+        bw.BaseStream.Seek(map.TagsOffset, SeekOrigin.Begin)
 
         ' Grows the tag arrays only when the header count exceeds the preallocated 10001 slots.
         If map.MetaCount - 1 > UBound(my.TagType) Then
@@ -258,16 +250,16 @@ Partial Public Class Form1
         ReDim bsp.BSPModel4Map(bsp_chunk - 1)
 
         For i = 0 To (bsp_chunk - 1)
-            bw.BaseStream.Seek(bsp_chunki + i * 68, &H0)
+            bw.BaseStream.Seek(bsp_chunki + i * 68, SeekOrigin.Begin)
             bsp.Offset(i) = bw.ReadInt32
             bsp.Size(i) = bw.ReadInt32
             ' Each BSP has its own magic; pointers inside that BSP subtract it instead of
             ' SecondaryMagic.
             bsp.Magic(i) = bw.ReadInt32 - bsp.Offset(i)
-            bw.BaseStream.Seek(bsp_chunki + (i * 68) + 20, &H0)
+            bw.BaseStream.Seek(bsp_chunki + (i * 68) + 20, SeekOrigin.Begin)
             bsp.Tag(i) = FindByID(bw.ReadInt32)
 
-            bw.BaseStream.Seek(bsp.Offset(i) + 172, &H0)
+            bw.BaseStream.Seek(bsp.Offset(i) + 172, SeekOrigin.Begin)
             ' Geometry blocks: count at +172, entries of 176 bytes, raw offset and size at +40
             ' within each entry.
             j = CheckedCount(bw.ReadInt32, 176, bw.BaseStream)
@@ -284,7 +276,7 @@ Partial Public Class Form1
             bsp.BSPModel1Map(i) = asdf_BSPModel1Map
 
             For PC = 0 To (j - 1)
-                bw.BaseStream.Seek(k + (PC * 176) + 40, &H0)
+                bw.BaseStream.Seek(k + (PC * 176) + 40, SeekOrigin.Begin)
                 bsp.BSPModel1Offset(i)(PC) = bw.ReadInt32
                 bsp.BSPModel1Size(i)(PC) = bw.ReadInt32
 
@@ -309,7 +301,7 @@ Partial Public Class Form1
 
             Next PC
 
-            bw.BaseStream.Seek(bsp.Offset(i) + 328, &H0)
+            bw.BaseStream.Seek(bsp.Offset(i) + 328, SeekOrigin.Begin)
             ' Second geometry set: count at +328, entries of 200 bytes, raw offset and size at
             ' +40.
             j = CheckedCount(bw.ReadInt32, 200, bw.BaseStream)
@@ -324,7 +316,7 @@ Partial Public Class Form1
             bsp.BSPModel2Map(i) = asdf_BSPModel2Map
 
             For PC = 0 To (j - 1)
-                bw.BaseStream.Seek(k + (PC * 200) + 40, &H0)
+                bw.BaseStream.Seek(k + (PC * 200) + 40, SeekOrigin.Begin)
                 bsp.BSPModel2Offset(i)(PC) = bw.ReadInt32
                 bsp.BSPModel2Size(i)(PC) = bw.ReadInt32
 
@@ -345,14 +337,14 @@ Partial Public Class Form1
 
             Next PC
 
-            bw.BaseStream.Seek(bsp.Offset(i) + 580, &H0)
+            bw.BaseStream.Seek(bsp.Offset(i) + 580, SeekOrigin.Begin)
             j = bw.ReadInt32 'Count for these
             k = bw.ReadInt32 - bsp.Magic(i)
 
             ' The block at +580 is followed to its first element, whose own count at +16 lists
             ' 44-byte entries with offset and size at the start. An empty block lists none.
             If j <> 0 Then
-                bw.BaseStream.Seek(k + 16, &H0)
+                bw.BaseStream.Seek(k + 16, SeekOrigin.Begin)
                 j = CheckedCount(bw.ReadInt32, 44, bw.BaseStream)
                 k = bw.ReadInt32 - bsp.Magic(i)
             End If
@@ -367,7 +359,7 @@ Partial Public Class Form1
             bsp.BSPModel4Map(i) = asdf_BSPModel4Map
 
             For PC = 0 To (j - 1)
-                bw.BaseStream.Seek(k + (PC * 44), &H0)
+                bw.BaseStream.Seek(k + (PC * 44), SeekOrigin.Begin)
                 bsp.BSPModel4Offset(i)(PC) = bw.ReadInt32
                 bsp.BSPModel4Size(i)(PC) = bw.ReadInt32
 
@@ -388,16 +380,16 @@ Partial Public Class Form1
 
             Next PC
 
-            bw.BaseStream.Seek(bsp.Offset(i) + 8, &H0)
+            bw.BaseStream.Seek(bsp.Offset(i) + 8, SeekOrigin.Begin)
             k = bw.ReadInt32 'Offset
 
             ' A zero pointer means this BSP has no lightmap data.
             If k <> &H0 Then
                 k = k - bsp.Magic(i)
-                bw.BaseStream.Seek(k + 128, &H0)
+                bw.BaseStream.Seek(k + 128, SeekOrigin.Begin)
                 j = bw.ReadInt32 'Count for these
                 k = bw.ReadInt32 - bsp.Magic(i)
-                bw.BaseStream.Seek(k + 64, &H0)
+                bw.BaseStream.Seek(k + 64, SeekOrigin.Begin)
                 j = CheckedCount(bw.ReadInt32, 56, bw.BaseStream)
                 k = bw.ReadInt32 - bsp.Magic(i)
             Else
@@ -417,7 +409,7 @@ Partial Public Class Form1
 
             For PC = 0 To (j - 1)
                 ' Lightmap entries are 56 bytes, with raw offset and size at +12.
-                bw.BaseStream.Seek(k + (PC * 56) + 12, &H0)
+                bw.BaseStream.Seek(k + (PC * 56) + 12, SeekOrigin.Begin)
                 bsp.LightMapModelOffset(i)(PC) = bw.ReadInt32
                 bsp.LightMapModelSize(i)(PC) = bw.ReadInt32
 
@@ -465,7 +457,7 @@ Partial Public Class Form1
                 fs = New FileStream(bspmodel1_strfilename, FileMode.Open)
                 bw = New BinaryReader(fs)
 
-                bw.BaseStream.Seek(bsp.BSPModel1Offset(i)(h), &H0)
+                bw.BaseStream.Seek(bsp.BSPModel1Offset(i)(h), SeekOrigin.Begin)
                 ' ReadBlock clamps the size, so an offset past the end yields an empty array
                 ' instead of an exception.
                 bsp.BSPModel1Raw(i)(h) = ReadBlock(bw, bsp.BSPModel1Size(i)(h))
@@ -490,7 +482,7 @@ Partial Public Class Form1
                 fs = New FileStream(bspmodel2_strfilename, FileMode.Open)
                 bw = New BinaryReader(fs)
 
-                bw.BaseStream.Seek(bsp.BSPModel2Offset(i)(h), 0)
+                bw.BaseStream.Seek(bsp.BSPModel2Offset(i)(h), SeekOrigin.Begin)
                 bsp.BSPModel2Raw(i)(h) = ReadBlock(bw, bsp.BSPModel2Size(i)(h))
 
                 bw.Close()
@@ -515,7 +507,7 @@ Partial Public Class Form1
                 fs = New FileStream(bspmodel4_strfilename, FileMode.Open)
                 bw = New BinaryReader(fs)
 
-                bw.BaseStream.Seek(bsp.BSPModel4Offset(i)(h), 0)
+                bw.BaseStream.Seek(bsp.BSPModel4Offset(i)(h), SeekOrigin.Begin)
                 bsp.BSPModel4Raw(i)(h) = ReadBlock(bw, bsp.BSPModel4Size(i)(h))
 
                 bw.Close()
@@ -539,7 +531,7 @@ Partial Public Class Form1
                 fs = New FileStream(lightmap_strfilename, FileMode.Open)
                 bw = New BinaryReader(fs)
 
-                bw.BaseStream.Seek(bsp.LightMapModelOffset(i)(h), 0)
+                bw.BaseStream.Seek(bsp.LightMapModelOffset(i)(h), SeekOrigin.Begin)
                 bsp.LightMapModelRaw(i)(h) = ReadBlock(bw, bsp.LightMapModelSize(i)(h))
 
                 bw.Close()
@@ -548,8 +540,6 @@ Partial Public Class Form1
         Next i
 
         'Load BSP Tag Regs
-        Dim tagregs
-        tagregs = 0
         For i = 0 To map.MetaCount - 1
 
             ' Each sbsp tag takes its offset and size from the matching BSP block table entry,
@@ -566,15 +556,13 @@ Partial Public Class Form1
         Next i
 
         '''''''''''''''''''''''''''''''''''''''''''''''''''
-        ' Part C: Initialize TreeView and Tag Picker
+        ' Initialize TreeView and Tag Picker
 
         fs = New FileStream(OpenFileDialog1.FileName, FileMode.Open)
         bw = New BinaryReader(fs)
 
-        Dim Count
         Dim itemfoundatpos
 
-        Count = 0
         TreeView1.Nodes.Clear()
         tagtypes.Items.Clear()
         tagtypes2.Items.Clear()
@@ -583,9 +571,6 @@ Partial Public Class Form1
         TreeView1.Sorted = False
         tagtypes.Sorted = False
         tagtypes2.Sorted = False
-
-        Dim skip
-        skip = 0
 
         For i = 0 To map.MetaCount - 1
 
@@ -624,7 +609,7 @@ Partial Public Class Form1
         ReDim item.itemnameoffset(map.ItemCount - 1)
 
         For itemnum = 0 To map.ItemCount - 1
-            bw.BaseStream.Seek(map.ItemsOffset + (itemnum * 4), &H0)
+            bw.BaseStream.Seek(map.ItemsOffset + (itemnum * 4), SeekOrigin.Begin)
 
             item.itemnameoffset(itemnum) = bw.ReadInt32
 
@@ -632,7 +617,7 @@ Partial Public Class Form1
 
         ' Item strings are consecutive and null-terminated; the nth string goes to itemname(n),
         ' and reading stops after ItemCount terminators.
-        bw.BaseStream.Seek(map.ItemsStringsOffset + 0, &H0)
+        bw.BaseStream.Seek(map.ItemsStringsOffset + 0, SeekOrigin.Begin)
         idx = 0
         itemstr = ""
         Do While idx < map.ItemCount

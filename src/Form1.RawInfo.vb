@@ -37,7 +37,7 @@ Partial Public Class Form1
         anim.ReflexOffset(8) = 180
 
         For i = 0 To 8
-            g.BaseStream.Seek(offset + anim.ReflexOffset(i), 0)
+            g.BaseStream.Seek(offset + anim.ReflexOffset(i), SeekOrigin.Begin)
             anim.ReflexCount(i) = g.ReadInt32
             ' Each block is a count followed by a pointer. Subtracting SecondaryMagic turns the
             ' pointer into a file offset.
@@ -57,7 +57,7 @@ Partial Public Class Form1
         For i = 0 To anim.ReflexCount(7) - 1
             ' Each block-7 entry takes 20 bytes. The size sits at byte 4 and the flagged offset at
             ' byte 8, read right after it.
-            g.BaseStream.Seek(anim.ReflexTranslation(7) + (20 * i) + 4, 0)
+            g.BaseStream.Seek(anim.ReflexTranslation(7) + (20 * i) + 4, SeekOrigin.Begin)
             anim.RawSize(i) = g.ReadInt32
             temp = g.ReadInt32
             tempoffset = Hex$(temp)
@@ -111,7 +111,7 @@ Partial Public Class Form1
                 anim.RawData(i) = nullfiller
                 gfile = New FileStream(OpenFileDialog1.FileName, FileMode.Open)
                 g = New BinaryReader(gfile)
-                g.BaseStream.Seek(anim.RawOffset(i), 0)
+                g.BaseStream.Seek(anim.RawOffset(i), SeekOrigin.Begin)
                 anim.RawData(i) = g.ReadBytes(anim.RawSize(i))
                 g.Close()
                 gfile.Close()
@@ -138,7 +138,7 @@ Partial Public Class Form1
                     gfile1.Close()
                     Exit Function
                 End If
-                g1.BaseStream.Seek(anim.RawOffset(i), 0)
+                g1.BaseStream.Seek(anim.RawOffset(i), SeekOrigin.Begin)
                 anim.RawData(i) = g1.ReadBytes(anim.RawSize(i))
                 g1.Close()
                 gfile1.Close()
@@ -169,7 +169,7 @@ Partial Public Class Form1
         Dim n, k, count, pointer
         Dim temp As Integer
         Dim realsize = 0, nulltemp = 0, lastoffset = -1, lastsize = 0
-        g.BaseStream.Seek(offset + 68, 0)
+        g.BaseStream.Seek(offset + 68, SeekOrigin.Begin)
         count = g.ReadInt32
         pointer = g.ReadInt32 - map.SecondaryMagic
         ReDim bitm.RawOffset(count - 1), bitm.RawSize(count - 1), bitm.ExternalMap(count - 1), bitm.RawData(count - 1), bitm.SubMapCount(count - 1)
@@ -177,10 +177,10 @@ Partial Public Class Form1
             bitm.SubMapCount(n) = 0
             ReDim bitm.RawOffset(n)(5), bitm.RawSize(n)(5), bitm.ExternalMap(n)(5), bitm.RawData(n)(5)
             For k = 0 To 5
-                g.BaseStream.Seek(pointer + 116 * n + 28 + k * 4, 0)
+                g.BaseStream.Seek(pointer + 116 * n + 28 + k * 4, SeekOrigin.Begin)
                 temp = g.ReadInt32
                 If temp = -1 Then Exit For
-                g.BaseStream.Seek(pointer + 116 * n + 52 + k * 4, 0)
+                g.BaseStream.Seek(pointer + 116 * n + 52 + k * 4, SeekOrigin.Begin)
                 bitm.RawSize(n)(k) = g.ReadInt32
                 bitm.ExternalMap(n)(k) = (temp >> 30) And 3
                 bitm.RawOffset(n)(k) = temp And &H3FFFFFFF
@@ -225,7 +225,7 @@ Partial Public Class Form1
     Private Sub SingleRaw(ByVal at As Long, ByRef rawoffset As Integer, ByRef rawsize As Integer, ByRef rawmap As Integer, ByRef rawdata() As Byte)
         Dim gfile As New FileStream(OpenFileDialog1.FileName, FileMode.Open)
         Dim g As New BinaryReader(gfile)
-        g.BaseStream.Seek(at, 0)
+        g.BaseStream.Seek(at, SeekOrigin.Begin)
         Dim temp As Integer = g.ReadInt32
         rawsize = g.ReadInt32
         g.Close()
@@ -246,7 +246,7 @@ Partial Public Class Form1
         If rawmap <> 0 Then rawfile = Mid(rawfile, 1, rawfile.LastIndexOf(Path.DirectorySeparatorChar) + 1) & Choose(rawmap, "mainmenu.map", "shared.map", "single_player_shared.map")
         Dim gfile As New FileStream(rawfile, FileMode.Open)
         Dim g As New BinaryReader(gfile)
-        g.BaseStream.Seek(rawoffset, 0)
+        g.BaseStream.Seek(rawoffset, SeekOrigin.Begin)
         ReadRaw = g.ReadBytes(rawsize)
         g.Close()
         gfile.Close()

@@ -136,28 +136,28 @@ Partial Public Class Form1
         ' fits iter entries. With MetaCount 100 and iter 120 it moves 320 bytes later.
         LoadVar = map.FileSize - (map.TagsOffset + (map.MetaCount * 16))
         Dim metadata((LoadVar - 1)) As Byte
-        scripts.BaseStream.Seek((map.TagsOffset + (map.MetaCount * 16)), 0)
+        scripts.BaseStream.Seek((map.TagsOffset + (map.MetaCount * 16)), SeekOrigin.Begin)
         metadata = scripts.ReadBytes(LoadVar)
 
         Dim rdsc1 As BinaryWriter = New BinaryWriter(Reader)
-        rdsc1.BaseStream.Seek(map.TagsOffset + (iter * 16), 0)
+        rdsc1.BaseStream.Seek(map.TagsOffset + (iter * 16), SeekOrigin.Begin)
         rdsc1.BaseStream.Write(metadata, 0, metadata.Length)
 
         Dim temppuah As Integer
         Dim temppuah2 As Integer
         temppuah = iter
         ' The new tag count is stored at IndexOffset + 24 and at header offset 704.
-        rdsc1.BaseStream.Seek(map.IndexOffset + 24, 0)
+        rdsc1.BaseStream.Seek(map.IndexOffset + 24, SeekOrigin.Begin)
         rdsc1.Write(temppuah)
         temppuah2 = iter
-        rdsc1.BaseStream.Seek(704, 0)
+        rdsc1.BaseStream.Seek(704, SeekOrigin.Begin)
         rdsc1.Write(temppuah2)
 
         Dim meta2start As Integer
         ' MetaStart moves by the same change in index size. map.MetaStart is updated because every
         ' meta offset below is based on it.
         meta2start = (map.MetaStart - (map.MetaCount * 16)) + (iter * 16)
-        rdsc1.BaseStream.Seek(20, 0)
+        rdsc1.BaseStream.Seek(20, SeekOrigin.Begin)
         rdsc1.Write(meta2start)
         map.MetaStart = meta2start
 
@@ -188,7 +188,7 @@ Partial Public Class Form1
             FileSize(i) = BinaryFile.Length
             ReDim ItemReadArray((BinaryFile.Length - 1))
             datatableoffset(i) = ItemReadArray
-            binaryfileread.BaseStream.Seek(0, 0)
+            binaryfileread.BaseStream.Seek(0, SeekOrigin.Begin)
             datatableoffset(i) = binaryfileread.ReadBytes(BinaryFile.Length)
             binaryfileread.Close()
             BinaryFile.Close()
@@ -257,7 +257,7 @@ Partial Public Class Form1
         ReDim data5array(FileTotalOffset5 - 1)
 
 
-        rdsb2.BaseStream.Seek(map.FileTableOffset + map.FileTableSize, 0)
+        rdsb2.BaseStream.Seek(map.FileTableOffset + map.FileTableSize, SeekOrigin.Begin)
         data5array = rdsb2.ReadBytes(FileTotalOffset5)
 
         rdsb2.Close()
@@ -274,7 +274,7 @@ Partial Public Class Form1
             Application.DoEvents()
 
             Filetableoffset(i) = offsetcount
-            rdst2.BaseStream.Seek(map.FileTableOffset + offsetcount, 0)
+            rdst2.BaseStream.Seek(map.FileTableOffset + offsetcount, SeekOrigin.Begin)
             ' Each name is null-terminated, and Filetableoffset keeps its start within the table;
             ' "a\b" takes 4 bytes.
             Dim FilterName As String = tagref(i) + Chr(0)
@@ -288,7 +288,7 @@ Partial Public Class Form1
         rdsc2 = New BinaryWriter(Reader)
         rdsb2 = New BinaryReader(Reader)
 
-        rdsc2.BaseStream.Seek(map.FileTableOffset + (offsetcount), 0)
+        rdsc2.BaseStream.Seek(map.FileTableOffset + (offsetcount), SeekOrigin.Begin)
         rdsc2.BaseStream.Write(data5array, 0, data5array.Length)
 
 
@@ -299,38 +299,38 @@ Partial Public Class Form1
         ' of iter entries. They are read before the new index is written over their start.
         FileTotalOffset5 = (map.FileSize - (map.FilesIndex + (map.FileCount * 4)))
         ReDim data5array(FileTotalOffset5 - 1)
-        rdsb2.BaseStream.Seek(map.FilesIndex + (map.FileCount * 4), 0)
+        rdsb2.BaseStream.Seek(map.FilesIndex + (map.FileCount * 4), SeekOrigin.Begin)
         data5array = rdsb2.ReadBytes(FileTotalOffset5)
 
-        rdsc2.BaseStream.Seek(map.FilesIndex, 0)
+        rdsc2.BaseStream.Seek(map.FilesIndex, SeekOrigin.Begin)
         For i = 0 To iter - 1
             ProgressBar1.Value = i / ((iter - 1) / 100)
             Application.DoEvents()
             rdsc2.Write(Filetableoffset(i))
         Next i
 
-        rdsc2.BaseStream.Seek((map.FilesIndex + (iter * 4)), 0)
+        rdsc2.BaseStream.Seek((map.FilesIndex + (iter * 4)), SeekOrigin.Begin)
         rdsc2.BaseStream.Write(data5array, 0, data5array.Length)
 
         Dim FileNameIndexChange As Integer
         ' IndexOffset moves by both the name-table and the name-index change, and is stored at
         ' header offset 16.
         FileNameIndexChange = (map.IndexOffset - map.FileTableSize) + offsetcount - (map.FileCount * 4) + (iter * 4)
-        rdsc2.BaseStream.Seek(16, 0)
+        rdsc2.BaseStream.Seek(16, SeekOrigin.Begin)
         rdsc2.Write(FileNameIndexChange)
         map.IndexOffset = FileNameIndexChange
 
-        rdsc2.BaseStream.Seek(map.IndexOffset + 12, 0)
+        rdsc2.BaseStream.Seek(map.IndexOffset + 12, SeekOrigin.Begin)
         ' The index header at +12 receives the ident of slot 3.
         rdsc2.Write(TagTypeBinary(3))
 
         Dim filetableinfoaddition As Integer
         filetableinfoaddition = offsetcount
         ' The new name-table length goes to 712 and the name index offset to 716.
-        rdsc2.BaseStream.Seek(712, 0)
+        rdsc2.BaseStream.Seek(712, SeekOrigin.Begin)
         rdsc2.Write(filetableinfoaddition)
 
-        rdsc2.BaseStream.Seek(716, 0)
+        rdsc2.BaseStream.Seek(716, SeekOrigin.Begin)
         rdsc2.Write(map.FilesIndex)
 
         rdsb2.Close()
@@ -366,12 +366,12 @@ Partial Public Class Form1
             matgfile = New FileStream(OpenFileDialog1.FileName, FileMode.Open)
             Dim matgbinaryreader As BinaryWriter
             matgbinaryreader = New BinaryWriter(matgfile)
-            matgbinaryreader.BaseStream.Seek(NewAddCount, 0)
+            matgbinaryreader.BaseStream.Seek(NewAddCount, SeekOrigin.Begin)
             ' Overwrite existing bytes
             matgbinaryreader.BaseStream.Write(datatableoffset(i), 0, FileSize(i))
 
             ' Index entry i is 16 bytes: class, ident, address, size.
-            matgbinaryreader.BaseStream.Seek(((map.TagsOffset - map.FileTableSize + offsetcount - (map.FileCount * 4)) + (iter * 4)) + (i * 16), 0)
+            matgbinaryreader.BaseStream.Seek(((map.TagsOffset - map.FileTableSize + offsetcount - (map.FileCount * 4)) + (iter * 4)) + (i * 16), SeekOrigin.Begin)
             Dim tagtypebinary1 As Byte
             ' The class is written last character first, so "bitm" is stored as m, t, i, b.
             tagtypebinary1 = Val(Asc(Mid(tagtype(i), 4, 1)))
@@ -410,7 +410,7 @@ Partial Public Class Form1
                     OffsetToFind = Mid(OffsetToFind, 1, InStr(OffsetToFind, "|") - 1)
                     Dim temp1, temp3
                     If ((OffsetToFind = tagref(i)) And (ClassToFind = tagtype(i))) Then
-                        matgbinaryreader.Seek((NewAddCount + TagOffsetString), 0)
+                        matgbinaryreader.Seek((NewAddCount + TagOffsetString), SeekOrigin.Begin)
                         matgbinaryreader.Write(TagTypeBinary(i))
                     Else
                         temp1 = 0
@@ -419,7 +419,7 @@ Partial Public Class Form1
                             If (Trim(tagtype(temp1)) = Trim(ClassToFind)) Then
                                 If (Trim(OffsetToFind) = Trim(tagref(temp1))) Then
                                     ' ITs perfect, change it and win
-                                    matgbinaryreader.Seek((NewAddCount + TagOffsetString), 0)
+                                    matgbinaryreader.Seek((NewAddCount + TagOffsetString), SeekOrigin.Begin)
                                     matgbinaryreader.Write(TagTypeBinary(temp1))
                                     Exit For
                                 Else
@@ -429,7 +429,7 @@ Partial Public Class Form1
 
                             If (temp1 = ((iter) - 1)) Then
                                 If (temp3 <> -1) Then
-                                    matgbinaryreader.Seek((NewAddCount + TagOffsetString), 0)
+                                    matgbinaryreader.Seek((NewAddCount + TagOffsetString), SeekOrigin.Begin)
                                     matgbinaryreader.Write(TagTypeBinary(temp3))
                                 End If
                             End If
@@ -474,7 +474,7 @@ Partial Public Class Form1
                         Next
                     End If
 
-                    matgbinaryreader.BaseStream.Seek(NewAddCount + firstposuno + 4, 0)
+                    matgbinaryreader.BaseStream.Seek(NewAddCount + firstposuno + 4, SeekOrigin.Begin)
                     matgbinaryreader.Write(tempweezy)
 
                     ' Reflexives are kept in record order, and the mode pass below uses entry 2.
@@ -504,7 +504,7 @@ Partial Public Class Form1
                     For temp1x = 0 To map.ItemCount - 1
                         If (temp5 = item.itemname(temp1x)) Then
                             temp1 = temp1x
-                            matgbinaryreader.Seek(NewAddCount + temp3, 0)
+                            matgbinaryreader.Seek(NewAddCount + temp3, SeekOrigin.Begin)
                             matgbinaryreader.Write(temp1)
 
                             ' A name longer than 255 characters throws OverflowException here.
@@ -517,7 +517,7 @@ Partial Public Class Form1
                         End If
                         If (temp1x = map.ItemCount - 1) Then
                             defaultindex = 1
-                            matgbinaryreader.Seek(NewAddCount + temp3, 0)
+                            matgbinaryreader.Seek(NewAddCount + temp3, SeekOrigin.Begin)
                             matgbinaryreader.Write(defaultindex)
 
                             defaultlength = 7
@@ -624,29 +624,29 @@ Partial Public Class Form1
         ResultCalcInt = Math.Ceiling((sizeincrease / (65536)))
         ArraySizeTotal = ((ResultCalcInt * 65536) - sizeincrease) + newstartoffset
         Dim ScenarioOffsets(ArraySizeTotal - 1) As Byte
-        rdsc2.BaseStream.Seek(Reader.Length, 0)
+        rdsc2.BaseStream.Seek(Reader.Length, SeekOrigin.Begin)
         rdsc2.BaseStream.Write(ScenarioOffsets, 0, ScenarioOffsets.Length)
 
         Dim headervalue As Integer
         ' Header sizes at 8, 24 and 28 grow by the same padded amount.
         headervalue = map.FileSize + (ResultCalcInt * 65536)
-        rdsc2.BaseStream.Seek(8, 0)
+        rdsc2.BaseStream.Seek(8, SeekOrigin.Begin)
         rdsc2.Write(headervalue)
 
         headervalue = map.MetaSize + (ResultCalcInt * 65536)
-        rdsc2.BaseStream.Seek(24, 0)
+        rdsc2.BaseStream.Seek(24, SeekOrigin.Begin)
         rdsc2.Write(headervalue)
 
         headervalue = map.CombinedSize + (ResultCalcInt * 65536)
-        rdsc2.BaseStream.Seek(28, 0)
+        rdsc2.BaseStream.Seek(28, SeekOrigin.Begin)
         rdsc2.Write(headervalue)
 
-        rdsb2.BaseStream.Seek(344, 0)
+        rdsb2.BaseStream.Seek(344, SeekOrigin.Begin)
         Dim tempenobe2 As Integer
         ' The value at 344 is shifted by the name-table and name-index changes.
         tempenobe2 = (rdsb2.ReadInt32 - map.FileTableSize + offsetcount - (map.FileCount * 4)) + (iter * 4)
 
-        rdsc2.BaseStream.Seek(344, 0)
+        rdsc2.BaseStream.Seek(344, SeekOrigin.Begin)
         rdsc2.Write(tempenobe2)
         rdsc2.Close()
         Reader.Close()
@@ -670,7 +670,7 @@ Partial Public Class Form1
                 BitIwriter = New BinaryWriter(tempfilestreambitm)
                 ' A bitm meta holds the element count at +68 and its pointer at +72. Each element
                 ' is 116 bytes with up to six raw offsets from +28, ended early by -1.
-                BitIreader.BaseStream.Seek(my.Offset(i) + 68, 0)
+                BitIreader.BaseStream.Seek(my.Offset(i) + 68, SeekOrigin.Begin)
                 tempstring10bi = BitIreader.ReadInt32
 
                 'insert writing the new values for the bitm
@@ -679,7 +679,7 @@ Partial Public Class Form1
                 Dim i8, i5 As Object
                 For i8 = 0 To tempstring10bi - 1
                     For i5 = 0 To 5
-                        BitIreader.BaseStream.Seek((tempblah + 116 * i8) + 28 + (i5 * 4), 0)
+                        BitIreader.BaseStream.Seek((tempblah + 116 * i8) + 28 + (i5 * 4), SeekOrigin.Begin)
                         Dim templtmp3 As Integer
                         templtmp3 = BitIreader.ReadInt32
                         If (templtmp3 = -1) Then
@@ -688,7 +688,7 @@ Partial Public Class Form1
                         ' Raw offsets move by the name-table and name-index changes.
                         templtmp3 = templtmp3 + ((-map.FileTableSize + offsetcount - (map.FileCount * 4)) + (iter * 4))
 
-                        BitIwriter.BaseStream.Seek((tempblah + 116 * i8) + 28 + (i5 * 4), 0)
+                        BitIwriter.BaseStream.Seek((tempblah + 116 * i8) + 28 + (i5 * 4), SeekOrigin.Begin)
                         Dim h2xTemp1 As Object
                         Dim h2xTemp2 As Object
                         ' Only the leading hex digit of an eight-digit value is passed to

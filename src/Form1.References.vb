@@ -20,7 +20,7 @@ Partial Public Class Form1
 #End Region
 
     Private Sub dependency_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles dependency.Click
-        Dim x, xx, yy, y, getit
+        Dim x, xx, y, getit
 
         ' While the plugin panel is shown, these toggles do nothing.
         If pluginpanel.Visible = True Then Exit Sub
@@ -115,7 +115,7 @@ Partial Public Class Form1
     End Sub
 
     Private Sub loneid_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles loneid.Click
-        Dim x, xx, yy, y, getit
+        Dim x, xx, y, getit
 
         If pluginpanel.Visible = True Then Exit Sub
 
@@ -238,16 +238,16 @@ Partial Public Class Form1
         Dim fs As New IO.FileStream(OpenFileDialog1.FileName, IO.FileMode.Open)
         Dim bw As New IO.BinaryWriter(fs)
         If prog.ShowItems Then
-            bw.Seek(my.Offset(map.SelectedTag) + my.CurrentItemsOff(row), 0)
+            bw.Seek(my.Offset(map.SelectedTag) + my.CurrentItemsOff(row), IO.SeekOrigin.Begin)
             bw.Write(CShort(names.SelectedIndex))
             bw.Write(CByte(0))
             bw.Write(CByte(Len(names.Text)))
         ElseIf prog.ShowDepend Then
-            bw.Seek(my.Offset(map.SelectedTag) + dep.Location(row) - 4, 0)
+            bw.Seek(my.Offset(map.SelectedTag) + dep.Location(row) - 4, IO.SeekOrigin.Begin)
             bw.Write(StrReverse(tagtypes2.Text).ToCharArray())
             If picked = -1 Then bw.Write(-1) Else bw.Write(my.Ident(picked))
         ElseIf prog.ShowLoneID And picked <> -1 Then
-            bw.Seek(my.Offset(map.SelectedTag) + lone.Location(row), 0)
+            bw.Seek(my.Offset(map.SelectedTag) + lone.Location(row), IO.SeekOrigin.Begin)
             bw.Write(my.Ident(picked))
         End If
         bw.Close()
@@ -283,7 +283,7 @@ Partial Public Class Form1
 
     Private Sub tagtypes2_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tagtypes2.SelectedIndexChanged
         'This is called when the user chooses a different tag type from the ComboBox dropdown list.
-        Dim x, y
+        Dim x
 
         names.Items.Clear()
 

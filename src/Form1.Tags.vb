@@ -36,8 +36,7 @@ Partial Public Class Form1
         Dim bw As New BinaryWriter(fs)
         Dim x As Integer = 0
         Dim y
-        ' Seek origin 0 is SeekOrigin.Begin.
-        br.BaseStream.Seek(2048, 0)
+        br.BaseStream.Seek(2048, SeekOrigin.Begin)
         ' Only whole words are read; up to three trailing bytes are left out. For example, a
         ' 6146-byte file gives (6146 - 2048) / 4 - 1 = 1023.5, so words 0 to 1023 are XORed and
         ' the last two bytes are not.
@@ -45,7 +44,7 @@ Partial Public Class Form1
             x = x Xor br.ReadInt32()
         Next
         ' Offset 720 is below 2048, so the stored checksum is never part of its own input.
-        bw.BaseStream.Seek(720, 0)
+        bw.BaseStream.Seek(720, SeekOrigin.Begin)
         bw.Write(x)
         ' Closing the reader also closes fs, which flushes the written checksum to disk.
         br.Close()
