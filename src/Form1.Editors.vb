@@ -25,7 +25,7 @@ Partial Public Class Form1
         ' Store each reflexive combo's chosen chunk index before redrawing, so the plugin is
         ' rebuilt at those positions.
         For x As Object = 0 To PluginData.Controls.ReflexCount - 1
-            Dim b As ComboBox = PluginData.TabXXX(PluginData.Controls.ReflexiveTab(x)).Controls(PluginData.Controls.ReflexiveControlNumber(x))
+            Dim b As ComboBox = PluginData.TabPages(PluginData.Controls.ReflexiveTab(x)).Controls(PluginData.Controls.ReflexiveControlNumber(x))
             PluginData.Reflexives.ReflexPosition(PluginData.Controls.ReflexiveControlLoc(x)) = b.SelectedIndex
         Next x
 
@@ -45,7 +45,7 @@ Partial Public Class Form1
             If PluginData.Controls.Type(i) = "Int16" Then
                 ' Each field opens and closes the file on its own, so each write reaches the file
                 ' before the next field is handled.
-                Dim single1 As Int16 = Val(PluginData.tabxxx(num).controls(num2).text)
+                Dim single1 As Int16 = Val(PluginData.TabPages(num).controls(num2).text)
                 Dim fs As New System.IO.FileStream(OpenFileDialog1.FileName, System.IO.FileMode.Open)
                 Dim write As New System.IO.BinaryWriter(fs)
                 write.BaseStream.Seek(PluginData.Controls.ReflexiveOffset(i), IO.SeekOrigin.Begin)
@@ -56,7 +56,7 @@ Partial Public Class Form1
             If PluginData.Controls.Type(i) = "Index16" Then
                 Dim fs As New System.IO.FileStream(OpenFileDialog1.FileName, System.IO.FileMode.Open)
                 Dim write As New System.IO.BinaryWriter(fs)
-                Dim b As ComboBox = PluginData.TabXXX(num).Controls(PluginData.Controls.ControlNumber(i))
+                Dim b As ComboBox = PluginData.TabPages(num).Controls(PluginData.Controls.ControlNumber(i))
                 Dim single1 As Int16 = Val(b.SelectedIndex)
                 ' The last item in the list is written as -1, not as its index.
                 If single1 = b.Items.Count - 1 Then
@@ -68,7 +68,7 @@ Partial Public Class Form1
                 fs.Close()
             End If
             If PluginData.Controls.Type(i) = "Int32" Then
-                Dim single1 As Int32 = Val(PluginData.tabxxx(num).controls(num2).text)
+                Dim single1 As Int32 = Val(PluginData.TabPages(num).controls(num2).text)
                 Dim fs As New System.IO.FileStream(OpenFileDialog1.FileName, System.IO.FileMode.Open)
                 Dim write As New System.IO.BinaryWriter(fs)
                 write.BaseStream.Seek(PluginData.Controls.ReflexiveOffset(i), IO.SeekOrigin.Begin)
@@ -80,18 +80,18 @@ Partial Public Class Form1
                 Dim fs As New System.IO.FileStream(OpenFileDialog1.FileName, System.IO.FileMode.Open)
                 Dim write As New System.IO.BinaryWriter(fs)
                 write.BaseStream.Seek(PluginData.Controls.ReflexiveOffset(i), IO.SeekOrigin.Begin)
-                Dim single1 As Single = Val(PluginData.tabxxx(num).controls(num2).text)
+                Dim single1 As Single = Val(PluginData.TabPages(num).controls(num2).text)
                 write.Write(single1)
                 write.Close()
                 fs.Close()
             End If
             ' A script whose stored value names no item shows nothing selected, and is left as it is.
-            If PluginData.Controls.Type(i) = "Script" AndAlso PluginData.TabXXX(num).Controls(num2).SelectedIndex <> -1 Then
+            If PluginData.Controls.Type(i) = "Script" AndAlso PluginData.TabPages(num).Controls(num2).SelectedIndex <> -1 Then
                 Dim fs As New System.IO.FileStream(OpenFileDialog1.FileName, System.IO.FileMode.Open)
                 Dim write As New System.IO.BinaryWriter(fs)
                 write.BaseStream.Seek(PluginData.Controls.ReflexiveOffset(i), IO.SeekOrigin.Begin)
-                Dim d As ComboBox = PluginData.TabXXX(num).Controls(num2)
-                Dim newitemtext As String = PluginData.TabXXX(num).Controls(num2).text
+                Dim d As ComboBox = PluginData.TabPages(num).Controls(num2)
+                Dim newitemtext As String = PluginData.TabPages(num).Controls(num2).text
                 ' Writes the selected index as Int16, then a zero byte, then the length of that
                 ' item's name as one byte.
                 Dim ass As Int16 = d.SelectedIndex
@@ -110,7 +110,7 @@ Partial Public Class Form1
                 Dim r As New System.IO.StreamWriter(fs)
                 r.BaseStream.Seek(PluginData.Controls.ReflexiveOffset(i), IO.SeekOrigin.Begin)
 
-                Dim NEWITEMTEXT As String = PluginData.TabXXX(num).Controls(num2).text
+                Dim NEWITEMTEXT As String = PluginData.TabPages(num).Controls(num2).text
                 r.Write(NEWITEMTEXT)
                 r.Close()
                 fs.Close()
@@ -135,7 +135,7 @@ Partial Public Class Form1
 
                 Dim fs As New System.IO.FileStream(OpenFileDialog1.FileName, System.IO.FileMode.Open)
                 Dim write As New System.IO.BinaryWriter(fs)
-                Dim b As CheckBox = PluginData.TabXXX(num).Controls(num2)
+                Dim b As CheckBox = PluginData.TabPages(num).Controls(num2)
                 Dim ByteNumber As Object = PluginData.OtherStuff(PluginData.Controls.ReflexiveControlLoc(i))
                 ' ByteNumber is a bit index counted from the start of the field. ByteNumber2 is
                 ' the byte offset and ByteNumber3 the bit within that byte (0-7). For example, 11
@@ -192,8 +192,8 @@ Partial Public Class Form1
                 Dim fs As New System.IO.FileStream(OpenFileDialog1.FileName, System.IO.FileMode.Open)
                 Dim write As New System.IO.BinaryWriter(fs)
                 ' The tag-type combo is always the control just before the name combo.
-                Dim taq As ComboBox = PluginData.TabXXX(num).Controls(PluginData.Controls.ControlNumber(i) - 1)
-                Dim b As ComboBox = PluginData.TabXXX(num).Controls(PluginData.Controls.ControlNumber(i))
+                Dim taq As ComboBox = PluginData.TabPages(num).Controls(PluginData.Controls.ControlNumber(i) - 1)
+                Dim b As ComboBox = PluginData.TabPages(num).Controls(PluginData.Controls.ControlNumber(i))
                 Dim single1 As Int32 = -1
                 ' Stays -1 when "Nulled Out" or no name is chosen, or when no entry matches both
                 ' type and name. When names repeat, the first match wins.

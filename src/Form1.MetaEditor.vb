@@ -33,15 +33,15 @@ Partial Public Class Form1
             If PluginData.Drawn = False Then
                 'this is the first pluginpanel tab
                 'dim the array that will store the pluginpanel tabs
-                PluginData.TabXXX = New TabPage(100000) {}
+                PluginData.TabPages = New TabPage(100000) {}
                 'set up the tabpage
-                PluginData.TabXXX(i) = New TabPage
-                PluginData.TabXXX(i).Text = "Main"
-                PluginData.TabXXX(i).BackColor = Color.White
-                PluginData.TabXXX(i).AutoScroll = True
-                PluginData.TabXXX(i).BorderStyle = BorderStyle.FixedSingle
+                PluginData.TabPages(i) = New TabPage
+                PluginData.TabPages(i).Text = "Main"
+                PluginData.TabPages(i).BackColor = Color.White
+                PluginData.TabPages(i).AutoScroll = True
+                PluginData.TabPages(i).BorderStyle = BorderStyle.FixedSingle
                 'add the tabpage to the pluginpanel
-                pluginpanel.TabPages.Add(PluginData.TabXXX(i))
+                pluginpanel.TabPages.Add(PluginData.TabPages(i))
             End If
             'this adds another tab to the tabcontrol array for the next tab, now on the next loop
             i = i + 1
@@ -142,7 +142,7 @@ DoWork:
                                     nulllabel.TextAlign = ContentAlignment.MiddleCenter
                                     nulllabel.Size = New Size(120, 20)
                                     nulllabel.Location = New System.Drawing.Point(b, 10 + (L0 * 22))
-                                    If PluginData.Drawn = False Then PluginData.TabXXX(i - 1).Controls.Add(nulllabel)
+                                    If PluginData.Drawn = False Then PluginData.TabPages(i - 1).Controls.Add(nulllabel)
                                     b = b + 122
                                     PluginData.Controls.Type(PluginData.Controls.Count) = "Label"
                                     PluginData.Controls.Count = PluginData.Controls.Count + 1
@@ -167,7 +167,7 @@ DoWork:
                                     nulllabel2.TextAlign = ContentAlignment.MiddleCenter
                                     nulllabel2.Size = New Size(120, 20)
                                     nulllabel2.Location = New System.Drawing.Point(b, 10 + (L0 * 22))
-                                    If PluginData.Drawn = False Then PluginData.TabXXX(i - 1).Controls.Add(nulllabel2)
+                                    If PluginData.Drawn = False Then PluginData.TabPages(i - 1).Controls.Add(nulllabel2)
                                     b = b + 122
                                     PluginData.Controls.Type(PluginData.Controls.Count) = "Label"
                                     PluginData.Controls.Count = PluginData.Controls.Count + 1
@@ -252,10 +252,10 @@ DoWork:
                 box.BackColor = Color.Cornsilk
                 AddHandler box.SelectedIndexChanged, AddressOf PluginReflexiveChunkChange
                 If PluginData.Drawn = False Then
-                    PluginData.TabXXX(i - 1).Controls.Add(box)
+                    PluginData.TabPages(i - 1).Controls.Add(box)
                 Else
                     Dim CBX As ComboBox
-                    CBX = PluginData.TabXXX(i - 1).Controls.Item(PluginData.Tabs.ControlCount(i - 1))
+                    CBX = PluginData.TabPages(i - 1).Controls.Item(PluginData.Tabs.ControlCount(i - 1))
                     CBX.Items.Clear()
                     For dl1 = 0 To PluginData.Reflexives.ReflexiveCount(count) - 1
                         CBX.Items.Add(Trim(Str(dl1)) + temparray(dl1))
@@ -279,12 +279,12 @@ DoWork:
                     If PluginData.Drawn = False Then
                         L0 = 0
                         b = 10
-                        PluginData.TabXXX(i) = New TabPage
-                        PluginData.TabXXX(i).Text = PluginData.ChunkSize(asdf)
-                        PluginData.TabXXX(i).BackColor = Color.White
-                        PluginData.TabXXX(i).AutoScroll = True
-                        PluginData.TabXXX(i).BorderStyle = BorderStyle.FixedSingle
-                        pluginpanel.TabPages.Add(PluginData.TabXXX(i))
+                        PluginData.TabPages(i) = New TabPage
+                        PluginData.TabPages(i).Text = PluginData.ChunkSize(asdf)
+                        PluginData.TabPages(i).BackColor = Color.White
+                        PluginData.TabPages(i).AutoScroll = True
+                        PluginData.TabPages(i).BorderStyle = BorderStyle.FixedSingle
+                        pluginpanel.TabPages.Add(PluginData.TabPages(i))
                     End If
                     i = i + 1
                 End If
@@ -316,7 +316,7 @@ DoWork:
                     End If
                     lbl.Size = New Size(PluginData.ChunkSize(asdf), 20)
                     lbl.Location = New System.Drawing.Point(b, 10 + (L0 * 22))
-                    If PluginData.Drawn = False Then PluginData.TabXXX(i - 1).Controls.Add(lbl)
+                    If PluginData.Drawn = False Then PluginData.TabPages(i - 1).Controls.Add(lbl)
                     b = b + (PluginData.ChunkSize(asdf) + 2)
                     PluginData.Controls.Type(PluginData.Controls.Count) = "Label"
                     PluginData.Controls.Count = PluginData.Controls.Count + 1
@@ -331,7 +331,7 @@ DoWork:
                     txt.BorderStyle = BorderStyle.FixedSingle
                     txt.Size = New Size(PluginData.ChunkSize(asdf), 20)
                     txt.Location = New System.Drawing.Point(b, 10 + (L0 * 22))
-                    If PluginData.Drawn = False Then PluginData.TabXXX(i - 1).Controls.Add(txt) Else PluginData.TabXXX(i - 1).Controls.Item(PluginData.Tabs.ControlCount(i - 1)).Text = asdf4
+                    If PluginData.Drawn = False Then PluginData.TabPages(i - 1).Controls.Add(txt) Else PluginData.TabPages(i - 1).Controls.Item(PluginData.Tabs.ControlCount(i - 1)).Text = asdf4
                     If j < PluginData.Reflexives.ReflexiveCount(count) Then j = PluginData.Reflexives.ReflexiveCount(count) - 1
                     b = b + (PluginData.ChunkSize(asdf) + 2)
 
@@ -351,7 +351,7 @@ DoWork:
                     txt.BorderStyle = BorderStyle.FixedSingle
                     txt.Size = New Size(PluginData.ChunkSize(asdf), 20)
                     txt.Location = New System.Drawing.Point(b, 10 + (L0 * 22))
-                    If PluginData.Drawn = False Then PluginData.TabXXX(i - 1).Controls.Add(txt) Else PluginData.TabXXX(i - 1).Controls.Item(PluginData.Tabs.ControlCount(i - 1)).Text = asdf4
+                    If PluginData.Drawn = False Then PluginData.TabPages(i - 1).Controls.Add(txt) Else PluginData.TabPages(i - 1).Controls.Item(PluginData.Tabs.ControlCount(i - 1)).Text = asdf4
                     If j < PluginData.Reflexives.ReflexiveCount(count) Then j = PluginData.Reflexives.ReflexiveCount(count) - 1
                     b = b + (PluginData.ChunkSize(asdf) + 2)
 
@@ -372,9 +372,9 @@ DoWork:
                     txt.Size = New Size(PluginData.ChunkSize(asdf), 20)
                     txt.Location = New System.Drawing.Point(b, 10 + (L0 * 22))
                     If PluginData.Drawn = False Then
-                        PluginData.TabXXX(i - 1).Controls.Add(txt)
+                        PluginData.TabPages(i - 1).Controls.Add(txt)
                     Else
-                        PluginData.TabXXX(i - 1).Controls.Item(PluginData.Tabs.ControlCount(i - 1)).Text = asdf4
+                        PluginData.TabPages(i - 1).Controls.Item(PluginData.Tabs.ControlCount(i - 1)).Text = asdf4
                     End If
                     b = b + (PluginData.ChunkSize(asdf) + 2)
 
@@ -403,10 +403,10 @@ DoWork:
                         Next
                         If asdf4 <> -1 And asdf4 < item.itemname.Length Then box.SelectedIndex = asdf4
                         If PluginData.Drawn = False Then
-                            PluginData.TabXXX(i - 1).Controls.Add(box)
+                            PluginData.TabPages(i - 1).Controls.Add(box)
                         Else
                             Dim CBX As ComboBox
-                            CBX = PluginData.TabXXX(i - 1).Controls.Item(PluginData.Tabs.ControlCount(i - 1))
+                            CBX = PluginData.TabPages(i - 1).Controls.Item(PluginData.Tabs.ControlCount(i - 1))
                             If asdf4 <> -1 And asdf4 < item.itemname.Length Then CBX.SelectedIndex = asdf4 Else CBX.SelectedIndex = -1
                         End If
 
@@ -431,7 +431,7 @@ DoWork:
                         box.BorderStyle = BorderStyle.FixedSingle
                         box.Size = New Size(PluginData.ChunkSize(asdf), 20)
                         box.Location = New System.Drawing.Point(b, 10 + (L0 * 22))
-                        If PluginData.Drawn = False Then PluginData.TabXXX(i - 1).Controls.Add(box) Else PluginData.TabXXX(i - 1).Controls.Item(PluginData.Tabs.ControlCount(i - 1)).Text = asdf4
+                        If PluginData.Drawn = False Then PluginData.TabPages(i - 1).Controls.Add(box) Else PluginData.TabPages(i - 1).Controls.Item(PluginData.Tabs.ControlCount(i - 1)).Text = asdf4
                         b = b + (PluginData.ChunkSize(asdf) + 2)
 
                         'set up the control struct to read the reflexive
@@ -467,10 +467,10 @@ DoWork:
                     box.Size = New Size(PluginData.ChunkSize(asdf), 20)
                     box.Location = New System.Drawing.Point(b, 10 + (L0 * 22))
                     If PluginData.Drawn = False Then
-                        PluginData.TabXXX(i - 1).Controls.Add(box)
+                        PluginData.TabPages(i - 1).Controls.Add(box)
                     Else
                         Dim CBX As CheckBox
-                        CBX = PluginData.TabXXX(i - 1).Controls.Item(PluginData.Tabs.ControlCount(i - 1))
+                        CBX = PluginData.TabPages(i - 1).Controls.Item(PluginData.Tabs.ControlCount(i - 1))
                         CBX.Checked = temp1
                     End If
                     b = b + (PluginData.ChunkSize(asdf) + 2)
@@ -506,10 +506,10 @@ DoWork:
                     box.Size = New Size(60, 20)
                     box.Location = New System.Drawing.Point(b, 10 + (L0 * 22))
                     If PluginData.Drawn = False Then
-                        PluginData.TabXXX(i - 1).Controls.Add(box)
+                        PluginData.TabPages(i - 1).Controls.Add(box)
                     Else
                         Dim CBX As ComboBox
-                        CBX = PluginData.TabXXX(i - 1).Controls.Item(PluginData.Tabs.ControlCount(i - 1))
+                        CBX = PluginData.TabPages(i - 1).Controls.Item(PluginData.Tabs.ControlCount(i - 1))
                         If refcount <> -1 Then
                             CBX.SelectedIndex = CBX.FindString(my.TagType(refcount), 0)
                         Else
@@ -554,10 +554,10 @@ DoWork:
                     box3.Location = New System.Drawing.Point(b, 10 + (L0 * 22))
 
                     If PluginData.Drawn = False Then
-                        PluginData.TabXXX(i - 1).Controls.Add(box3)
+                        PluginData.TabPages(i - 1).Controls.Add(box3)
                     Else
                         Dim CBX As ComboBox
-                        CBX = PluginData.TabXXX(i - 1).Controls.Item(PluginData.Tabs.ControlCount(i - 1))
+                        CBX = PluginData.TabPages(i - 1).Controls.Item(PluginData.Tabs.ControlCount(i - 1))
                         If refcount <> -1 Then
                             CBX.SelectedIndex = CBX.FindString(my.Name(refcount), -1)
                         Else
@@ -622,10 +622,10 @@ DoWork:
                     box.Size = New Size(PluginData.OtherCrap(asdf), 20)
                     box.Location = New System.Drawing.Point(b, 10 + (L0 * 22))
                     If PluginData.Drawn = False Then
-                        PluginData.TabXXX(i - 1).Controls.Add(box)
+                        PluginData.TabPages(i - 1).Controls.Add(box)
                     Else
                         Dim CBX As ComboBox
-                        CBX = PluginData.TabXXX(i - 1).Controls.Item(PluginData.Tabs.ControlCount(i - 1))
+                        CBX = PluginData.TabPages(i - 1).Controls.Item(PluginData.Tabs.ControlCount(i - 1))
                         If tempjunk < 0 Or tempjunk >= g Then
                             CBX.SelectedIndex = g
                         Else

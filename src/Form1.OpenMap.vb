@@ -79,20 +79,20 @@ Partial Public Class Form1
 
         map.ExternalMap = 0
 
-        Dim tmp3 As String = "scenarios\ui\mainmenu\mainmenu"
-        Dim tmp4 As String = "scenarios\shared\shared"
-        Dim tmp4a As String = "scenarios\shared\single_player_shared"
+        Dim mainmenuscenario As String = "scenarios\ui\mainmenu\mainmenu"
+        Dim sharedscenario As String = "scenarios\shared\shared"
+        Dim spsharedscenario As String = "scenarios\shared\single_player_shared"
 
         ' These are prefix matches. Mid with Len returns the shorter string when the name is
         ' shorter, so there is no error.
-        If Mid(map.ScenarioName, 1, Len(tmp3)) = tmp3 Then
+        If Mid(map.ScenarioName, 1, Len(mainmenuscenario)) = mainmenuscenario Then
             map.ExternalMap = 1
         End If
-        If Mid(map.ScenarioName, 1, Len(tmp4)) = tmp4 Then
+        If Mid(map.ScenarioName, 1, Len(sharedscenario)) = sharedscenario Then
             map.ExternalMap = 2
         End If
 
-        If Mid(map.ScenarioName, 1, Len(tmp4a)) = tmp4a Then
+        If Mid(map.ScenarioName, 1, Len(spsharedscenario)) = spsharedscenario Then
             map.ExternalMap = 3
         End If
 
@@ -144,39 +144,39 @@ Partial Public Class Form1
         map.MetaCount = CheckedCount(bw.ReadInt32, 16, bw.BaseStream)
 
         'Get Tag Names
-        Dim tmp6 As Object = 0
-        Dim tmp7 As Object = 0
+        Dim namepos As Object = 0
+        Dim namenum As Object = 0
         bw.BaseStream.Seek(map.FileTableOffset, SeekOrigin.Begin)
 
         ' Names are null-terminated. Extra zero bytes are skipped so padding never produces empty
         ' names, and name n is later shown for tag n.
-        Do While tmp6 < map.FileTableSize  'read each file name into an array once we hit 0x0, we increase the array by 1 and include needed sub-info instead.
-            Dim tmp8 As Object
-            Dim tmp9 As Object
-            tmp8 = ""
-            If tmp7 > UBound(my.Name) OrElse tmp7 > UBound(my.NameOffset) Then
+        Do While namepos < map.FileTableSize  'read each file name into an array once we hit 0x0, we increase the array by 1 and include needed sub-info instead.
+            Dim namestr As Object
+            Dim namebyte As Object
+            namestr = ""
+            If namenum > UBound(my.Name) OrElse namenum > UBound(my.NameOffset) Then
                 ' Grows to twice the index plus one, so repeated growth stays rare.
-                ReDim Preserve my.Name(CInt(tmp7) * 2 + 1)
-                ReDim Preserve my.NameOffset(CInt(tmp7) * 2 + 1)
+                ReDim Preserve my.Name(CInt(namenum) * 2 + 1)
+                ReDim Preserve my.NameOffset(CInt(namenum) * 2 + 1)
             End If
             ' Records the absolute file position where this name begins.
-            my.NameOffset(tmp7) = map.FileTableOffset + tmp6
+            my.NameOffset(namenum) = map.FileTableOffset + namepos
             Do
-                tmp9 = bw.ReadByte
-                tmp6 = tmp6 + 1
+                namebyte = bw.ReadByte
+                namepos = namepos + 1
 
-                If tmp9 = 0 Then '00. The end of a filename
-                    my.Name(tmp7) = tmp8
-                    tmp7 = tmp7 + 1 'Next name in the array.
+                If namebyte = 0 Then '00. The end of a filename
+                    my.Name(namenum) = namestr
+                    namenum = namenum + 1 'Next name in the array.
                     Do
-                        tmp9 = bw.ReadByte
-                        tmp6 = tmp6 + 1
+                        namebyte = bw.ReadByte
+                        namepos = namepos + 1
 
-                        If tmp9 <> 0 Then
+                        If namebyte <> 0 Then
                             ' The loop has consumed the first byte of the next name; stepping back
                             ' one and seeking there makes the outer loop read it again.
-                            tmp6 = tmp6 - 1 '<- fix, otherwise it reads one char of the next filename
-                            bw.BaseStream.Seek(map.FileTableOffset + tmp6, SeekOrigin.Begin)
+                            namepos = namepos - 1 '<- fix, otherwise it reads one char of the next filename
+                            bw.BaseStream.Seek(map.FileTableOffset + namepos, SeekOrigin.Begin)
                             Exit Do
                         End If
 
@@ -186,7 +186,7 @@ Partial Public Class Form1
 
                 End If
 
-                tmp8 = (tmp8 + Chr(tmp9))
+                namestr = (namestr + Chr(namebyte))
 
             Loop
 
@@ -266,14 +266,10 @@ Partial Public Class Form1
             k = bw.ReadInt32 - bsp.Magic(i)
             ' New arrays for every BSP, so the jagged entries of different BSPs never share
             ' storage.
-            Dim asdf_BSPModel1(j - 1) As Integer
-            bsp.BSPModel1Offset(i) = asdf_BSPModel1
-            Dim asdf_BSPModel1Size(j - 1) As Integer
-            bsp.BSPModel1Size(i) = asdf_BSPModel1Size
-            Dim asdf_BSPModel1Raw(j - 1)() As Byte
-            bsp.BSPModel1Raw(i) = asdf_BSPModel1Raw
-            Dim asdf_BSPModel1Map(j - 1) As Integer
-            bsp.BSPModel1Map(i) = asdf_BSPModel1Map
+            bsp.BSPModel1Offset(i) = New Integer(j - 1) {}
+            bsp.BSPModel1Size(i) = New Integer(j - 1) {}
+            bsp.BSPModel1Raw(i) = New Byte(j - 1)() {}
+            bsp.BSPModel1Map(i) = New Integer(j - 1) {}
 
             For PC = 0 To (j - 1)
                 bw.BaseStream.Seek(k + (PC * 176) + 40, SeekOrigin.Begin)
@@ -306,14 +302,10 @@ Partial Public Class Form1
             ' +40.
             j = CheckedCount(bw.ReadInt32, 200, bw.BaseStream)
             k = bw.ReadInt32 - bsp.Magic(i)
-            Dim asdf_BSPModel2(j - 1) As Integer
-            bsp.BSPModel2Offset(i) = asdf_BSPModel2
-            Dim asdf_BSPModel2Size(j - 1) As Integer
-            bsp.BSPModel2Size(i) = asdf_BSPModel2Size
-            Dim asdf_BSPModel2Raw(j - 1)() As Byte
-            bsp.BSPModel2Raw(i) = asdf_BSPModel2Raw
-            Dim asdf_BSPModel2Map(j - 1) As Integer
-            bsp.BSPModel2Map(i) = asdf_BSPModel2Map
+            bsp.BSPModel2Offset(i) = New Integer(j - 1) {}
+            bsp.BSPModel2Size(i) = New Integer(j - 1) {}
+            bsp.BSPModel2Raw(i) = New Byte(j - 1)() {}
+            bsp.BSPModel2Map(i) = New Integer(j - 1) {}
 
             For PC = 0 To (j - 1)
                 bw.BaseStream.Seek(k + (PC * 200) + 40, SeekOrigin.Begin)
@@ -349,14 +341,10 @@ Partial Public Class Form1
                 k = bw.ReadInt32 - bsp.Magic(i)
             End If
 
-            Dim asdf_BSPModel4(j - 1) As Integer
-            bsp.BSPModel4Offset(i) = asdf_BSPModel4
-            Dim asdf_BSPModel4Size(j - 1) As Integer
-            bsp.BSPModel4Size(i) = asdf_BSPModel4Size
-            Dim asdf_BSPModel4Raw(j - 1)() As Byte
-            bsp.BSPModel4Raw(i) = asdf_BSPModel4Raw
-            Dim asdf_BSPModel4Map(j - 1) As Integer
-            bsp.BSPModel4Map(i) = asdf_BSPModel4Map
+            bsp.BSPModel4Offset(i) = New Integer(j - 1) {}
+            bsp.BSPModel4Size(i) = New Integer(j - 1) {}
+            bsp.BSPModel4Raw(i) = New Byte(j - 1)() {}
+            bsp.BSPModel4Map(i) = New Integer(j - 1) {}
 
             For PC = 0 To (j - 1)
                 bw.BaseStream.Seek(k + (PC * 44), SeekOrigin.Begin)
@@ -398,14 +386,10 @@ Partial Public Class Form1
                 j = &H0
             End If
 
-            Dim asdf_LightMapModel(j - 1) As Integer
-            bsp.LightMapModelOffset(i) = asdf_LightMapModel
-            Dim asdf_LightMapModelSize(j - 1) As Integer
-            bsp.LightMapModelSize(i) = asdf_LightMapModelSize
-            Dim asdf_LightMapModelRaw(j - 1)() As Byte
-            bsp.LightMapModelRaw(i) = asdf_LightMapModelRaw
-            Dim asdf_LightMapModelMap(j - 1) As Integer
-            bsp.LightMapModelMap(i) = asdf_LightMapModelMap
+            bsp.LightMapModelOffset(i) = New Integer(j - 1) {}
+            bsp.LightMapModelSize(i) = New Integer(j - 1) {}
+            bsp.LightMapModelRaw(i) = New Byte(j - 1)() {}
+            bsp.LightMapModelMap(i) = New Integer(j - 1) {}
 
             For PC = 0 To (j - 1)
                 ' Lightmap entries are 56 bytes, with raw offset and size at +12.

@@ -5,94 +5,93 @@ Imports System.IO
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    Private Sub parse(ByVal xxx)
-        If xxx <> -1 Then
-            If map.Scanned = False Then ScanMeta(my.Offset(xxx), my.Size(xxx), False, True, OpenFileDialog1.FileName)
-            Dim swps = xxx, crap
+    Private Sub parse(ByVal tagnum)
+        If tagnum <> -1 Then
+            If map.Scanned = False Then ScanMeta(my.Offset(tagnum), my.Size(tagnum), False, True, OpenFileDialog1.FileName)
+            Dim scannedtag = tagnum, blockcount
             Const bitmapcount As Integer = 1000
             Dim magic(bitmapcount)() As Byte
             Dim realx = 0
-            Dim offs(bitmapcount), size(bitmapcount), pcount
-            crap = 0
-            pcount = 0
+            Dim offs(bitmapcount), size(bitmapcount)
+            blockcount = 0
             Dim modelcount = 0
-            Dim moo
+            Dim reflexnum
             Dim t
             Dim i, i2
-            Dim lin
-            Dim lol As FileStream = New FileStream(OpenFileDialog1.FileName, FileMode.Open)
-            Dim l As BinaryReader = New BinaryReader(lol)
-            l.BaseStream.Seek(my.Offset(xxx), SeekOrigin.Begin) ' reflex stuff
-            magic(crap) = l.ReadBytes(my.Size(xxx))
-            realx = realx + my.Size(xxx)
-            crap = crap + 1
-            l.Close()
-            lol.Close()
-            Dim stuff2(bitmapcount)() As Object, flubb As Object
-            stuff2(0) = New Object(bitmapcount) {}
-            flubb = ref.Count
-            Dim otf(bitmapcount)() As Object
-            otf(0) = New Object(bitmapcount) {}
-            For t = 0 To flubb - 1
-                If swps <> xxx Then
-                    swps = xxx
-                    ScanMeta(my.Offset(xxx), my.Size(xxx), False, True, OpenFileDialog1.FileName)
+            Dim chunkend
+            Dim fs As FileStream = New FileStream(OpenFileDialog1.FileName, FileMode.Open)
+            Dim br As BinaryReader = New BinaryReader(fs)
+            br.BaseStream.Seek(my.Offset(tagnum), SeekOrigin.Begin) ' reflex stuff
+            magic(blockcount) = br.ReadBytes(my.Size(tagnum))
+            realx = realx + my.Size(tagnum)
+            blockcount = blockcount + 1
+            br.Close()
+            fs.Close()
+            Dim copiedend(bitmapcount)() As Object, reflexcount As Object
+            copiedend(0) = New Object(bitmapcount) {}
+            reflexcount = ref.Count
+            Dim pointernum(bitmapcount)() As Object
+            pointernum(0) = New Object(bitmapcount) {}
+            For t = 0 To reflexcount - 1
+                If scannedtag <> tagnum Then
+                    scannedtag = tagnum
+                    ScanMeta(my.Offset(tagnum), my.Size(tagnum), False, True, OpenFileDialog1.FileName)
                 End If
-                If ref.InTag(t) = xxx Then
-                    Dim listo(bitmapcount) As Object
+                If ref.InTag(t) = tagnum Then
+                    Dim followed(bitmapcount) As Object
                     Dim listin = 0
                     For i = 0 To ref.Count - 1
                         If (t > i) And (ref.TranslationMinusOffset(i) = ref.TranslationMinusOffset(t)) Then
-                            otf(listin)(t) = modelcount
+                            pointernum(listin)(t) = modelcount
                             offs(modelcount) = ref.Location(t)
-                            size(modelcount) = size(otf(listin)(i))
+                            size(modelcount) = size(pointernum(listin)(i))
                             modelcount = modelcount + 1
                             GoTo skip
                         End If
                     Next
-                    otf(listin)(t) = modelcount
+                    pointernum(listin)(t) = modelcount
                     offs(modelcount) = ref.Location(t)
                     size(modelcount) = realx
                     modelcount = modelcount + 1
-                    moo = t
+                    reflexnum = t
 keepgoing:
                     Dim t2 As Object
-                    Dim shit As Boolean = False
-                    t2 = ref.TranslationMinusOffset(moo)
-                    lin = my.Size(ref.InTag(moo))
-                    swps = ref.InTag(moo)
-                    ScanMeta(my.Offset(ref.InTag(moo)), my.Size(ref.InTag(moo)), False, True, OpenFileDialog1.FileName)
+                    Dim descended As Boolean = False
+                    t2 = ref.TranslationMinusOffset(reflexnum)
+                    chunkend = my.Size(ref.InTag(reflexnum))
+                    scannedtag = ref.InTag(reflexnum)
+                    ScanMeta(my.Offset(ref.InTag(reflexnum)), my.Size(ref.InTag(reflexnum)), False, True, OpenFileDialog1.FileName)
                     For i = 0 To ref.Count - 1
-                        If (ref.TranslationMinusOffset(i) > t2) And (ref.TranslationMinusOffset(i) < lin) And (ref.InTag(i) = swps) Then
-                            lin = ref.TranslationMinusOffset(i)
+                        If (ref.TranslationMinusOffset(i) > t2) And (ref.TranslationMinusOffset(i) < chunkend) And (ref.InTag(i) = scannedtag) Then
+                            chunkend = ref.TranslationMinusOffset(i)
                         End If
                     Next
-                    Dim dsize = lin - t2
-                    If stuff2(listin)(moo) = 0 Or stuff2(listin)(moo) = Nothing Then
-                        Dim l2 As FileStream = New FileStream(OpenFileDialog1.FileName, FileMode.Open)
-                        Dim l3 As BinaryReader = New BinaryReader(l2)
-                        l3.BaseStream.Seek(my.Offset(swps) + t2, SeekOrigin.Begin) ' reflex stuff
-                        magic(crap) = l3.ReadBytes(dsize)
+                    Dim dsize = chunkend - t2
+                    If copiedend(listin)(reflexnum) = 0 Or copiedend(listin)(reflexnum) = Nothing Then
+                        Dim fs2 As FileStream = New FileStream(OpenFileDialog1.FileName, FileMode.Open)
+                        Dim br2 As BinaryReader = New BinaryReader(fs2)
+                        br2.BaseStream.Seek(my.Offset(scannedtag) + t2, SeekOrigin.Begin) ' reflex stuff
+                        magic(blockcount) = br2.ReadBytes(dsize)
                         realx = realx + dsize
-                        crap = crap + 1
-                        l3.Close()
-                        l2.Close()
-                        stuff2(listin)(moo) = realx
+                        blockcount = blockcount + 1
+                        br2.Close()
+                        fs2.Close()
+                        copiedend(listin)(reflexnum) = realx
                     End If
                     Dim real
                     real = 0
                     For i = 0 To ref.Count - 1
-                        If (ref.Location(i) > t2) And (ref.Location(i) < lin) Then
-                            If real <> listo(listin) Then
+                        If (ref.Location(i) > t2) And (ref.Location(i) < chunkend) Then
+                            If real <> followed(listin) Then
                                 real = real + 1
                             Else
-                                shit = True
-                                moo = i
+                                descended = True
+                                reflexnum = i
                                 For i2 = 0 To ref.Count - 1
-                                    If (moo > i2) And (ref.TranslationMinusOffset(i2) = ref.TranslationMinusOffset(moo)) Then
-                                        otf(listin)(moo) = modelcount
+                                    If (reflexnum > i2) And (ref.TranslationMinusOffset(i2) = ref.TranslationMinusOffset(reflexnum)) Then
+                                        pointernum(listin)(reflexnum) = modelcount
                                         offs(modelcount) = realx - dsize + (ref.Location(i) - t2)
-                                        size(modelcount) = size(otf(listin)(i2))
+                                        size(modelcount) = size(pointernum(listin)(i2))
                                         modelcount = modelcount + 1
                                         GoTo skip
                                     End If
@@ -100,45 +99,45 @@ keepgoing:
                                 offs(modelcount) = realx - dsize + (ref.Location(i) - t2)
                                 size(modelcount) = realx
                                 modelcount = modelcount + 1
-                                listo(listin) += 1
+                                followed(listin) += 1
                                 listin = listin + 1
-                                otf(listin) = New Object(bitmapcount) {}
-                                stuff2(listin) = New Object(bitmapcount) {}
+                                pointernum(listin) = New Object(bitmapcount) {}
+                                copiedend(listin) = New Object(bitmapcount) {}
                                 GoTo keepgoing
                             End If
                         End If
                     Next
-                    If shit = True Then
+                    If descended = True Then
                         listin = 0
                         GoTo keepgoing
                     End If
                 End If
 skip:
             Next
-            Dim ok As Integer
-            Dim bleh As IO.FileStream = New IO.FileStream("bleh.crap", FileMode.Create)
-            Dim bleh1 As BinaryWriter = New BinaryWriter(bleh)
-            Dim bleh2 As BinaryReader = New BinaryReader(bleh)
+            Dim pointer As Integer
+            Dim parsedfile As IO.FileStream = New IO.FileStream("bleh.crap", FileMode.Create)
+            Dim parsedwriter As BinaryWriter = New BinaryWriter(parsedfile)
+            Dim parsedreader As BinaryReader = New BinaryReader(parsedfile)
             Dim resumer = 0
-            For i = 0 To crap - 1 ' reflex stuff
-                bleh1.BaseStream.Seek(resumer, SeekOrigin.Begin)
-                bleh1.BaseStream.Write(magic(i), 0, magic(i).Length)
+            For i = 0 To blockcount - 1 ' reflex stuff
+                parsedwriter.BaseStream.Seek(resumer, SeekOrigin.Begin)
+                parsedwriter.BaseStream.Write(magic(i), 0, magic(i).Length)
                 resumer = resumer + magic(i).Length
             Next
             For i = 0 To modelcount - 1
-                ok = my.Offset(xxx) + size(i) + map.SecondaryMagic
-                bleh1.BaseStream.Seek(offs(i) + 4, SeekOrigin.Begin)
-                bleh1.Write(ok)
+                pointer = my.Offset(tagnum) + size(i) + map.SecondaryMagic
+                parsedwriter.BaseStream.Seek(offs(i) + 4, SeekOrigin.Begin)
+                parsedwriter.Write(pointer)
             Next
-            bleh2.BaseStream.Seek(0, SeekOrigin.Begin)
-            my.Meta = bleh2.ReadBytes(bleh.Length)
-            bleh1.Close()
-            bleh.Close()
+            parsedreader.BaseStream.Seek(0, SeekOrigin.Begin)
+            my.Meta = parsedreader.ReadBytes(parsedfile.Length)
+            parsedwriter.Close()
+            parsedfile.Close()
             ScanMeta(0, my.Meta.Length, False, True, "bleh.crap")
             map.Scanned = True
             For i = 0 To ref.Count - 1
-                ref.TranslationMinusOffset(i) = ref.Translation(i) - my.Offset(xxx)
-                ref.InTag(i) = xxx
+                ref.TranslationMinusOffset(i) = ref.Translation(i) - my.Offset(tagnum)
+                ref.InTag(i) = tagnum
             Next
         Else
         End If
@@ -148,12 +147,12 @@ skip:
     End Sub
 
     Private Sub findbutton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles findbutton.Click
-        Dim tmp1Real As Integer
-        tmp1Real = FindByOff(Val(findoffset.Text))
-        If tmp1Real = -1 Then
+        Dim tagnum As Integer
+        tagnum = FindByOff(Val(findoffset.Text))
+        If tagnum = -1 Then
             MsgBox("not in tag")
         Else
-            MsgBox(my.TagType(tmp1Real) & " - " & my.Name(tmp1Real))
+            MsgBox(my.TagType(tagnum) & " - " & my.Name(tagnum))
         End If
     End Sub
 
@@ -302,7 +301,7 @@ Structure ImportStorage
     Dim Exists() As Boolean
 End Structure
 
-Structure LoneIDXXX
+Structure LoneIDInfo
     Dim Location()
     Dim TagType()
     Dim Name()
@@ -311,7 +310,7 @@ Structure LoneIDXXX
     Dim Count
 End Structure
 
-Structure DependencyXXX
+Structure DependencyInfo
     Dim Location()
     Dim TagType()
     Dim Name()
@@ -320,7 +319,7 @@ Structure DependencyXXX
     Dim InTag()
 End Structure
 
-Structure ReflexiveXXX
+Structure ReflexiveInfo
     Dim Location() As Integer
     Dim Count
     Dim Translation()

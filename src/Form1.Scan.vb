@@ -9,8 +9,8 @@ Partial Public Class Form1
     Friend WithEvents ProgressBar1 As System.Windows.Forms.ProgressBar
 #End Region
 
-    Dim dep As DependencyXXX
-    Dim lone As LoneIDXXX
+    Dim dep As DependencyInfo
+    Dim lone As LoneIDInfo
 
     Private Sub savemetabutton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles savemetabutton.Click
         If Not map.SelectedTag = -1 Then

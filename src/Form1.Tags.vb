@@ -11,7 +11,7 @@ Partial Public Class Form1
     Dim AI As AIData
     Dim bitm As BitmapData
     Dim bsp As MapInfo.Bsp
-    Dim ref As ReflexiveXXX
+    Dim ref As ReflexiveInfo
     Dim import As ImportStorage
     Dim prtm As ParticleModel
     Dim decr As Decorator

@@ -4,8 +4,6 @@ Imports Microsoft.DirectX.Direct3D
 Partial Public Class ModelViewer
     Inherits System.Windows.Forms.Form
 
-    Dim k As ModelData
-    Dim shit As ModelData.xyz
     ''' <summary>
     ''' Declared without a type, so these are Object and start as Nothing, which the first
     ''' arithmetic on them treats as zero.

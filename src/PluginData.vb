@@ -16,7 +16,7 @@ Public Class PluginData
     ''' <summary>
     ''' Bound 10000 gives 10001 tab page slots.
     ''' </summary>
-    Public Shared TabXXX(10000) As TabPage
+    Public Shared TabPages(10000) As TabPage
 
     Public Class Reflexives
         Public Shared ReflexiveCount(100000)
