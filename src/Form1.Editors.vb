@@ -118,11 +118,11 @@ Partial Public Class Form1
                 Dim Fs2 As New System.IO.FileStream(OpenFileDialog1.FileName, System.IO.FileMode.Open)
                 Dim b As New System.IO.BinaryWriter(Fs2)
                 ' The second pass zero-fills from the end of the text up to the field length in
-                ' OtherStuff. If the text is as long as the field or longer, PadCount is zero or
+                ' Extra1. If the text is as long as the field or longer, PadCount is zero or
                 ' less and nothing is padded.
                 b.BaseStream.Seek(PluginData.Controls.ReflexiveOffset(i) + VB.Len(NEWITEMTEXT), IO.SeekOrigin.Begin)
                 Dim Zero As Byte = 0
-                Dim PadCount As Object = PluginData.OtherStuff(PluginData.Controls.ReflexiveControlLoc(i)) - VB.Len(NEWITEMTEXT)
+                Dim PadCount As Object = PluginData.Extra1(PluginData.Controls.ReflexiveControlLoc(i)) - VB.Len(NEWITEMTEXT)
                 For ix As Object = 0 To PadCount - 1
                     b.Write(Zero)
                 Next
@@ -136,7 +136,7 @@ Partial Public Class Form1
                 Dim fs As New System.IO.FileStream(OpenFileDialog1.FileName, System.IO.FileMode.Open)
                 Dim write As New System.IO.BinaryWriter(fs)
                 Dim b As CheckBox = PluginData.TabPages(num).Controls(num2)
-                Dim ByteNumber As Object = PluginData.OtherStuff(PluginData.Controls.ReflexiveControlLoc(i))
+                Dim ByteNumber As Object = PluginData.Extra1(PluginData.Controls.ReflexiveControlLoc(i))
                 ' ByteNumber is a bit index counted from the start of the field. ByteNumber2 is
                 ' the byte offset and ByteNumber3 the bit within that byte (0-7). For example, 11
                 ' gives byte +1, bit 3.

@@ -73,25 +73,25 @@ Partial Public Class Form1
                 asdf3 = PluginData.ChunkSize(L1).IndexOf("-") + 1
                 If asdf3 > 0 Then
                     'loads the additional information like the text range, the name of the tab, or the stringID control specifics
-                    PluginData.OtherStuff(L1) = Mid(PluginData.ChunkSize(L1), asdf3 + 1, Len(PluginData.ChunkSize(L1)) - asdf3)
+                    PluginData.Extra1(L1) = Mid(PluginData.ChunkSize(L1), asdf3 + 1, Len(PluginData.ChunkSize(L1)) - asdf3)
                     PluginData.ChunkSize(L1) = Mid(PluginData.ChunkSize(L1), 1, asdf3 - 1)
-                    asdf3 = PluginData.OtherStuff(L1).IndexOf("-") + 1
+                    asdf3 = PluginData.Extra1(L1).IndexOf("-") + 1
                     If asdf3 > 0 Then
-                        PluginData.OtherOtherStuff(L1) = Mid(PluginData.OtherStuff(L1), asdf3 + 1, Len(PluginData.OtherStuff(L1)) - asdf3)
-                        PluginData.OtherStuff(L1) = Mid(PluginData.OtherStuff(L1), 1, asdf3 - 1)
-                        asdf3 = PluginData.OtherOtherStuff(L1).IndexOf("-") + 1
+                        PluginData.Extra2(L1) = Mid(PluginData.Extra1(L1), asdf3 + 1, Len(PluginData.Extra1(L1)) - asdf3)
+                        PluginData.Extra1(L1) = Mid(PluginData.Extra1(L1), 1, asdf3 - 1)
+                        asdf3 = PluginData.Extra2(L1).IndexOf("-") + 1
                         If asdf3 > 0 Then
                             'loads extra information facing the names of the tabs
-                            PluginData.OtherCrap(L1) = Mid(PluginData.OtherOtherStuff(L1), asdf3 + 1, Len(PluginData.OtherOtherStuff(L1)) - asdf3)
-                            PluginData.OtherOtherStuff(L1) = Mid(PluginData.OtherOtherStuff(L1), 1, asdf3 - 1)
-                            asdf3 = PluginData.OtherCrap(L1).IndexOf("-") + 1
+                            PluginData.Extra3(L1) = Mid(PluginData.Extra2(L1), asdf3 + 1, Len(PluginData.Extra2(L1)) - asdf3)
+                            PluginData.Extra2(L1) = Mid(PluginData.Extra2(L1), 1, asdf3 - 1)
+                            asdf3 = PluginData.Extra3(L1).IndexOf("-") + 1
                             If asdf3 > 0 Then
-                                PluginData.OtherOtherCrap(L1) = Mid(PluginData.OtherCrap(L1), asdf3 + 1, Len(PluginData.OtherCrap(L1)) - asdf3)
-                                PluginData.OtherCrap(L1) = Mid(PluginData.OtherCrap(L1), 1, asdf3 - 1)
-                                asdf3 = PluginData.OtherOtherCrap(L1).IndexOf("-") + 1
+                                PluginData.Extra4(L1) = Mid(PluginData.Extra3(L1), asdf3 + 1, Len(PluginData.Extra3(L1)) - asdf3)
+                                PluginData.Extra3(L1) = Mid(PluginData.Extra3(L1), 1, asdf3 - 1)
+                                asdf3 = PluginData.Extra4(L1).IndexOf("-") + 1
                                 If asdf3 > 0 Then
-                                    PluginData.OtherShit(L1) = Mid(PluginData.OtherOtherCrap(L1), asdf3 + 1, Len(PluginData.OtherOtherCrap(L1)) - asdf3)
-                                    PluginData.OtherOtherCrap(L1) = Mid(PluginData.OtherOtherCrap(L1), 1, asdf3 - 1)
+                                    PluginData.Extra5(L1) = Mid(PluginData.Extra4(L1), asdf3 + 1, Len(PluginData.Extra4(L1)) - asdf3)
+                                    PluginData.Extra4(L1) = Mid(PluginData.Extra4(L1), 1, asdf3 - 1)
                                 End If
                             End If
                         End If
@@ -195,8 +195,8 @@ DoWork:
 
                 Dim box As New System.Windows.Forms.ComboBox
                 Dim boxlen As Object = 60
-                If PluginData.OtherStuff(count) <> Nothing Then
-                    boxlen = PluginData.OtherStuff(count)
+                If PluginData.Extra1(count) <> Nothing Then
+                    boxlen = PluginData.Extra1(count)
                 Else
                     boxlen = 60
                 End If
@@ -233,7 +233,7 @@ DoWork:
                             Else
                                 'else if the control is a string, get the text from the string
                                 que.BaseStream.Seek(PluginData.Reflexives.MainReflexiveOffset(count) + PluginData.Location(tempasdf) + (PluginData.ChunkSize(count) * (ab)), SeekOrigin.Begin)
-                                tempasdf2 = que.ReadChars(PluginData.OtherStuff(tempasdf))
+                                tempasdf2 = que.ReadChars(PluginData.Extra1(tempasdf))
                                 temparray(ab) = " - " + tempasdf2
                                 tempasdf = asdf
                                 ab = ab + 1
@@ -301,14 +301,14 @@ DoWork:
                     lbl.Text = PluginData.Location(asdf)
                     lbl.BorderStyle = BorderStyle.FixedSingle
                     lbl.BackColor = Color.CornflowerBlue
-                    If PluginData.OtherStuff(asdf) = Nothing Or PluginData.OtherStuff(asdf) = "" Then
+                    If PluginData.Extra1(asdf) = Nothing Or PluginData.Extra1(asdf) = "" Then
                         lbl.TextAlign = ContentAlignment.MiddleCenter
                     Else
-                        If PluginData.OtherStuff(asdf) = "Left" Then
+                        If PluginData.Extra1(asdf) = "Left" Then
                             lbl.TextAlign = ContentAlignment.MiddleLeft
-                        ElseIf PluginData.OtherStuff(asdf) = "Center" Then
+                        ElseIf PluginData.Extra1(asdf) = "Center" Then
                             lbl.TextAlign = ContentAlignment.MiddleCenter
-                        ElseIf PluginData.OtherStuff(asdf) = "Right" Then
+                        ElseIf PluginData.Extra1(asdf) = "Right" Then
                             lbl.TextAlign = ContentAlignment.MiddleRight
                         Else
                             lbl.TextAlign = ContentAlignment.MiddleCenter
@@ -391,7 +391,7 @@ DoWork:
                     que.BaseStream.Seek(j2, SeekOrigin.Begin)
                     asdf4 = que.ReadInt16
                     If asdf4 < 0 Then asdf4 = asdf4 * -1
-                    If PluginData.OtherStuff(asdf) <> "Invisible" Then
+                    If PluginData.Extra1(asdf) <> "Invisible" Then
                         'if the script is not invisible, make a box with the items.
                         Dim box As New System.Windows.Forms.ComboBox
                         box.Size = New Size(PluginData.ChunkSize(asdf), 20)
@@ -423,10 +423,10 @@ DoWork:
                 If PluginData.Type(asdf) = "String" Then
                     Dim asdf4 As Object
                     que.BaseStream.Seek(PluginData.Reflexives.ReflexiveOffset(count) + PluginData.Location(asdf), SeekOrigin.Begin)
-                    asdf4 = que.ReadChars(PluginData.OtherStuff(asdf))
-                    If PluginData.OtherOtherStuff(asdf) <> "Invisible" Then
+                    asdf4 = que.ReadChars(PluginData.Extra1(asdf))
+                    If PluginData.Extra2(asdf) <> "Invisible" Then
                         Dim box As New System.Windows.Forms.TextBox
-                        box.MaxLength = PluginData.OtherStuff(asdf)
+                        box.MaxLength = PluginData.Extra1(asdf)
                         box.Text = asdf4
                         box.BorderStyle = BorderStyle.FixedSingle
                         box.Size = New Size(PluginData.ChunkSize(asdf), 20)
@@ -449,7 +449,7 @@ DoWork:
                     'This routine will skip through all searching controls until the correct spot to take from is found
                     'Then take how many bits the flag is defined with
                     'shave of all the following crap that doesn't need to be checked (similar shit sliced off the front of the offset)
-                    [typeof] = PluginData.OtherStuff(asdf)
+                    [typeof] = PluginData.Extra1(asdf)
                     flagcount = Math.Floor([typeof] / 8)
                     redir = [typeof] - (flagcount * 8)
                     temp1 = PluginData.Reflexives.ReflexiveOffset(count) + PluginData.Location(asdf) + flagcount
@@ -580,7 +580,7 @@ DoWork:
                     Dim searchthru, tempjunk, g, cbx2 As Object
                     Dim box As System.Windows.Forms.ComboBox
 
-                    searchthru = PluginData.Reflexives.ReflexiveOffset(count) + PluginData.OtherOtherStuff(asdf)
+                    searchthru = PluginData.Reflexives.ReflexiveOffset(count) + PluginData.Extra2(asdf)
                     que.BaseStream.Seek(searchthru, SeekOrigin.Begin)
                     tempjunk = que.ReadInt16
 
@@ -595,8 +595,8 @@ DoWork:
                     Dim ra(g - 1) As Object
                     box = New System.Windows.Forms.ComboBox
                     For dl1 = 0 To g - 1
-                        If PluginData.OtherOtherCrap(asdf) = "Ident" Then
-                            que.BaseStream.Seek(temp + (dl1 * PluginData.ChunkSize(asdf)) + PluginData.OtherStuff(asdf), SeekOrigin.Begin)
+                        If PluginData.Extra4(asdf) = "Ident" Then
+                            que.BaseStream.Seek(temp + (dl1 * PluginData.ChunkSize(asdf)) + PluginData.Extra1(asdf), SeekOrigin.Begin)
                             cbx2 = que.ReadInt32
                             If cbx2 = -1 Or FindByID(cbx2) = -1 Then
                                 ra(dl1) = "Nulled Out"
@@ -604,10 +604,10 @@ DoWork:
                                 ra(dl1) = my.Name(FindByID(cbx2))
                             End If
                             box.Items.Add(Trim(Str(dl1)) + " - " + ra(dl1))
-                        ElseIf PluginData.OtherOtherCrap(asdf) = "String" Then
-                            que.BaseStream.Seek(temp + (dl1 * PluginData.ChunkSize(asdf)) + PluginData.OtherStuff(asdf), SeekOrigin.Begin)
+                        ElseIf PluginData.Extra4(asdf) = "String" Then
+                            que.BaseStream.Seek(temp + (dl1 * PluginData.ChunkSize(asdf)) + PluginData.Extra1(asdf), SeekOrigin.Begin)
                             Dim tempstring As String
-                            tempstring = que.ReadChars(PluginData.OtherShit(asdf))
+                            tempstring = que.ReadChars(PluginData.Extra5(asdf))
                             ra(dl1) = tempstring
                             box.Items.Add(Trim(Str(dl1)) + " - " + ra(dl1))
                         End If
@@ -619,7 +619,7 @@ DoWork:
                         box.SelectedIndex = tempjunk
 
                     End If
-                    box.Size = New Size(PluginData.OtherCrap(asdf), 20)
+                    box.Size = New Size(PluginData.Extra3(asdf), 20)
                     box.Location = New System.Drawing.Point(b, 10 + (L0 * 22))
                     If PluginData.Drawn = False Then
                         PluginData.TabPages(i - 1).Controls.Add(box)
@@ -633,11 +633,11 @@ DoWork:
                         End If
 
                     End If
-                    b = b + (PluginData.OtherCrap(asdf) + 2)
+                    b = b + (PluginData.Extra3(asdf) + 2)
 
                     'set up the control struct to read the reflexive
                     PluginData.Controls.Type(PluginData.Controls.Count) = "Index16"
-                    PluginData.Controls.ReflexiveOffset(PluginData.Controls.Count) = PluginData.Reflexives.ReflexiveOffset(count) + PluginData.OtherOtherStuff(asdf)
+                    PluginData.Controls.ReflexiveOffset(PluginData.Controls.Count) = PluginData.Reflexives.ReflexiveOffset(count) + PluginData.Extra2(asdf)
                     PluginData.Controls.ReflexiveControlLoc(PluginData.Controls.Count) = asdf
                     PluginData.Controls.ControlNumber(PluginData.Controls.Count) = PluginData.Tabs.ControlCount(i - 1)
 

@@ -6,14 +6,14 @@ Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
     ''' <summary>
-    ''' Exports tag yyy. With prompt False it writes under the folder chosen in
+    ''' Exports tag tagnum. With prompt False it writes under the folder chosen in
     ''' FolderBrowserDialog1 with no dialog; otherwise it asks for a file name. With parser True
     ''' it writes the parsed bytes instead of the bytes read from the map.
     ''' </summary>
-    Private Sub savemeta(ByVal yyy As Object, ByVal prompt As Object, ByVal disable As Object, ByVal parser As Object)
+    Private Sub savemeta(ByVal tagnum As Object, ByVal prompt As Object, ByVal disable As Object, ByVal parser As Object)
         Dim n, b, Temp, m, ee As Object
         Dim e As String
-        Dim filez As String = my.Name(yyy)
+        Dim filez As String = my.Name(tagnum)
         ' Makes sure filez holds a string, because LastIndexOf and concatenation follow.
         If filez = vbNullString Then
             filez = ""
@@ -23,29 +23,29 @@ Partial Public Class Form1
         ' subfolders are recreated under the chosen folder. Level-structure tags get ".sbsp"
         ' instead of ".meta".
         If prompt = False Then
-            If my.TagType(yyy) <> "sbsp" Then
-                e = FolderBrowserDialog1.SelectedPath & "\" & filez & "[" & my.TagType(yyy) & "].meta"
+            If my.TagType(tagnum) <> "sbsp" Then
+                e = FolderBrowserDialog1.SelectedPath & "\" & filez & "[" & my.TagType(tagnum) & "].meta"
             Else
-                e = FolderBrowserDialog1.SelectedPath & "\" & filez & "[" & my.TagType(yyy) & "].sbsp"
+                e = FolderBrowserDialog1.SelectedPath & "\" & filez & "[" & my.TagType(tagnum) & "].sbsp"
             End If
         Else
             ' The dialog is offered only the part after the last backslash. For "a\b\c",
             ' LastIndexOf gives 3, and Mid(filez, 5, 5 - 4) gives "c".
             If filez.LastIndexOf("\") <> -1 Then
-                Dim jjj As String = my.TagType(yyy)
+                Dim jjj As String = my.TagType(tagnum)
                 ' Angle brackets are not allowed in Windows file names, so they become braces.
                 jjj = jjj.Replace("<", "{")
                 jjj = jjj.Replace(">", "}")
-                If my.TagType(yyy) <> "sbsp" Then
+                If my.TagType(tagnum) <> "sbsp" Then
                     SaveFileDialog1.FileName = Mid(filez, filez.LastIndexOf("\") + 2, Len(filez) - (filez.LastIndexOf("\") + 1)) & "[" & jjj & "].meta"
                 Else
                     SaveFileDialog1.FileName = Mid(filez, filez.LastIndexOf("\") + 2, Len(filez) - (filez.LastIndexOf("\") + 1)) & "[" & jjj & "].sbsp"
                 End If
             Else
-                Dim jjj As String = my.TagType(yyy)
+                Dim jjj As String = my.TagType(tagnum)
                 jjj = jjj.Replace("<", "{")
                 jjj = jjj.Replace(">", "}")
-                If my.TagType(yyy) <> "sbsp" Then
+                If my.TagType(tagnum) <> "sbsp" Then
                     SaveFileDialog1.FileName = filez & "[" & jjj & "].meta"
                 Else
                     SaveFileDialog1.FileName = filez & "[" & jjj & "].sbsp"
@@ -88,55 +88,55 @@ Partial Public Class Form1
         ' gone.
         obj = New FileStream(OpenFileDialog1.FileName, FileMode.Open)
         br = New BinaryReader(obj)
-        br.BaseStream.Seek(my.Offset(yyy), SeekOrigin.Begin)
+        br.BaseStream.Seek(my.Offset(tagnum), SeekOrigin.Begin)
 
-        ReDim meta(my.Size(yyy) - 1)
+        ReDim meta(my.Size(tagnum) - 1)
         ' ReadBytes returns fewer bytes than asked if the tag runs past the end of the file.
-        meta = br.ReadBytes(my.Size(yyy))
+        meta = br.ReadBytes(my.Size(tagnum))
         br.Close()
         obj.Close()
 
         If parser = True Then
-            parse(yyy)
+            parse(tagnum)
             meta = my.Meta
         End If
         ' The scan runs only while map.Scanned is False. For sbsp, u stays 0 if no bsp.Tag
         ' entry matches the selected tag.
         If Not map.Scanned Then
-            If my.TagType(yyy) <> "sbsp" Then
-                Call ScanMeta(my.Offset(yyy), my.Size(yyy), False, False, OpenFileDialog1.FileName)
+            If my.TagType(tagnum) <> "sbsp" Then
+                Call ScanMeta(my.Offset(tagnum), my.Size(tagnum), False, False, OpenFileDialog1.FileName)
                 map.Scanned = True
             Else
                 Dim u = 0
                 For m = 0 To UBound(bsp.Magic)
                     If bsp.Tag(m) = map.SelectedTag Then u = m : Exit For
                 Next m
-                Call ScanBSP(my.Offset(yyy), my.Size(yyy), u, True, False)
+                Call ScanBSP(my.Offset(tagnum), my.Size(tagnum), u, True, False)
                 map.Scanned = True
             End If
         End If
 
-        Call items(yyy, False)
+        Call items(tagnum, False)
 
         ' These calls run before the raw-file writers below, which read the module-level raw
         ' arrays.
-        If my.TagType(yyy) = "mode" Then
-            Me.ModelData(my.Offset(yyy), my.Size(yyy))
+        If my.TagType(tagnum) = "mode" Then
+            Me.ModelData(my.Offset(tagnum), my.Size(tagnum))
         End If
-        If my.TagType(yyy) = "jmad" Then
-            AnimationData(my.Offset(yyy), my.Size(yyy))
-        End If
-
-        If my.TagType(yyy) = "bitm" Then
-            BitmData(my.Offset(yyy), my.Size(yyy))
+        If my.TagType(tagnum) = "jmad" Then
+            AnimationData(my.Offset(tagnum), my.Size(tagnum))
         End If
 
-        If my.TagType(yyy) = "PRTM" Then
-            PRTMData(my.Offset(yyy), my.Size(yyy))
+        If my.TagType(tagnum) = "bitm" Then
+            BitmData(my.Offset(tagnum), my.Size(tagnum))
         End If
 
-        If my.TagType(yyy) = "DECR" Then
-            DECRData(my.Offset(yyy), my.Size(yyy))
+        If my.TagType(tagnum) = "PRTM" Then
+            PRTMData(my.Offset(tagnum), my.Size(tagnum))
+        End If
+
+        If my.TagType(tagnum) = "DECR" Then
+            DECRData(my.Offset(tagnum), my.Size(tagnum))
         End If
 
         ' FileMode.Create overwrites an earlier export of the same name.
@@ -156,8 +156,8 @@ Partial Public Class Form1
         sw = New StreamWriter(obj)
         sw.BaseStream.Seek(0, SeekOrigin.Begin)
 
-        sw.WriteLine("Filename|" & my.Name(yyy))
-        sw.WriteLine("TagType|" & my.TagType(yyy))
+        sw.WriteLine("Filename|" & my.Name(tagnum))
+        sw.WriteLine("TagType|" & my.TagType(tagnum))
         For n = 0 To (ref.Count - 1)
             ' The field order is location, translation minus offset, packet count, owning tag
             ' as "type-name", and owning tag size.
@@ -186,7 +186,7 @@ Partial Public Class Form1
         ' then lists "size|offset|map" for each chunk in the same order. The loop bound comes
         ' from VerticeCount, so RawData, RawSize, RawOffset and ExternalMap need at least that
         ' many entries.
-        If my.TagType(yyy) = "mode" Then
+        If my.TagType(tagnum) = "mode" Then
             For n = 0 To UBound(h2x.ModelData.VerticeCount)
                 obj = New FileStream(SaveFileDialog1.FileName & "(" & Trim(Str(n)) & ")" & ".raw", FileMode.Create)
 
@@ -208,7 +208,7 @@ Partial Public Class Form1
             sw.Close()
             obj.Close()
         End If
-        If my.TagType(yyy) = "jmad" Then
+        If my.TagType(tagnum) = "jmad" Then
             ' The files are counted by ReflexCount(7), but the index lines are counted by
             ' UBound(anim.RawOffset). Files and lines pair up only when ReflexCount(7) =
             ' UBound(anim.RawOffset) + 1.
@@ -233,7 +233,7 @@ Partial Public Class Form1
             sw.Close()
             obj.Close()
         End If
-        If my.TagType(yyy) = "bitm" Then
+        If my.TagType(tagnum) = "bitm" Then
             ' total numbers the submaps continuously across all bitmaps. Two bitmaps with 2
             ' and 3 submaps give (0) to (4). The index loop below walks the same nesting, so
             ' line k describes file (k).
@@ -265,7 +265,7 @@ Partial Public Class Form1
         End If
         ' There is a single raw block, so the file has no "(n)" suffix. The index holds one
         ' "size|offset|map" line.
-        If my.TagType(yyy) = "PRTM" Then
+        If my.TagType(tagnum) = "PRTM" Then
             obj = New FileStream(SaveFileDialog1.FileName & ".raw", FileMode.Create)
 
             wr = New BinaryWriter(obj)
@@ -283,7 +283,7 @@ Partial Public Class Form1
             sw.Close()
             obj.Close()
         End If
-        If my.TagType(yyy) = "DECR" Then
+        If my.TagType(tagnum) = "DECR" Then
             obj = New FileStream(SaveFileDialog1.FileName & ".raw", FileMode.Create)
 
             wr = New BinaryWriter(obj)
@@ -304,7 +304,7 @@ Partial Public Class Form1
 
         ' The four raw groups are written as "(n)(ee)" files with extensions raw1 to raw4.
         ' Each group has a matching index, rawd1 to rawd4, written in the same n, ee order.
-        If my.TagType(yyy) = "sbsp" Then
+        If my.TagType(tagnum) = "sbsp" Then
             For n = 0 To UBound(bsp.BSPModel1Offset)
                 For ee = 0 To UBound(bsp.BSPModel1Offset(n))
                     obj = New FileStream(SaveFileDialog1.FileName & "(" & Trim(Str(n)) & ")(" & Trim(Str(ee)) & ")" & ".raw1", FileMode.Create)

@@ -307,11 +307,11 @@ Partial Public Class Form1
     ''' my.CurrentItems and their offsets within the meta to my.CurrentItemsOff; with show set,
     ''' their names are listed in ListView1.
     ''' </summary>
-    Sub items(ByVal xxx, ByVal show)
+    Sub items(ByVal tagnum, ByVal show)
         Dim fs As New FileStream(OpenFileDialog1.FileName, FileMode.Open)
         Dim sr As New BinaryReader(fs)
-        sr.BaseStream.Seek(my.Offset(xxx), SeekOrigin.Begin)
-        Dim data() As Byte = sr.ReadBytes(my.Size(xxx))
+        sr.BaseStream.Seek(my.Offset(tagnum), SeekOrigin.Begin)
+        Dim data() As Byte = sr.ReadBytes(my.Size(tagnum))
         sr.Close()
         fs.Close()
         Dim found As New ArrayList, foundoff As New ArrayList

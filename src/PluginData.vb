@@ -8,11 +8,11 @@ Public Class PluginData
     Public Shared Layer(100000)
     Public Shared Location(100000)
     Public Shared ChunkSize(100000)
-    Public Shared OtherStuff(100000)
-    Public Shared OtherOtherStuff(100000)
-    Public Shared OtherCrap(100000)
-    Public Shared OtherOtherCrap(100000)
-    Public Shared OtherShit(100000)
+    Public Shared Extra1(100000)
+    Public Shared Extra2(100000)
+    Public Shared Extra3(100000)
+    Public Shared Extra4(100000)
+    Public Shared Extra5(100000)
     ''' <summary>
     ''' Bound 10000 gives 10001 tab page slots.
     ''' </summary>
