@@ -76,7 +76,7 @@ Partial Public Class Form1
             Dim Stringplace
             Do
                 z = msread.ReadLine
-                'TagReference shit
+                'TagReferences
                 If Mid(z, 1, 12) = "TagReference" Then
                     Stringplace = Mid(z, 14, Len(z) - 13)
                     If InStr(Stringplace, "|") <> 0 Then
@@ -106,7 +106,7 @@ Partial Public Class Form1
                     End If
                 End If
 
-                'Reflexive shit
+                'Reflexives
                 If Mid(z, 1, 9) = "Reflexive" Then
                     Dim reflex As String = Mid(z, 11, Len(z) - 10)
                     If InStr(reflex, "|") <> 0 Then
@@ -157,7 +157,7 @@ Partial Public Class Form1
                     End If
                 End If
 
-                'script source shit
+                'Script source
                 If Mid(z, 1, 15) = "ScriptReference" Then
                     Dim reflex As String = Mid(z, 17, Len(z) - 16)
                     Dim scriptname As String = Mid(reflex, 1, reflex.LastIndexOf("|"))
@@ -191,7 +191,7 @@ Partial Public Class Form1
 
             Loop Until z = ""
 
-            'Raw Data Injection Shit
+            'Raw Data Injection
 
             If tagtypes.SelectedItem = "mode" Then
 

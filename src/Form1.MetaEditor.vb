@@ -448,7 +448,7 @@ DoWork:
 
                     'This routine will skip through all searching controls until the correct spot to take from is found
                     'Then take how many bits the flag is defined with
-                    'shave of all the following crap that doesn't need to be checked (similar shit sliced off the front of the offset)
+                    'shave off the bits that follow, which don't need to be checked (as the whole bytes were taken off the front of the offset)
                     [typeof] = PluginData.Extra1(asdf)
                     flagcount = Math.Floor([typeof] / 8)
                     redir = [typeof] - (flagcount * 8)
