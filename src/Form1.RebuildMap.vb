@@ -143,15 +143,13 @@ Partial Public Class Form1
         rdsc1.BaseStream.Seek(map.TagsOffset + (iter * 16), SeekOrigin.Begin)
         rdsc1.BaseStream.Write(metadata, 0, metadata.Length)
 
-        Dim temppuah As Integer
-        Dim temppuah2 As Integer
-        temppuah = iter
+        Dim newtagcount As Integer
+        newtagcount = iter
         ' The new tag count is stored at IndexOffset + 24 and at header offset 704.
         rdsc1.BaseStream.Seek(map.IndexOffset + 24, SeekOrigin.Begin)
-        rdsc1.Write(temppuah)
-        temppuah2 = iter
+        rdsc1.Write(newtagcount)
         rdsc1.BaseStream.Seek(704, SeekOrigin.Begin)
-        rdsc1.Write(temppuah2)
+        rdsc1.Write(newtagcount)
 
         Dim meta2start As Integer
         ' MetaStart moves by the same change in index size. map.MetaStart is updated because every
@@ -197,12 +195,11 @@ Partial Public Class Form1
             BinaryFile = New FileStream(MetafileSecond(i) + ".data", FileMode.Open)
             Dim ReadStream As StreamReader = New StreamReader(BinaryFile)
 
-            Dim TAGTPYENAME As Object = ReadStream.ReadLine
-            Dim templtmp10 As Object = Mid(TAGTPYENAME, 10, Len(TAGTPYENAME))
-            tagref(i) = CStr(templtmp10)
-            TAGTPYENAME = ReadStream.ReadLine
+            Dim dataline As Object = ReadStream.ReadLine
+            tagref(i) = CStr(Mid(dataline, 10, Len(dataline)))
+            dataline = ReadStream.ReadLine
 
-            tagtype(i) = Mid(TAGTPYENAME, 9, 4)
+            tagtype(i) = Mid(dataline, 9, 4)
             Dim fourcc32 As Integer = 0
 
             ' Ids step by 65537, adding one to both 16-bit halves. From slot 3 on, the formula
@@ -223,14 +220,14 @@ Partial Public Class Form1
             FileTotalOffset = FileTotalOffset + FileSize(i)
 
             'read the data file
-            Dim FootTest As Object
+            Dim outputline As Object
             Do
-                FootTest = ReadStream.ReadLine
-                If ((FootTest = Nothing) Or (FootTest = "")) Then
+                outputline = ReadStream.ReadLine
+                If ((outputline = Nothing) Or (outputline = "")) Then
                     Exit Do
                 End If
                 ReDim Preserve tooutput(i)(slen(i))
-                tooutput(i)(slen(i)) = FootTest
+                tooutput(i)(slen(i)) = outputline
                 slen(i) += 1
             Loop
             ReadStream.Close()
@@ -458,24 +455,24 @@ Partial Public Class Form1
                     firstposquin = Mid(firstposquad, InStr(firstposquad, "|") + 1, (Len(firstposquad) - (InStr(firstposquad, "|"))) + 1)
                     firstposquad = Mid(firstposquad, 1, (InStr(firstposquad, "|") - 1))
 
-                    Dim weegee As Object = Mid(firstposquad, InStr(firstposquad, "-") + 1, (Len(firstposquad) - (InStr(firstposquad, "-"))) + 1)
+                    Dim refname As Object = Mid(firstposquad, InStr(firstposquad, "-") + 1, (Len(firstposquad) - (InStr(firstposquad, "-"))) + 1)
                     firstposquad = Mid(firstposquad, 1, (InStr(firstposquad, "-") - 1))
 
-                    Dim tempweezy As Integer = 0
+                    Dim refpointer As Integer = 0
                     Dim temp1 As Object
-                    If ((weegee = tagref(i)) And (firstposquad = tagtype(i))) Then
-                        tempweezy = (NewAddCount + firstposduo) + map.SecondaryMagic
+                    If ((refname = tagref(i)) And (firstposquad = tagtype(i))) Then
+                        refpointer = (NewAddCount + firstposduo) + map.SecondaryMagic
                     Else
                         For temp1 = 0 To ((iter) - 1)
-                            If ((tagref(temp1) = weegee) And (firstposquad = tagtype(temp1))) Then
-                                tempweezy = ((map.IndexOffset + map.MetaStart + offsetoftag(temp1)) + firstposduo) + map.SecondaryMagic
+                            If ((tagref(temp1) = refname) And (firstposquad = tagtype(temp1))) Then
+                                refpointer = ((map.IndexOffset + map.MetaStart + offsetoftag(temp1)) + firstposduo) + map.SecondaryMagic
                                 Exit For
                             End If
                         Next
                     End If
 
                     matgbinaryreader.BaseStream.Seek(NewAddCount + firstposuno + 4, SeekOrigin.Begin)
-                    matgbinaryreader.Write(tempweezy)
+                    matgbinaryreader.Write(refpointer)
 
                     ' Reflexives are kept in record order, and the mode pass below uses entry 2.
                     import.Location(import.Count) = firstposuno
@@ -490,15 +487,15 @@ Partial Public Class Form1
                 ' last "|". A match writes its item index, a zero byte and the name length. No
                 ' match writes index 1 and length 7, and with ItemCount 0 nothing is written.
                 If (Mid(firstpos, 1, 15) = "ScriptReference") Then
-                    Dim NukeZone1, temp5, temp4 As String
+                    Dim scriptref, temp5, temp4 As String
                     Dim temp3 As Integer
                     Dim temp1 As Short
                     Dim temp2, namelength As Byte
                     Dim defaultindex As Short
                     Dim defaultlength, defaultzero As Byte
-                    NukeZone1 = Mid(firstpos, 17, (Len(firstpos) - 16))
-                    temp5 = Mid(NukeZone1, 1, NukeZone1.LastIndexOf("|"))
-                    temp4 = Mid(NukeZone1, NukeZone1.LastIndexOf("|") + 2, Len(NukeZone1) - NukeZone1.LastIndexOf("|") + 1)
+                    scriptref = Mid(firstpos, 17, (Len(firstpos) - 16))
+                    temp5 = Mid(scriptref, 1, scriptref.LastIndexOf("|"))
+                    temp4 = Mid(scriptref, scriptref.LastIndexOf("|") + 2, Len(scriptref) - scriptref.LastIndexOf("|") + 1)
                     temp3 = Convert.ToInt64(temp4)
                     Dim temp1x As Object
                     For temp1x = 0 To map.ItemCount - 1
@@ -572,14 +569,14 @@ Partial Public Class Form1
                 rawd.Close()
                 file_num.Close()
                 file_num = New FileStream(OpenFileDialog1.FileName, FileMode.Open)
-                Dim birdie As Object
-                birdie = New BinaryWriter(file_num)
+                Dim rawwriter As Object
+                rawwriter = New BinaryWriter(file_num)
                 Dim i5 As Object
                 ' For each 92-byte element of reflexive 2, the value at +56 gets b with its top
                 ' two bits set from its own line's c. When that c is not 1 to 3, the line-2
                 ' digit is used instead: b = &H1234 with flag 2 gives &H80001234.
                 For i5 = 0 To (import.PacketCount(2) - 1)
-                    birdie.Seek((((NewAddCount + import.TranslationMinusOffset(2)) + (i5 * 92)) + 56), SeekOrigin.Begin)
+                    rawwriter.Seek((((NewAddCount + import.TranslationMinusOffset(2)) + (i5 * 92)) + 56), SeekOrigin.Begin)
                     Dim a5 As Integer = a2(i5)
                     Dim a6 As Object = a5
                     If (a3(i5) = 1) Then
@@ -597,10 +594,10 @@ Partial Public Class Form1
                             a6 = a5 Or &HC0000000
                         End If
                     End If
-                    birdie.Write(a6)
+                    rawwriter.Write(a6)
                 Next
 
-                birdie.Close()
+                rawwriter.Close()
                 file_num.Close()
             End If
 
@@ -642,12 +639,12 @@ Partial Public Class Form1
         rdsc2.Write(headervalue)
 
         rdsb2.BaseStream.Seek(344, SeekOrigin.Begin)
-        Dim tempenobe2 As Integer
+        Dim header344 As Integer
         ' The value at 344 is shifted by the name-table and name-index changes.
-        tempenobe2 = (rdsb2.ReadInt32 - map.FileTableSize + offsetcount - (map.FileCount * 4)) + (iter * 4)
+        header344 = (rdsb2.ReadInt32 - map.FileTableSize + offsetcount - (map.FileCount * 4)) + (iter * 4)
 
         rdsc2.BaseStream.Seek(344, SeekOrigin.Begin)
-        rdsc2.Write(tempenobe2)
+        rdsc2.Write(header344)
         rdsc2.Close()
         Reader.Close()
 
