@@ -302,7 +302,7 @@ Partial Public Class Form1
     End Function
 
     ''' <summary>
-    ''' Finds the string-id references in tag xxx's meta: an Int16 item index, a zero byte and a
+    ''' Finds the string-id references in tag tagnum's meta: an Int16 item index, a zero byte and a
     ''' byte holding that item name's length, at each word. Their item indexes go to
     ''' my.CurrentItems and their offsets within the meta to my.CurrentItemsOff; with show set,
     ''' their names are listed in ListView1.
